@@ -1,0 +1,52 @@
+Partial Class MainPanel
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents cmnuEdit As System.Windows.Forms.ContextMenuStrip
+    Friend WithEvents cmnuACtoCursor As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents cmnuACtoNode As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents cmnuDelete As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents cmnuAddNodeAtCursor As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents cmnuAddNodeAtAC As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator1 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents gbHdgRef As System.Windows.Forms.GroupBox
+    Friend WithEvents rbHdgRef_Cardinal As System.Windows.Forms.RadioButton
+    Friend WithEvents rbHdgRef_AC As System.Windows.Forms.RadioButton
+    Friend WithEvents lblSlew As System.Windows.Forms.Label
+    Friend WithEvents gbSlewSpeed As System.Windows.Forms.GroupBox
+    Friend WithEvents rbSlew_Nudge As System.Windows.Forms.RadioButton
+    Friend WithEvents rbSlew_Medium As System.Windows.Forms.RadioButton
+    Friend WithEvents rbSlew_Slow As System.Windows.Forms.RadioButton
+    Friend WithEvents rbSlew_Fast As System.Windows.Forms.RadioButton
+    Friend WithEvents btnSlewS As System.Windows.Forms.Button
+    Friend WithEvents btnSlewW As System.Windows.Forms.Button
+    Friend WithEvents btnSlewN As System.Windows.Forms.Button
+    Friend WithEvents btnSlewE As System.Windows.Forms.Button
+    Friend WithEvents chkNoPauseAfterSlew As System.Windows.Forms.CheckBox
+    Friend WithEvents pbData As System.Windows.Forms.PictureBox
+    Friend WithEvents btnZoomIn As System.Windows.Forms.Button
+    Friend WithEvents btnZoomOut As System.Windows.Forms.Button
+    Friend WithEvents lblZoom As System.Windows.Forms.Label
+    Friend WithEvents btnUndo As System.Windows.Forms.Button
+    Friend WithEvents btnRedo As System.Windows.Forms.Button
+    Friend WithEvents tt As System.Windows.Forms.ToolTip
+    Friend WithEvents lblDisplayedArea As System.Windows.Forms.Label
+    Friend WithEvents lblCursor As Label
+    Friend WithEvents cmnuSelectPeerNodes As ToolStripMenuItem
+    Friend WithEvents cmnuConsolidateSelectedNodes As ToolStripMenuItem
+    Friend WithEvents cmnuEditNode As ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator2 As ToolStripSeparator
+    Friend WithEvents cmnuStart_Hole As ToolStripMenuItem
+    Friend WithEvents mnu As MenuStrip
+    Friend WithEvents mnuFiles As ToolStripMenuItem
+    Friend WithEvents mnuFiles_New As ToolStripMenuItem
+    Friend WithEvents mnuFiles_Open As ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator4 As ToolStripSeparator
+    Friend WithEvents mnuFiles_Save As ToolStripMenuItem
+    Friend WithEvents mnuFiles_SaveAs As ToolStripMenuItem
+    Friend WithEvents mnuIE As ToolStripMenuItem
+    Friend WithEvents mnuIE_ImportADE As ToolStripMenuItem
+    Friend WithEvents mnuIE_ImportSBX As ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator5 As ToolStripSeparator
+    Friend WithEvents mnuIE_ExportToADE As ToolStripMenuItem
+    Friend WithEvents mnuIE_ExportToSBX_FS9 As ToolStripMenuItem
+End Class

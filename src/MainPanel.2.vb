@@ -1,0 +1,5 @@
+Partial Public Class MainPanel
+    Inherits System.Windows.Forms.Form
+
+
+End Class
