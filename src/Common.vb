@@ -6,6 +6,7 @@ Module Common
     Friend Const CONFIRM_MSG_DURATION As Integer = 2000
 
     Friend Const INVALID_ELEV As Integer = -2500
+    Friend Const DTR As Double = Math.PI / 180    'degrees to radians
     Friend Const INVALID_POSN As Integer = 500
     ''' <summary>
     ''' Equals Integer.MinValue + 1.

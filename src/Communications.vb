@@ -173,6 +173,14 @@ Module Communications_SimConnect
     End Sub
 
     ''' <summary>
+    '''   Callback with the user aircraft's position, in reply to tmrComms_Tick_SimConnect's request
+    ''' </summary>
+    Private Sub fsx_simconnect_OnRecvSimobjectDataBytype(ByVal sender As Microsoft.FlightSimulator.SimConnect.SimConnect, ByVal data As Microsoft.FlightSimulator.SimConnect.SIMCONNECT_RECV_SIMOBJECT_DATA_BYTYPE)
+        Dim posn As structGetPosn = DirectCast(data.dwData(0), structGetPosn)
+        Communications.SimPositionUpdate(posn.Latitude, posn.Longitude, posn.GroundElevation, posn.Heading, posn.Altitude)
+    End Sub
+
+    ''' <summary>
     '''   Callback to notify that FSX has closed
     ''' </summary>
     ''' 
@@ -262,8 +270,6 @@ End Module
 Module Communications
 
 #Region "Variables/constants"
-
-    Friend sTitle_Communications As String
 
 
     Private sVersion As String

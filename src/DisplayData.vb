@@ -46,20 +46,20 @@ Module DisplayData
     Private Const LINE_SELECTBOX As Drawing2D.DashStyle = Drawing2D.DashStyle.Dot
 
     ' Color definitions when drawing data points and lines
-    Private COLOR_AC As Color
-    Private COLOR_SELECTED As Color
-    Private COLOR_HOLE As Color
-    Private COLOR_SCULPT As Color
-    Private COLOR_CONTOUR As Color
-    Private COLOR_FLAT As Color
-    Private COLOR_BLEND As Color
-    Private COLOR_LINE As Color
-    Private COLOR_DEFAULT As Color
-    Private COLOR_SELECTBOX As Color
-    Private COLOR_HOVER As Color
-    Private COLOR_PROFILE As Color
-    Private COLOR_TRIANGLE As Color
-    Private COLOR_TRIANGLE_FILL As Color
+    Private COLOR_AC As Color = Color.Red
+    Private COLOR_SELECTED As Color = Color.Magenta
+    Private COLOR_HOLE As Color = Color.SaddleBrown
+    Private COLOR_SCULPT As Color = Color.Blue
+    Private COLOR_CONTOUR As Color = Color.DarkGreen
+    Private COLOR_FLAT As Color = Color.DarkOrange
+    Private COLOR_BLEND As Color = Color.Purple
+    Private COLOR_LINE As Color = Color.SteelBlue
+    Private COLOR_DEFAULT As Color = Color.Black
+    Private COLOR_SELECTBOX As Color = Color.DimGray
+    Private COLOR_HOVER As Color = Color.DeepSkyBlue
+    Private COLOR_PROFILE As Color = Color.Teal
+    Private COLOR_TRIANGLE As Color = Color.Silver
+    Private COLOR_TRIANGLE_FILL As Color = Color.FromArgb(64, Color.Khaki)
 
     ' Select Rectangle
     Private rectSelect As Rectangle = Nothing
@@ -258,6 +258,98 @@ Module DisplayData
         Call DrawData()
 
     End Sub
+
+    ''' <summary>
+    ''' Draws the whole view: the triangles, every node list and its children with their lines, the
+    ''' profile, the aircraft and the select box.
+    ''' </summary>
+    Friend Sub DrawData()
+
+        If MainPanel.Minimized() Or nInc_X = 0 Or nInc_Y = 0 Or bMaximumZoom Then Exit Sub
+
+        ' The select box drawn last time is wiped before the new one is drawn.
+        If rectSelect <> Rectangle.Empty Then
+            MainPanel.pbData.Invalidate(Rectangle.Inflate(rectSelect, 1, 1))
+            rectSelect = Rectangle.Empty
+            MainPanel.pbData.Update()
+        End If
+
+        Dim listAll As New List(Of Nodes.Nodelist2)
+        For Each list As Nodes.Nodelist2 In listNodes
+            listAll.Add(list)
+            listAll.AddRange(list.Children)
+        Next
+        listAll.Add(listProfile)
+
+        Using g As Graphics = MainPanel.pbData.CreateGraphics
+            Using pen As New Pen(COLOR_TRIANGLE), brush As New SolidBrush(COLOR_TRIANGLE_FILL)
+                For Each tri As Triangulate.Triangle In listTriangles
+                    Dim pts() As Point = tri.nodes.Select(Function(n) NodePoint(n.Lat, n.Lon)).ToArray
+                    g.FillPolygon(brush, pts)
+                    g.DrawPolygon(pen, pts)
+                Next
+            End Using
+
+            For Each list As Nodes.Nodelist2 In listAll
+                If list.Nodes.Count > 1 Then
+                    Using pen As New Pen(ListColor(list))
+                        If list.Type = 1 Then
+                            pen.Color = COLOR_LINE
+                            pen.DashStyle = LINE_SCULPT
+                        ElseIf list.Type = 2 Then
+                            pen.DashStyle = LINE_BLEND
+                        ElseIf list.Type = 3 Then
+                            pen.DashStyle = LINE_HOLE
+                        ElseIf list.Type = 5 Then
+                            pen.DashStyle = LINE_CONTOUR
+                        End If
+                        Dim pts() As Point = list.Nodes.Select(Function(n) NodePoint(n.Lat, n.Lon)).ToArray
+                        If list.Closed Then g.DrawPolygon(pen, pts) Else g.DrawLines(pen, pts)
+                    End Using
+                End If
+            Next
+
+            ' The aircraft: a ring with a line in the direction of its heading.
+            If Communications.bConnected Then
+                Dim pt As Point = NodePoint(nSim_Lat, nSim_Lon)
+                Using pen As New Pen(COLOR_AC, 2)
+                    g.DrawEllipse(pen, pt.X - SIZE_BLEND, pt.Y - SIZE_BLEND, SIZE_BLEND * 2, SIZE_BLEND * 2)
+                    g.DrawLine(pen, pt.X, pt.Y, pt.X + CInt(Sin(nSim_Hdg * DTR) * SIZE_BLEND * 3), pt.Y - CInt(Cos(nSim_Hdg * DTR) * SIZE_BLEND * 3))
+                End Using
+                rectAC = New Rectangle(pt.X - SIZE_BLEND * 3 - 2, pt.Y - SIZE_BLEND * 3 - 2, SIZE_BLEND * 6 + 4, SIZE_BLEND * 6 + 4)
+            End If
+
+            If bSelectBox Then
+                rectSelect = Rectangle.FromLTRB(Min(nCaptured_Mouse_X, nMouse_X), Min(nCaptured_Mouse_Y, nMouse_Y), Max(nCaptured_Mouse_X, nMouse_X), Max(nCaptured_Mouse_Y, nMouse_Y))
+                Using pen As New Pen(COLOR_SELECTBOX)
+                    pen.DashStyle = LINE_SELECTBOX
+                    g.DrawRectangle(pen, rectSelect)
+                End Using
+            End If
+        End Using
+
+        For Each list As Nodes.Nodelist2 In listAll
+            For iNode As Integer = 0 To list.Nodes.Count - 1
+                DrawData(list, iNode)
+            Next
+        Next
+
+    End Sub
+
+    Private Function NodePoint(ByVal nLat As Double, ByVal nLon As Double) As Point
+        Return New Point(CInt((nLon - nLon_Orig) * nInc_Lon), CInt((nLat_Orig - nLat) * nInc_Lat))
+    End Function
+
+    Private Function ListColor(ByVal list As Nodes.Nodelist2) As Color
+        Select Case list.Type
+            Case 1 : Return COLOR_SCULPT
+            Case 2 : Return COLOR_BLEND
+            Case 3 : Return COLOR_HOLE
+            Case 4 : Return COLOR_PROFILE
+            Case 5 : Return If(list.Flat, COLOR_FLAT, COLOR_CONTOUR)
+        End Select
+        Return COLOR_DEFAULT
+    End Function
 
     Friend Sub DrawData(ByVal nodelist As Nodes.Nodelist2, ByVal iNode As Integer)
 

@@ -9,6 +9,10 @@ Friend Module Export
 
     End Function
 
+    Friend Function MakeShapes(ByVal sFolder As String) As Boolean
+        Throw New NotImplementedException
+    End Function
+
     ''' <summary>
     ''' Writes one [Poly.n] section per line and then per triangle, numbered from 1 across both.
     ''' bFSX picks the FSX layout or the other one. The return value comes from WriteTextFile_List.

@@ -751,7 +751,7 @@ Module Files_General_IO
     End Function
 
     Friend Function CreateFolder(ByRef sFolder As String,
-                                  ByVal bDeleteOld As Boolean) As Boolean
+                                  Optional ByVal bDeleteOld As Boolean = False) As Boolean
 
         Dim xDiag As Exception
 
@@ -873,7 +873,7 @@ Wrapup1:
     '                       all subfolders
     '--------------------------------------------------------------------------------
 
-    Friend Function DeleteFile(ByRef sPath As String, ByVal bRecycle As Boolean) As Integer
+    Friend Function DeleteFile(ByRef sPath As String, Optional ByVal bRecycle As Boolean = False) As Integer
         '----------------------------------------------------------------
         'RET        0 = file not deleted (not found)
         '           1 = file deleted
@@ -1185,7 +1185,7 @@ Wrapup1:
     End Function
 
     Friend Function BackupFile(ByRef sPath As String, ByVal bAlwaysBackup As Boolean,
-                               ByVal bNumbered As Boolean) As Integer
+                               Optional ByVal bNumbered As Boolean = False) As Integer
         '--------------------------------------------------------------------------------
         'IN:    sPath           path to source file
         '       bAlwaysBackup   always backup file regardless of global setting
@@ -1274,7 +1274,7 @@ Wrapup1:
     '--------------------------------------------------------------------------------
 
     Friend Function ExMessage(ByVal sUnable As String, ByVal sItem As String,
-                              ByVal sExMessage As String, ByVal bMsgBox As Boolean) As String
+                              ByVal sExMessage As String, Optional ByVal bMsgBox As Boolean = True) As String
         '--------------------------------------------------------------------------------
         'IN:    sUnable         what we were unable to do
         '       sItem           item on which action would be performed

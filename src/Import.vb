@@ -1353,4 +1353,9 @@ Public Class Import
 
 #End Region
 
+
+    Private Sub Form_Closing(sender As Object, e As FormClosingEventArgs)
+        ' The bounds are kept for the next opening and written to TS.ini.
+        rectForm = Bounds
+    End Sub
 End Class

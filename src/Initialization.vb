@@ -127,6 +127,63 @@ Module Initialization
     End Sub
 
     ''' <summary>
+    ''' Reads TS.ini back into the settings SaveIniFile writes. A missing file or key leaves the
+    ''' setting as it was; the units are then applied.
+    ''' </summary>
+    Friend Sub ReadIniFile()
+
+        Dim s As String = ""
+
+        listIni.Clear()
+        ReadTextFile_List(Application.StartupPath & "\TS.ini", listIni)
+
+        If IniVar(INI_PATH_SHP2VEC, s) Then sPath_Shp2Vec_Man = s
+        If IniVar(INI_FORMAT_POSN, s) Then sUnits_Posn = s
+        If IniVar(INI_UNITS_ELEV, s) Then sUnits_Elev = s
+        If IniVar(INI_UNITS_DIST, s) Then sUnits_Dist = s
+        If IniVar(INI_SLEW_DIST_INC_M, s) Then Single.TryParse(s, nSlewDistInc_M)
+        If IniVar(INI_SLEW_MODE_HDG, s) Then Boolean.TryParse(s, bSlewMode_Hdg)
+        If IniVar(INI_PAUSE_AFTER_SLEW, s) Then Boolean.TryParse(s, bPauseAfterSlew)
+        If IniVar(INI_NO_CHECK_FOR_UPDATE, s) Then Boolean.TryParse(s, bNoUpdateOnStartup)
+        If IniVar(INI_DEVELOPMENT_UPDATES, s) Then Boolean.TryParse(s, bDevelopmentUpdates)
+        If IniVar(INI_NO_CONFIRM, s) Then Boolean.TryParse(s, bSuppressQueries)
+        If IniVar(INI_SAVE_DATA_AS_TEXT, s) Then Boolean.TryParse(s, bSaveText)
+        If IniVar(INI_AUTO_POSN_AC, s) Then Boolean.TryParse(s, bPosnACatStartup)
+        If IniVar(INI_SHOW_TOOLTIPS, s) Then Boolean.TryParse(s, bTooltips)
+        If IniVar(INI_ENABLE_HOT_CURSOR, s) Then Boolean.TryParse(s, bHotCursor_Enabled)
+        If IniVar(INI_DEFAULT_FLATTEN, s) Then Guid.TryParse(s, guidTerrain_Default)
+        If IniVar(INI_LOAD_LAST_PROJECT, s) Then Boolean.TryParse(s, bLoadOnStartup)
+        If IniVar(INI_SELECT_BORDER, s) Then Integer.TryParse(s, nSelectBdr)
+        If IniVar(INI_MOUSE_BREAKOUT, s) Then Integer.TryParse(s, nMouseBreakout)
+        If IniVar(INI_SAME_ELEV, s) Then Single.TryParse(s, nSameElev_M)
+        If IniVar(INI_SAME_DIST, s) Then Single.TryParse(s, nSamePlace_M)
+        If IniVar(INI_PATH_BGL_LWM, s) Then sPath_BGL_LWM = s
+        If IniVar(INI_PATH_BGL_CVX, s) Then sPath_BGL_CVX = s
+        If IniVar(INI_PATH_SBX_9, s) Then sPath_SBX_9 = s
+        If IniVar(INI_PATH_SBX_X, s) Then sPath_SBX_X = s
+        If IniVar(INI_PATH_ADE, s) Then sPath_ADE = s
+        If IniVar(INI_PATH_PROJECT_SAVE, s) Then sPath_ProjectSave = s
+        If IniVar(INI_LAST_FILE_LOADED, s) Then sPath_LastFileLoaded = s
+        If IniVar(INI_IMPORT_CONSOLIDATE, s) Then Boolean.TryParse(s, Import.bConsolidate)
+        If IniVar(INI_RECT_MAIN_PANEL, s) Then MainPanel.rectForm = RectFromString(s)
+        If IniVar(INI_RECT_IMPORT, s) Then Import.rectForm = RectFromString(s)
+        If IniVar(INI_RECT_ELEVDIFF, s) Then ElevDiff.rectForm = RectFromString(s)
+        If IniVar(INI_LIST_PROJECTS_TSD, s) Then listProjects_tsd = s.Split("|"c).ToList
+        If IniVar(INI_LIST_PROJECTS_BGL, s) Then listProjects_bgl = s.Split("|"c).ToList
+        If IniVar(INI_LIST_PROJECTS_SBX, s) Then listProjects_sbx = s.Split("|"c).ToList
+        If IniVar(INI_LIST_PROFILES, s) Then listProjects_tsp = s.Split("|"c).ToList
+
+        Preferences.SetUnits(True, sUnits_Elev.StartsWith("F"))
+        Preferences.SetUnits(False, sUnits_Dist.StartsWith("F"))
+
+    End Sub
+
+    Private Function IniVar(ByVal sKey As String, ByRef sValue As String) As Boolean
+        sValue = GetIniVar(sKey, listIni)
+        Return sValue <> ""
+    End Function
+
+    ''' <summary>
     ''' This is the inverse of StringFromRect. Any text without exactly four comma-separated fields
     ''' returns an all-zero Rectangle.
     ''' </summary>

@@ -25,7 +25,7 @@ Partial Public Class MainPanel
         MyBase.DefWndProc(m)
     End Sub
 
-    Private Sub Form_Load(sender As Object, e As EventArgs)
+    Private Sub Form_Load(sender As Object, e As EventArgs) Handles Me.Load
 
         Dim strName As String = ""
 
@@ -129,6 +129,38 @@ Partial Public Class MainPanel
         EnableControls()
 
     End Sub
+    ''' <summary>
+    ''' Creates the timers and scroll bars that Form_Load sets up, reads TS.ini and shows the side
+    ''' controls as read.
+    ''' </summary>
+    Private Sub Initialize()
+        tmrSlew = New Timer
+        tmrZoom = New Timer
+        tmrStartup = New Timer
+        sb_H = New HScrollBar
+        sb_V = New VScrollBar
+
+        ReadIniFile()
+        If nSlewDistInc_M >= SLEW_FAST_M Then
+            rbSlew_Fast.Checked = True
+        ElseIf nSlewDistInc_M >= SLEW_MEDIUM_M Then
+            rbSlew_Medium.Checked = True
+        ElseIf nSlewDistInc_M >= SLEW_SLOW_M Then
+            rbSlew_Slow.Checked = True
+        Else
+            rbSlew_Nudge.Checked = True
+        End If
+        rbHdgRef_AC.Checked = bSlewMode_Hdg
+        rbHdgRef_Cardinal.Checked = Not bSlewMode_Hdg
+        chkNoPauseAfterSlew.Checked = Not bPauseAfterSlew
+        mnuOptions_LoadOnStartup.Checked = bLoadOnStartup
+    End Sub
+
+    Private Sub Form_Closing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
+        rectForm = Bounds
+        SaveIniFile()
+    End Sub
+
     Private Sub tmrStartup_Tick(sender As Object, e As EventArgs)
         ' Stopped and disposed on the first tick, so the startup actions run only once.
         tmrStartup.Stop()
@@ -138,7 +170,7 @@ Partial Public Class MainPanel
         If Not bNoUpdateOnStartup Then CheckForUpdate(True, bNoUpdateOnStartup, False, True, bDevelopmentUpdates)
     End Sub
 
-    Private Sub Form_Activated(sender As Object, e As EventArgs)
+    Private Sub Form_Activated(sender As Object, e As EventArgs) Handles Me.Activated
 
         GetDataBounds()
         ConfigureDialog(False)
@@ -148,7 +180,7 @@ Partial Public Class MainPanel
     End Sub
 
 
-    Private Sub FormResized(sender As Object, e As EventArgs)
+    Private Sub FormResized(sender As Object, e As EventArgs) Handles Me.Resize
         ConfigureDialog(True)
     End Sub
 

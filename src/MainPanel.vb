@@ -26,9 +26,6 @@ Partial Public Class MainPanel
     Private pHotCursor As cmnuNodeProcess
     Private bNodeElevLater As Boolean
 
-    'Used by sim to allow use of SimConnect
-    'allows the Simconnect class messages to be identified
-    Friend Const WM_USER_SIMCONNECT As Int32 = &H402
 
     'Constant offsets used to allow image display when window sizing [has to be defined before GetCaptions]
     Friend rectForm As Rectangle
@@ -73,12 +70,29 @@ Partial Public Class MainPanel
     Private Shared nodeDrag_Lon As Double
 
     'Used to allow check of whether or not keys are pressed
-    Private Declare Function GetKeyState Lib "user32" (ByVal nVirtKey As Long) As Integer
+    ''' <summary>
+    ''' Managed forms of the user32 calls of the same names. The high bit (&amp;H8000) is set while
+    ''' Ctrl, Shift or Alt is held.
+    ''' </summary>
+    Private Function GetKeyState(ByVal nVirtKey As Long) As Integer
+        Select Case CType(nVirtKey, Keys)
+            Case Keys.ControlKey : If (ModifierKeys And Keys.Control) <> 0 Then Return &H8000
+            Case Keys.ShiftKey : If (ModifierKeys And Keys.Shift) <> 0 Then Return &H8000
+            Case Keys.Menu : If (ModifierKeys And Keys.Alt) <> 0 Then Return &H8000
+        End Select
+        Return 0
+    End Function
 
     ' ...declaration for 'GetCursorPos' vb sub
-    Private Declare Function GetCursorPos Lib "user32" (ByRef lpPoint As Point) As Integer
+    Private Function GetCursorPos(ByRef lpPoint As Point) As Integer
+        lpPoint = MousePosition
+        Return 1
+    End Function
     ' ... declaration for 'ScreenToClient' vb function
-    Private Declare Function ScreenToClient Lib "user32" (ByVal hWnd As IntPtr, ByRef lpPoint As Point) As Integer
+    Private Function ScreenToClient(ByVal hWnd As IntPtr, ByRef lpPoint As Point) As Integer
+        lpPoint = FromHandle(hWnd).PointToClient(lpPoint)
+        Return 1
+    End Function
 #Region "Form Function Support Code"
 
     ''' <summary>

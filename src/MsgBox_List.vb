@@ -451,4 +451,9 @@ Public Class MsgBox_List
             End Try
         End If
     End Sub
+
+    Private Sub Form_Closing(sender As Object, e As FormClosingEventArgs)
+        ' The bounds are kept for the next opening and written to TS.ini.
+        rectForm = Bounds
+    End Sub
 End Class

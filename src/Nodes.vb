@@ -1,6 +1,32 @@
 Imports System.IO
 
 Public Module Nodes
+  ' List and node types, valued as Common's TYPE_* constants
+  Friend Enum LineType
+    Obsolete = TYPE_FLATTEN
+    Sculpt = TYPE_SCULPT
+    Blend = TYPE_BLEND
+    Hole = TYPE_HOLE
+    Profile = TYPE_PROFILE
+    Contour = TYPE_CONTOUR
+    OpenContour = TYPE_CONTOUR_V1
+  End Enum
+  Friend Enum NodeType
+    tNode_AC = TYPE_AC_CAPTURED
+    Sculpt = TYPE_SCULPT
+    Blend = TYPE_BLEND
+    ProfileLinked = TYPE_HOLE
+    Profile = TYPE_PROFILE
+    tNode_P = TYPE_PROFILE
+    Contour = TYPE_CONTOUR
+  End Enum
+  Friend Enum NODELIST_TYPE
+    TERRAIN_NET = TYPE_BLEND
+    TERRAIN_PROFILE = TYPE_PROFILE
+  End Enum
+  Friend Enum TerrainPolygonType
+    Flatten = TYPE_CONTOUR
+  End Enum
   Public Class Compare_Node_Lat
     Implements IComparer(Of Node)
     Public Function Compare(x As Node, y As Node) As Integer _
@@ -102,6 +128,10 @@ Public Module Nodes
     Public AllElev_M As Single = -2500
     Public Nodes As New List(Of Node)
     Public Children As New List(Of Nodelist2)
+    Friend Enum Type_Enum
+      eProfile = TYPE_PROFILE
+      eFlatten = TYPE_CONTOUR
+    End Enum
     Friend Function Clone() As Nodelist2
       Return DirectCast(Utilities.DeepCopy(Me), Nodelist2)
     End Function

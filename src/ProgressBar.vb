@@ -226,6 +226,26 @@ Public Class ProgressBar
     Private tmrPB_2 As New Timer
 
     ''' <summary>
+    ''' Delay timer tick: opens the window of the bar whose timer fired, with the values held for it
+    ''' during the delay.
+    ''' </summary>
+    Private Sub CreateProgressBar(ByVal sender As System.Object, ByVal e As System.EventArgs)
+        Dim tmr As Timer = DirectCast(sender, Timer)
+        tmr.Stop()
+        RemoveHandler tmr.Tick, AddressOf CreateProgressBar
+        listPB.RemoveAll(Function(pb) pb.IsDisposed)
+        If tmr Is tmrPB_1 Then
+            frmProgressBar_1 = New ProgressBar
+            listPB.Add(frmProgressBar_1)
+            OpenPB(frmProgressBar_1, nPBMax_1, nPBValue_1, sPBInform_1, sPBOwner_1, pbStyle_1)
+        Else
+            frmProgressBar_2 = New ProgressBar
+            listPB.Add(frmProgressBar_2)
+            OpenPB(frmProgressBar_2, nPBMax_2, nPBValue_2, sPBInform_2, sPBOwner_2, pbStyle_2)
+        End If
+    End Sub
+
+    ''' <summary>
     ''' Each tick advances the value by two: one step here and one in IncrementPB. At maximum it
     ''' wraps. With Max 50, a value of 48 ends at 50, and a value of 50 ends at 1.
     ''' </summary>
