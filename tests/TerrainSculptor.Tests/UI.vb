@@ -1,0 +1,104 @@
+Imports System.Collections.ObjectModel
+Imports System.Reflection
+Imports System.Threading
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Runs test code on one thread that owns every window, with the program started as a user starts
+''' it, and answers the program's modal dialogs as a user would.
+''' </summary>
+Public Module UI
+
+    Private thread As Thread
+    Private ctlInvoke As Control
+    Private ReadOnly queueAnswers As New Queue(Of String())
+    Private WithEvents tmrAnswer As System.Windows.Forms.Timer
+
+    Friend ReadOnly Property Main As MainPanel
+        Get
+            Return Global.Terrain_Sculptor.My.MyProject.Forms.MainPanel
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Runs the action on the window thread. The program is started first if it is not running.
+    ''' </summary>
+    Friend Sub Run(action As Action)
+        If thread Is Nothing Then
+            Dim ready As New ManualResetEvent(False)
+            thread = New Thread(Sub()
+                                    ctlInvoke = New Control
+                                    Dim h As IntPtr = ctlInvoke.Handle
+                                    tmrAnswer = New System.Windows.Forms.Timer With {.Interval = 50}
+                                    tmrAnswer.Start()
+                                    ' The update check goes to the update server stand-in.
+                                    Environment.SetEnvironmentVariable("http_proxy", "http://127.0.0.1:" & UpdateServer.Start(0, Application.StartupPath & "/site"))
+                                    ready.Set()
+                                    Application.Run()
+                                End Sub)
+            thread.SetApartmentState(ApartmentState.STA)
+            thread.IsBackground = True
+            thread.Start()
+            ready.WaitOne()
+        End If
+        Dim exCaught As Exception = Nothing
+        ctlInvoke.Invoke(New Action(Sub()
+                                        Try
+                                            If Not Main.Visible Then Start()
+                                            action()
+                                        Catch ex As Exception
+                                            exCaught = ex
+                                        End Try
+                                    End Sub))
+        If exCaught IsNot Nothing Then Throw New Exception(exCaught.Message, exCaught)
+    End Sub
+
+    ''' <summary>
+    ''' Starts the program's main window with the given command line, closing it first if it is
+    ''' open, and lets its start-up timer run.
+    ''' </summary>
+    Friend Sub Start(ParamArray args As String())
+        If Main.Visible Then Main.Close()
+        Dim app As Object = Global.Terrain_Sculptor.My.MyProject.Application
+        app.GetType.GetProperty("InternalCommandLine", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(app, New ReadOnlyCollection(Of String)(args))
+        Main.Show()
+        Wait(500)
+    End Sub
+
+    ''' <summary>Lets the window handle its messages and timers for a while.</summary>
+    Friend Sub Wait(nMilliseconds As Integer)
+        Dim t As Date = Now.AddMilliseconds(nMilliseconds)
+        Do While Now < t
+            Application.DoEvents()
+            Thread.Sleep(10)
+        Loop
+    End Sub
+
+    ''' <summary>
+    ''' Queues answers for the next modal dialogs: the button to press, optionally after "|" the text
+    ''' to type first into the dialog's text box.
+    ''' </summary>
+    Friend Sub Answer(ParamArray answers As String())
+        For Each s In answers
+            queueAnswers.Enqueue(s.Split("|"c))
+        Next
+    End Sub
+
+    Private Sub tmrAnswer_Tick(sender As Object, e As EventArgs) Handles tmrAnswer.Tick
+        Dim frm As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f.Modal AndAlso f.Visible)
+        If frm Is Nothing OrElse queueAnswers.Count = 0 Then Return
+        Dim a As String() = queueAnswers.Dequeue
+        If a.Length > 1 Then
+            Controls(frm).First(Function(c) TypeOf c Is TextBox OrElse (TypeOf c Is ComboBox AndAlso CType(c, ComboBox).DropDownStyle <> ComboBoxStyle.DropDownList)).Text = a(1)
+        End If
+        Dim btn As Button = Controls(frm).OfType(Of Button).FirstOrDefault(Function(b) b.Text.Replace("&", "").Equals(a(0), StringComparison.OrdinalIgnoreCase))
+        If btn Is Nothing Then Throw New Exception("No button """ & a(0) & """ on " & frm.Text)
+        btn.PerformClick()
+    End Sub
+
+    Private Function Controls(c As Control) As IEnumerable(Of Control)
+        Return c.Controls.Cast(Of Control).SelectMany(Function(x) {x}.Concat(Controls(x)))
+    End Function
+
+End Module
