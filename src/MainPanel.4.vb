@@ -664,6 +664,7 @@ Partial Public Class MainPanel
     Private Sub mnuIE_ImportSBX_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles mnuIE_ImportSBX.Click, tbProjects_sbx.TextChanged
         'continue constructing the final main list of "SBX node data"
         '
+        If sender Is tbProjects_sbx AndAlso tbProjects_sbx.Text = "" Then Exit Sub 'cleared by SelectFile
         listNodes.Clear()
         '
         If sender Is mnuIE_ImportSBX Then
@@ -681,6 +682,7 @@ Partial Public Class MainPanel
     Private Sub mnuIE_ImportBGL_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles mnuIE_ImportBGL.Click, tbProjects_bgl.TextChanged
         'continue constructing the final main list of "BGL node data"
         '
+        If sender Is tbProjects_bgl AndAlso tbProjects_bgl.Text = "" Then Exit Sub 'cleared by SelectFile
         listNodes.Clear()
         '
         If sender Is mnuIE_ImportBGL Then

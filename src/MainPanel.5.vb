@@ -182,6 +182,7 @@ Partial Public Class MainPanel
         ' When opened from the menu, an empty name is passed. When the text box changes, its text
         ' is used.
         If sender Is tbLoadProfile Then sProfile = tbLoadProfile.Text
+        If sender Is tbLoadProfile AndAlso sProfile = "" Then Exit Sub 'cleared by SelectFile
 
         LoadProfile(sProfile)
         ' A newly loaded profile invalidates any earlier triangulation.

@@ -720,7 +720,7 @@ Public Module Nodes
     Else
       sDir = ""
     End If
-    sPath = GetFileToOpen(sDir, False, "", "tsp", "Please select the blend profile you wish to use.")
+    If Not FileExists(sPath) Then sPath = GetFileToOpen(sDir, False, "", "tsp", "Please select the blend profile you wish to use.")
     If sPath <> "" Then
       MainPanel.ManageList(listProjects_tsp, sPath)
       listProfile = GetData(sPath, False)(0)

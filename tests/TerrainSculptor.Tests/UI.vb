@@ -21,6 +21,12 @@ Public Module UI
         End Get
     End Property
 
+    Friend ReadOnly Property Prefs As Preferences
+        Get
+            Return Global.Terrain_Sculptor.My.MyProject.Forms.Preferences
+        End Get
+    End Property
+
     ''' <summary>
     ''' Runs the action on the window thread. The program is started first if it is not running.
     ''' </summary>
