@@ -1,4 +1,7 @@
 Imports System.IO
+Imports NetTopologySuite.Features
+Imports NetTopologySuite.Geometries
+Imports NetTopologySuite.IO.Esri
 
 Friend Module Export
 
@@ -9,8 +12,54 @@ Friend Module Export
 
     End Function
 
+    ''' <summary>
+    ''' Writes the triangulated data, polygons then triangles as ExportSBX's FSX layout reads them,
+    ''' as a shapefile of PolygonZ shapes (Lon, Lat, Elev_M) with the terrain Guid as an attribute
+    ''' into sFolder, and runs shp2vec on it. True when sFolder\CVXshapes.bgl was made.
+    ''' </summary>
     Friend Function MakeShapes(ByVal sFolder As String) As Boolean
-        Throw New NotImplementedException
+        Dim listShapes As New List(Of IFeature)
+        Dim guidTerrain As Guid = Guid.Empty
+
+        sPath_Shp2Vec_Use = sPath_Shp2Vec_Man
+        If sPath_Shp2Vec_Use = "" Then sPath_Shp2Vec_Use = sPath_Shp2Vec.FirstOrDefault(Function(s) s <> "")
+        If Not FileExists(sPath_Shp2Vec_Use) Then
+            MsgBox("shp2vec.exe was not found. Please install the FSX or P3D SDK, or give the path to shp2vec.exe as " _
+                   & """Path to shp2vec (Specified)"" in TS.ini.")
+            Return False
+        End If
+
+        For Each poly As Nodelist2 In listPolys
+            listShapes.Add(MakeShape(poly.Nodes, poly.Terrain))
+        Next
+        For Each tri As Triangulate.Triangle In listTriangles
+            ' As in ExportSBX, a triangle with an empty Terrain takes the last one seen.
+            If tri.Terrain <> Guid.Empty Then guidTerrain = tri.Terrain
+            listShapes.Add(MakeShape(tri.nodes, guidTerrain))
+        Next
+        Shapefile.WriteAllFeatures(listShapes, sFolder & "\shapes.shp")
+
+        Dim pr As New Process
+        pr.StartInfo.FileName = sPath_Shp2Vec_Use
+        pr.StartInfo.Arguments = """" & sFolder & """ shapes"
+        pr.StartInfo.UseShellExecute = False
+        Try
+            pr.Start()
+            pr.WaitForExit()
+        Catch ex As Exception
+            MsgBox("Unable to run """ & sPath_Shp2Vec_Use & """." & vbCrLf & vbCrLf & ex.Message)
+        Finally
+            pr.Dispose()
+        End Try
+        Return FileExists(sFolder & "\CVXshapes.bgl")
+    End Function
+
+    Private Function MakeShape(ByVal nodes As List(Of Node), ByVal guidTerrain As Guid) As IFeature
+        Dim listCoords As List(Of Coordinate) = nodes.Select(Function(n) CType(New CoordinateZ(n.Lon, n.Lat, n.Elev_M), Coordinate)).ToList
+        listCoords.Add(listCoords(0))       'a ring ends on its first point
+        Dim attributes As New AttributesTable
+        attributes.Add("Guid", guidTerrain.ToString("B"))
+        Return New Feature(New Polygon(New LinearRing(listCoords.ToArray)), attributes)
     End Function
 
     ''' <summary>
