@@ -66,6 +66,9 @@ Public Module UI
     ''' </summary>
     Friend Sub Start(ParamArray args As String())
         If Main.Visible Then Main.Close()
+        ' A new process holds no unsaved changes.
+        bNodesChanged = False
+        bProfileChanged = False
         Dim app As Object = Global.Terrain_Sculptor.My.MyProject.Application
         app.GetType.GetProperty("InternalCommandLine", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(app, New ReadOnlyCollection(Of String)(args))
         Main.Show()
