@@ -97,7 +97,7 @@ Public Module Download
                     If bNoUpdateOnStartup_Chk Then
                         If Not bNoUpdateOnStartup_Var Then
                             If MsgBox("Do you wish to continue checking for updates at start-up?", vbYesNo) = vbNo Then
-                                bNoUpdateOnStartup_Var = True
+                                bNoUpdateOnStartup = True   'the setting the caller passed
                             End If
                         End If
                     End If

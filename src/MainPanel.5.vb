@@ -332,7 +332,7 @@ Partial Public Class MainPanel
         Handles mnuOptions_UpdateOnStartup.Click
 
         ' Turning the option on also runs an update check immediately.
-        bNoUpdateOnStartup = Not mnuOptions_Updates.Checked
+        bNoUpdateOnStartup = Not mnuOptions_UpdateOnStartup.Checked
 
         If bNoUpdateOnStartup Then Exit Sub
 

@@ -13,6 +13,8 @@ Public Module UI
     Private thread As Thread
     Private ctlInvoke As Control
     Private ReadOnly queueAnswers As New Queue(Of String())
+    ''' <summary>The text of each dialog answered, in order.</summary>
+    Friend ReadOnly Messages As New List(Of String)
     Private WithEvents tmrAnswer As System.Windows.Forms.Timer
 
     Friend ReadOnly Property Main As MainPanel
@@ -38,6 +40,7 @@ Public Module UI
                                     Dim h As IntPtr = ctlInvoke.Handle
                                     tmrAnswer = New System.Windows.Forms.Timer With {.Interval = 50}
                                     tmrAnswer.Start()
+                                    IO.File.Delete(Application.StartupPath & "/TS.ini")
                                     ' The update check goes to the update server stand-in.
                                     Environment.SetEnvironmentVariable("http_proxy", "http://127.0.0.1:" & UpdateServer.Start(0, Application.StartupPath & "/site"))
                                     ready.Set()
@@ -75,6 +78,15 @@ Public Module UI
         Wait(500)
     End Sub
 
+    ''' <summary>Lets the window handle its messages and timers until the condition holds.</summary>
+    Friend Sub WaitFor(condition As Func(Of Boolean))
+        Dim t As Date = Now.AddSeconds(20)
+        Do Until condition()
+            If Now > t Then Throw New TimeoutException
+            Wait(20)
+        Loop
+    End Sub
+
     ''' <summary>Lets the window handle its messages and timers for a while.</summary>
     Friend Sub Wait(nMilliseconds As Integer)
         Dim t As Date = Now.AddMilliseconds(nMilliseconds)
@@ -98,6 +110,8 @@ Public Module UI
         Dim frm As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f.Modal AndAlso f.Visible)
         If frm Is Nothing OrElse queueAnswers.Count = 0 Then Return
         Dim a As String() = queueAnswers.Dequeue
+        Dim fText As FieldInfo = frm.GetType.GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+        Messages.Add(If(fText IsNot Nothing, CStr(fText.GetValue(frm)), String.Join(vbLf, Controls(frm).OfType(Of Label).Select(Function(l) l.Text))))
         If a.Length > 1 Then
             Controls(frm).First(Function(c) TypeOf c Is TextBox OrElse (TypeOf c Is ComboBox AndAlso CType(c, ComboBox).DropDownStyle <> ComboBoxStyle.DropDownList)).Text = a(1)
         End If
