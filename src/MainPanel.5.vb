@@ -725,7 +725,8 @@ Partial Public Class MainPanel
                 ' Types 4, 1 and 0 always prompt for an elevation, while holes (type 3) and
                 ' deferred-elevation contours get -2500.
                 If list.Type = 4 Or list.Type = 1 Or list.Type = 0 Or list.Type = 5 And Not bNodeElevLater Then
-                    node.Elev_M = InputElev("node", nLastSculptElev_M)
+                    ' A node at the A/C offers its ground elevation, others the last one entered.
+                    node.Elev_M = InputElev("node", If(node.Elev_M <> -2500, node.Elev_M, nLastSculptElev_M))
                     ' The entered value becomes the default for the next prompt.
                     nLastSculptElev_M = node.Elev_M
                 Else
@@ -810,6 +811,27 @@ Partial Public Class MainPanel
 
     End Sub
 
+
+    Private Sub cmnuACtoCursor_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) _
+            Handles cmnuACtoCursor.Click, cmnuACtoNode.Click
+
+        Dim nodeTo As Node
+
+        If sender Is cmnuACtoCursor Then
+            ' Where the menu was opened
+            nodeTo = New Node(nMouse_Lat, nMouse_Lon, -2500)
+        ElseIf list_Selected IsNot Nothing Then
+            nodeTo = list_Selected.Nodes(iNode_Selected)
+        Else
+            ' The one selected node, looked for where Node_CountSelected counts it
+            nodeTo = listProfile.Nodes.Concat(listNodes.SelectMany(Function(l) l.Nodes)).FirstOrDefault(Function(n) n IsNot Nothing AndAlso n.Selected)
+        End If
+        If nodeTo Is Nothing Then Exit Sub
+
+        ' Heading and altitude are kept, as when slewing.
+        SetUserACPosn(nodeTo.Lat, nodeTo.Lon, nSim_Hdg, nSim_Alt_M, False, bPauseAfterSlew)
+
+    End Sub
 
     Private Sub cmnuStart_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) _
             Handles cmnuStart_Contour.Click, cmnuStart_Hole.Click, cmnuStart_Blend.Click

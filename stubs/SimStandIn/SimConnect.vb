@@ -6,6 +6,7 @@
 ' the user message id to the window given, and ReceiveMessage delivers what is queued.
 
 Imports System.Reflection
+Imports System.Runtime.InteropServices
 
 Namespace Microsoft.FlightSimulator.SimConnect
 
@@ -85,12 +86,14 @@ Namespace Microsoft.FlightSimulator.SimConnect
         Public Sub RequestDataOnSimObjectType(RequestID As [Enum], DefineID As [Enum], dwRadiusMeters As UInteger, type As SIMCONNECT_SIMOBJECT_TYPE)
             CheckOpen()
             Dim id As UInteger = Convert.ToUInt32(DefineID)
-            ' The struct's fields are filled in definition order from the sim's variables.
-            Dim data As Object = Activator.CreateInstance(dictStructs(id))
-            Dim fields = dictStructs(id).GetFields(BindingFlags.Public Or BindingFlags.Instance)
+            ' The struct is filled as SimConnect fills it: the variables' FLOAT64 values in
+            ' definition order, packed, then marshalled to the registered struct.
+            Dim ptr As IntPtr = Marshal.AllocHGlobal(8 * dictDefinitions(id).Count)
             For i As Integer = 0 To dictDefinitions(id).Count - 1
-                fields(i).SetValue(data, SimStandIn.Sim.GetVar(dictDefinitions(id)(i)))
+                Marshal.WriteInt64(ptr, 8 * i, BitConverter.DoubleToInt64Bits(SimStandIn.Sim.GetVar(dictDefinitions(id)(i))))
             Next
+            Dim data As Object = Marshal.PtrToStructure(ptr, dictStructs(id))
+            Marshal.FreeHGlobal(ptr)
             Post(New SIMCONNECT_RECV_SIMOBJECT_DATA_BYTYPE With {.dwRequestID = Convert.ToUInt32(RequestID), .dwDefineID = id, .dwData = {data}})
         End Sub
 

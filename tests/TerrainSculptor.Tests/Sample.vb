@@ -14,7 +14,10 @@ Module Sample
     ''' sculpt node (130 m), all wound counter-clockwise.
     ''' </summary>
     Friend Sub Project()
+        bNodesChanged = False
+        bProfileChanged = False
         Main.mnuFiles_New.PerformClick()
+        Prefs.SetUnits(True, False)
         listNodes.Clear()
         listProfile = New Nodelist2 With {.Type = LineType.Profile, .Closed = True, .Name = "Profile"}
         AddRing(listProfile, 47.5, -122.3, 0.01, 100)

@@ -16,6 +16,7 @@ Public Module UI
     ''' <summary>The text of each dialog answered, in order.</summary>
     Friend ReadOnly Messages As New List(Of String)
     Private WithEvents tmrAnswer As System.Windows.Forms.Timer
+    Private dtUnanswered As Date = Date.MaxValue
 
     Friend ReadOnly Property Main As MainPanel
         Get
@@ -60,7 +61,7 @@ Public Module UI
                                             exCaught = ex
                                         End Try
                                     End Sub))
-        If exCaught IsNot Nothing Then Throw New Exception(exCaught.Message, exCaught)
+        If exCaught IsNot Nothing Then Throw New Exception(exCaught.Message & vbLf & "Last dialogs: " & String.Join(" | ", Messages.Skip(Math.Max(0, Messages.Count - 3))), exCaught)
     End Sub
 
     ''' <summary>
@@ -98,7 +99,7 @@ Public Module UI
 
     ''' <summary>
     ''' Queues answers for the next modal dialogs: the button to press, optionally after "|" the text
-    ''' to type first into the dialog's text box.
+    ''' to type first into the dialog's text box; "[close]" closes the dialog.
     ''' </summary>
     Friend Sub Answer(ParamArray answers As String())
         For Each s In answers
@@ -108,20 +109,43 @@ Public Module UI
 
     Private Sub tmrAnswer_Tick(sender As Object, e As EventArgs) Handles tmrAnswer.Tick
         Dim frm As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f.Modal AndAlso f.Visible)
-        If frm Is Nothing OrElse queueAnswers.Count = 0 Then Return
-        Dim a As String() = queueAnswers.Dequeue
+        If frm Is Nothing Then dtUnanswered = Date.MaxValue : Return
+        ' A dialog no test expected is closed after a while, so that the test fails instead of
+        ' waiting for ever.
+        If dtUnanswered = Date.MaxValue Then dtUnanswered = Now.AddSeconds(10)
+        If Now > dtUnanswered Then queueAnswers.Clear() : queueAnswers.Enqueue({"[close]"})
+        If queueAnswers.Count = 0 Then Return
+        Dim a As String() = queueAnswers.Peek
+        Dim btn As Button = Controls(frm).OfType(Of Button).FirstOrDefault(Function(b) b.Text.Replace("&", "").Equals(a(0), StringComparison.OrdinalIgnoreCase))
+        ' An answer waits for the dialog that has its button.
+        If btn Is Nothing AndAlso a(0) <> "[close]" Then Return
+        queueAnswers.Dequeue()
         Dim fText As FieldInfo = frm.GetType.GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
         Messages.Add(If(fText IsNot Nothing, CStr(fText.GetValue(frm)), String.Join(vbLf, Controls(frm).OfType(Of Label).Select(Function(l) l.Text))))
         If a.Length > 1 Then
             Controls(frm).First(Function(c) TypeOf c Is TextBox OrElse (TypeOf c Is ComboBox AndAlso CType(c, ComboBox).DropDownStyle <> ComboBoxStyle.DropDownList)).Text = a(1)
         End If
-        Dim btn As Button = Controls(frm).OfType(Of Button).FirstOrDefault(Function(b) b.Text.Replace("&", "").Equals(a(0), StringComparison.OrdinalIgnoreCase))
-        If btn Is Nothing Then Throw New Exception("No button """ & a(0) & """ on " & frm.Text)
-        btn.PerformClick()
+        dtUnanswered = Date.MaxValue
+        If btn Is Nothing Then frm.Close() Else btn.PerformClick()
     End Sub
 
     Private Function Controls(c As Control) As IEnumerable(Of Control)
         Return c.Controls.Cast(Of Control).SelectMany(Function(x) {x}.Concat(Controls(x)))
+    End Function
+
+    ''' <summary>Raises a mouse event ("Down", "Move", "Up", "Wheel") on a control as the mouse does.</summary>
+    Friend Sub Mouse(ctl As Control, sEvent As String, button As MouseButtons, pt As Point, Optional nDelta As Integer = 0)
+        GetType(Control).GetMethod("OnMouse" & sEvent, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(ctl, {New MouseEventArgs(button, 1, pt.X, pt.Y, nDelta)})
+    End Sub
+
+    ''' <summary>Clicks a control as the mouse does.</summary>
+    Friend Sub Click(ctl As Control)
+        GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(ctl, {EventArgs.Empty})
+    End Sub
+
+    ''' <summary>The pixel of the map where a position is drawn.</summary>
+    Friend Function Pixel(nLat As Double, nLon As Double) As Point
+        Return New Point(CInt((nLon - nLon_Orig) * nInc_Lon), CInt((nLat_Orig - nLat) * nInc_Lat))
     End Function
 
 End Module
