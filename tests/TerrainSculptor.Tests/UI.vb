@@ -69,7 +69,10 @@ Public Module UI
     ''' open, and lets its start-up timer run.
     ''' </summary>
     Friend Sub Start(ParamArray args As String())
-        If Main.Visible Then Main.Close()
+        If Main.IsHandleCreated Then
+            If Not Main.Visible Then Messages.Add("[main window hidden]")
+            Main.Close()
+        End If
         ' A new process holds no unsaved changes.
         bNodesChanged = False
         bProfileChanged = False
@@ -108,15 +111,19 @@ Public Module UI
     End Sub
 
     Private Sub tmrAnswer_Tick(sender As Object, e As EventArgs) Handles tmrAnswer.Tick
-        Dim frm As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f.Modal AndAlso f.Visible)
-        If frm Is Nothing Then dtUnanswered = Date.MaxValue : Return
+        Dim listModal As List(Of Form) = Application.OpenForms.Cast(Of Form).Where(Function(f) f.Modal AndAlso f.Visible).Reverse.ToList
+        If listModal.Count = 0 Then dtUnanswered = Date.MaxValue : Return
         ' A dialog no test expected is closed after a while, so that the test fails instead of
         ' waiting for ever.
         If dtUnanswered = Date.MaxValue Then dtUnanswered = Now.AddSeconds(10)
         If Now > dtUnanswered Then queueAnswers.Clear() : queueAnswers.Enqueue({"[close]"})
         If queueAnswers.Count = 0 Then Return
         Dim a As String() = queueAnswers.Peek
-        Dim btn As Button = Controls(frm).OfType(Of Button).FirstOrDefault(Function(b) b.Text.Replace("&", "").Equals(a(0), StringComparison.OrdinalIgnoreCase))
+        Dim frm As Form = listModal(0), btn As Button = Nothing
+        For Each f As Form In listModal
+            btn = Controls(f).OfType(Of Button).FirstOrDefault(Function(b) b.Visible AndAlso b.Text.Replace("&", "").Equals(a(0), StringComparison.OrdinalIgnoreCase))
+            If btn IsNot Nothing Then frm = f : Exit For
+        Next
         ' An answer waits for the dialog that has its button.
         If btn Is Nothing AndAlso a(0) <> "[close]" Then Return
         queueAnswers.Dequeue()
