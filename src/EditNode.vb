@@ -185,7 +185,7 @@ Public Class EditNode
     End Sub
 
     Private Sub btnSave_Click(sender As Object, e As EventArgs) Handles btnSave.Click
-        Dim editedNode As Node = list.Nodes(iNode)
+        Dim editedNode As Node = list.Nodes(iNode).Clone     'the list keeps its own node for Undo
         Dim fElev As Single
 
         ' check whether list will remain flat

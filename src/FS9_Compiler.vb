@@ -208,15 +208,16 @@ Module FS9_Compiler
         End If
         poly_hdr += &H80    ' 1000 0000 flags, from Microsoft.FlightSimulator.Common.pdf 
         Files_Binary.CopyBytes(BitConverter.GetBytes(poly_hdr), Common.data, 0, iOffset, 1)
-        ' Elevation is two bytes of whole metres plus one byte of 1/128 m. Both parts truncate
-        ' toward zero, e.g. 12.75 m gives 12 and 96.
-        poly_hdr = Fix(poly_LWM.elevMin)
+        ' Elevation is two bytes of whole metres plus one byte of 1/128 m. The whole metres are
+        ' rounded down so the fraction is never negative: 12.75 m gives 12 and 96, -12.75 m gives
+        ' -13 and 32.
+        poly_hdr = Math.Floor(poly_LWM.elevMin)
         Files_Binary.CopyBytes(BitConverter.GetBytes(poly_hdr), Common.data, 0, iOffset, 2)    ' elevation above datum 
         Files_Binary.CopyBytes(BitConverter.GetBytes(CInt(Fix((poly_LWM.elevMin - poly_hdr) * 128.0!))), Common.data, 0, iOffset, 1)     ' fractional part of 
         ' (min)
         If nLWM = 3 Then
             altitude_range = poly_LWM.elevMax - poly_LWM.elevMin
-            poly_hdr = Fix(poly_LWM.elevMax)
+            poly_hdr = Math.Floor(poly_LWM.elevMax)
             Files_Binary.CopyBytes(BitConverter.GetBytes(poly_hdr), Common.data, 0, iOffset, 2)   ' elevation above datum
             Files_Binary.CopyBytes(BitConverter.GetBytes(CShort(Fix((poly_LWM.elevMax - poly_hdr) * 128.0!))), Common.data, 0, iOffset, 1)    ' fractional part of 
             ' (max)
@@ -361,7 +362,7 @@ Module FS9_Compiler
 
             If listNodes_QMV1(indexLargestNode).colArea <> listNodes_QMV2(0).colArea OrElse
             listNodes_QMV1(indexLargestNode).colCell <> listNodes_QMV2(0).colCell Then
-                Call NodesAtClipBoundary_Lon(listNodes_QMV2, listNodes_QMV1, 0, indexLargestNode, (indexLargestNode - 1 + listNodes_QMV1.Count) Mod listNodes_QMV1.Count)
+                Call NodesAtClipBoundary_Lon(listNodes_QMV2, listNodes_QMV1, 0, indexLargestNode, (indexLargestNode + 1) Mod listNodes_QMV1.Count)
             Else
                 listNodes_QMV2.Add(listNodes_QMV1(indexLargestNode).Clone)
             End If
@@ -393,14 +394,14 @@ Module FS9_Compiler
 
                 If listNodes_QMV2(indexLargestNode).rowArea <> listNodes_LWM(0).rowArea OrElse
                 listNodes_QMV2(indexLargestNode).rowCell <> listNodes_LWM(0).rowCell Then
-                    Call NodesAtClipBoundary_Lat(listNodes_LWM, listNodes_QMV2, 0, indexLargestNode, (indexLargestNode - 1 + listNodes_QMV2.Count) Mod listNodes_QMV2.Count)
+                    Call NodesAtClipBoundary_Lat(listNodes_LWM, listNodes_QMV2, 0, indexLargestNode, (indexLargestNode + 1) Mod listNodes_QMV2.Count)
                 Else
                     listNodes_LWM.Add(listNodes_QMV2(indexLargestNode).Clone)
                 End If
+                If listNodes_LWM.Count > 0 Then
+                    Call SavePoly(listNodes_LWM)
+                End If
             Loop
-            If listNodes_LWM.Count > 0 Then
-                Call SavePoly(listNodes_LWM)
-            End If
         Loop
     End Sub
 

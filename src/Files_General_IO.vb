@@ -451,9 +451,9 @@ Module Files_General_IO
 
         Dim ip As Integer
 
-        ip = sPath.LastIndexOf("\")
-        ' Only backslash counts as a separator. Without one, the text before a drive colon is
-        ' returned, so "C:\a\b.txt" gives "C:\a" and "C:file.txt" gives "C".
+        ip = sPath.LastIndexOfAny({"\"c, Path.DirectorySeparatorChar})
+        ' Backslash and the system's separator count. Without one, the text before a drive colon
+        ' is returned, so "C:\a\b.txt" gives "C:\a" and "C:file.txt" gives "C".
         If ip < 0 Then ip = sPath.IndexOf(":")
         If ip >= 0 Then
             Return sPath.Substring(0, ip)

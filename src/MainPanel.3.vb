@@ -111,11 +111,11 @@ Partial Public Class MainPanel
 
             If sPath_File.EndsWith(".sbx", StringComparison.OrdinalIgnoreCase) Then
                 ' The path travels to the handler in its menu text box, as a recent-file pick does.
-                tbProjects_sbx.Text = sPath_File
+                tbProjects_sbx.TextBox.Text = sPath_File
             ElseIf sPath_File.EndsWith(".adx", StringComparison.OrdinalIgnoreCase) Then
                 mnuIE_ImportADE_Click(sPath_File, Nothing)
             ElseIf sPath_File.EndsWith(".tsd", StringComparison.OrdinalIgnoreCase) Then
-                tbProjects_tsd.Text = sPath_File
+                tbProjects_tsd.TextBox.Text = sPath_File
             ElseIf sPath_File.EndsWith(".tsp", StringComparison.OrdinalIgnoreCase) Then
                 ' A profile file is refused on its own because node data has to be loaded first.
                 MsgBox("Node data must be  loaded before the profile")

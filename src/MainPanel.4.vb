@@ -347,8 +347,10 @@ Partial Public Class MainPanel
             If FileExists(sFile, True) Then
                 ' Setting Text raises TextChanged on the menu textbox, and the open and import
                 ' handlers listen to that event, so this line is what starts loading a recent-file
-                ' pick. A file that fails FileExists loads nothing and the list just closes.
-                tbFileSelect.Text = sFile
+                ' pick. A file that fails FileExists loads nothing and the list just closes. It is
+                ' set through the hosted TextBox, which raises TextChanged once (under Mono the
+                ' menu textbox's own Text raises it twice, and the file would load twice).
+                tbFileSelect.TextBox.Text = sFile
             End If
         End If
         lbFileSelect.Visible = False
@@ -574,7 +576,7 @@ Partial Public Class MainPanel
             'need the folder of the first file in the list and the filename (choose a portion of the project title if appropriate)
             Dim sFolder As String
             Dim sFilename As String
-            If bImport And Path.GetExtension(sPath_LastFileLoaded).Equals("bgl", StringComparison.OrdinalIgnoreCase) Then
+            If bImport And Path.GetExtension(sPath_LastFileLoaded).Equals(".bgl", StringComparison.OrdinalIgnoreCase) Then
                 sFolder = Path.GetDirectoryName(sPath_LastFileLoaded)
                 sFilename = Path.GetFileNameWithoutExtension(sPath_LastFileLoaded)
             Else
@@ -624,7 +626,7 @@ Partial Public Class MainPanel
             If MakeShapes(sFolder_Shapes) Then
                 '
                 'need the folder and the filename
-                If bImport And Path.GetExtension(sPath_LastFileLoaded).Equals("bgl", StringComparison.OrdinalIgnoreCase) Then
+                If bImport And Path.GetExtension(sPath_LastFileLoaded).Equals(".bgl", StringComparison.OrdinalIgnoreCase) Then
                     sFolder = Path.GetDirectoryName(sPath_LastFileLoaded)
                     sFilename = Path.GetFileNameWithoutExtension(sPath_LastFileLoaded)
                 Else
@@ -714,7 +716,7 @@ Partial Public Class MainPanel
             '
             bFSX = (sender Is mnuIE_ExportToSBX_FSX)
             'need the folder of the first file in the list and the filename (choose a portion of the project title if appropriate)
-            If bImport And Path.GetExtension(sPath_LastFileLoaded).Equals("sbx", StringComparison.OrdinalIgnoreCase) Then
+            If bImport And Path.GetExtension(sPath_LastFileLoaded).Equals(".sbx", StringComparison.OrdinalIgnoreCase) Then
                 sFolder = Path.GetDirectoryName(sPath_LastFileLoaded)
                 sFilename = Path.GetFileNameWithoutExtension(sPath_LastFileLoaded)
             Else

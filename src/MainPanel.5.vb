@@ -271,7 +271,7 @@ Partial Public Class MainPanel
     Handles tbSelectBdr.LostFocus, tbBreakout.LostFocus
 
         Dim nBoxsize As Integer
-        Dim tb As TextBox = DirectCast(sender, TextBox)
+        Dim tb As ToolStripTextBox = DirectCast(sender, ToolStripTextBox)
 
         ' If parsing fails, nBoxsize stays 0 and the value is rejected below.
         Integer.TryParse(tb.Text, nBoxsize)
@@ -301,9 +301,7 @@ Partial Public Class MainPanel
 
         If nVal >= 0 Then
             If sender Is tbConsolidate_Lateral Then
-                ' The lateral tolerance is stored after scaling to metres and then dividing by
-                ' this constant.
-                nSamePlace_M = CSng((nVal * k2M_Dist) / 111130.55555555556)
+                nSamePlace_M = CSng(nVal * k2M_Dist)
             Else
                 nSameElev_M = (nVal * k2M_Elev)
             End If
@@ -550,7 +548,7 @@ Partial Public Class MainPanel
 
         '  6) Edit Profile Node
         cmnuEditNode.Enabled = (list_Captured IsNot Nothing) AndAlso (list_Captured.Type <> 0) AndAlso (nSelectedNodes = 1)
-        If cmnuEditNode.Enabled Then tbContourElev.Text = (list_Selected.AllElev_M * k2M_Elev).ToString("#.00")
+        If cmnuEditNode.Enabled Then tbContourElev.Text = (list_Selected.AllElev_M / k2M_Elev).ToString("#.00")
 
         '  7) Contour Flatten
         cmnuContourElev.Enabled = (list_Selected IsNot Nothing) AndAlso list_Selected.Type = 5 AndAlso list_Selected.Flat

@@ -531,7 +531,7 @@ Public Module Nodes
         If listElevDiff(iListIndex).Equals(listElevDiff(iListIndex - 1)) Then listElevDiff.RemoveAt(iListIndex)
       Next
       MsgBox_List.Open(listElevDiff, "Terrain Sculptor",
-         "Nodes at or near the following locations differ in elevation more than " & (nSameElev_M / k2M_Dist).ToString(sFormat_Elev) _
+         "Nodes at or near the following locations differ in elevation more than " & (nSameElev_M / k2M_Elev).ToString(sFormat_Elev) _
          & " " & sUnits_Elev & vbCrLf _
          & "To examine further select the Nodes/Locate Elevation Differences"" menu item:")
     Else

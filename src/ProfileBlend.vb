@@ -177,7 +177,7 @@ Public Class ProfileBlend
         '***************************************************************************************
         'if making elevation profile, then process it
         '***************************************************************************************
-        If bMakeProfile And Not bAbort Then
+        If bMakeProfile Then
             Profile_GoTo()
         End If
     End Sub

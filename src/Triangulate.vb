@@ -233,6 +233,7 @@ Module Triangulate
 
         'Fixed polygons
         'fixed poly - flat or 1 elev
+        listPolys.Clear()
         For iList = 0 To nodelists.Count - 1
             If nodelists(iList).Type = 3 Or (nodelists(iList).Type = 5 And nodelists(iList).Closed And nodelists(iList).Flat) Then
                 listPolys.Add(nodelists(iList).Clone)

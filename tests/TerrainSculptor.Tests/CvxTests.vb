@@ -17,7 +17,7 @@ Public Class CvxTests
                    Assert.True(File.Exists(Path.Combine(Sample.Folder, "area_CVX.bgl")))
 
                    UI.Answer("Import File")
-                   Main.tbProjects_bgl.Text = Path.Combine(Sample.Folder, "area_CVX.bgl")
+                   UI.PickRecent(Main.mnuIE_ImportBGL, listProjects_bgl, Path.Combine(Sample.Folder, "area_CVX.bgl"))
                    Dim flat As Nodelist2 = listNodes.Single(Function(l) l.Type = LineType.Contour)
                    Assert.True(flat.Flat And flat.Closed)
                    Assert.Equal(120, flat.AllElev_M)

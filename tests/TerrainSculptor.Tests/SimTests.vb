@@ -77,7 +77,7 @@ Public Class SimTests
                    Assert.True(NodeList_SaveData(sPath))
                    PutAircraft(10, 10)
                    bPosnACatStartup = True
-                   Main.tbProjects_tsd.Text = sPath
+                   UI.PickRecent(Main.mnuFiles_Open, listProjects_tsd, sPath)
                    bPosnACatStartup = False
                    Assert.Equal(nLat_Ctr, Sim.Lat, 9)
                    Assert.Equal(nLon_Ctr, Sim.Lon, 9)
@@ -99,7 +99,7 @@ Public Class SimTests
                    Assert.Equal(-122.3, Sim.Lon, 9)
 
                    ' Relative to the aircraft heading (east) North moves east; then paused.
-                   If Main.chkNoPauseAfterSlew.Checked Then UI.Click(Main.chkNoPauseAfterSlew)
+                   If Main.chkNoPauseAfterSlew.Checked Then UI.Raise(Main.chkNoPauseAfterSlew, "Click")
                    Main.rbSlew_Medium.PerformClick()
                    Main.rbHdgRef_AC.PerformClick()
                    PutAircraft(47.5, -122.3)
@@ -108,7 +108,7 @@ Public Class SimTests
                    Assert.Equal(47.5, Sim.Lat, 9)
                    Assert.Equal(-122.3 + 3 * 0.000008998425275576772 / Math.Cos(47.5 * Math.PI / 180), Sim.Lon, 9)
                    Assert.True(Sim.Paused)
-                   UI.Click(Main.chkNoPauseAfterSlew)
+                   UI.Raise(Main.chkNoPauseAfterSlew, "Click")
                    Sim.Hdg = 0
                    Sim.Paused = False
                End Sub)

@@ -52,16 +52,18 @@ Public Module UI
             thread.Start()
             ready.WaitOne()
         End If
-        Dim exCaught As Exception = Nothing
+        Dim exCaught As Exception = Nothing, sDialogs As String = ""
         ctlInvoke.Invoke(New Action(Sub()
+                                        Dim nFirst As Integer = Messages.Count
                                         Try
                                             If Not Main.Visible Then Start()
                                             action()
                                         Catch ex As Exception
                                             exCaught = ex
+                                            sDialogs = String.Join(" || ", Messages.Skip(nFirst)).Replace(vbLf, " ")
                                         End Try
                                     End Sub))
-        If exCaught IsNot Nothing Then Throw New Exception(exCaught.Message & vbLf & "Last dialogs: " & String.Join(" | ", Messages.Skip(Math.Max(0, Messages.Count - 3))), exCaught)
+        If exCaught IsNot Nothing Then Throw New Exception(exCaught.Message & vbLf & "Dialogs answered: " & sDialogs, exCaught)
     End Sub
 
     ''' <summary>
@@ -102,7 +104,8 @@ Public Module UI
 
     ''' <summary>
     ''' Queues answers for the next modal dialogs: the button to press, optionally after "|" the text
-    ''' to type first into the dialog's text box; "[close]" closes the dialog.
+    ''' to type first into the dialog's (first, or named after a second "|") text box; "[close]"
+    ''' closes the dialog.
     ''' </summary>
     Friend Sub Answer(ParamArray answers As String())
         For Each s In answers
@@ -112,12 +115,18 @@ Public Module UI
 
     Private Sub tmrAnswer_Tick(sender As Object, e As EventArgs) Handles tmrAnswer.Tick
         Dim listModal As List(Of Form) = Application.OpenForms.Cast(Of Form).Where(Function(f) f.Modal AndAlso f.Visible).Reverse.ToList
-        If listModal.Count = 0 Then dtUnanswered = Date.MaxValue : Return
-        ' A dialog no test expected is closed after a while, so that the test fails instead of
-        ' waiting for ever.
-        If dtUnanswered = Date.MaxValue Then dtUnanswered = Now.AddSeconds(10)
-        If Now > dtUnanswered Then queueAnswers.Clear() : queueAnswers.Enqueue({"[close]"})
-        If queueAnswers.Count = 0 Then Return
+        Dim bModal As Boolean = listModal.Count > 0
+        ' A button on a window that is not modal (a progress bar's Abort) is pressed as well.
+        listModal.AddRange(Application.OpenForms.Cast(Of Form).Where(Function(f) Not f.Modal AndAlso f.Visible AndAlso f IsNot Main).Reverse)
+        If Not bModal Then
+            dtUnanswered = Date.MaxValue
+        Else
+            ' A dialog no test expected is closed after a while, so that the test fails instead
+            ' of waiting for ever.
+            If dtUnanswered = Date.MaxValue Then dtUnanswered = Now.AddSeconds(10)
+            If Now > dtUnanswered Then queueAnswers.Clear() : queueAnswers.Enqueue({"[close]"})
+        End If
+        If queueAnswers.Count = 0 OrElse listModal.Count = 0 Then Return
         Dim a As String() = queueAnswers.Peek
         Dim frm As Form = listModal(0), btn As Button = Nothing
         For Each f As Form In listModal
@@ -125,15 +134,24 @@ Public Module UI
             If btn IsNot Nothing Then frm = f : Exit For
         Next
         ' An answer waits for the dialog that has its button.
-        If btn Is Nothing AndAlso a(0) <> "[close]" Then Return
+        If btn Is Nothing AndAlso (a(0) <> "[close]" OrElse Not frm.Modal) Then Return
         queueAnswers.Dequeue()
         Dim fText As FieldInfo = frm.GetType.GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
         Messages.Add(If(fText IsNot Nothing, CStr(fText.GetValue(frm)), String.Join(vbLf, Controls(frm).OfType(Of Label).Select(Function(l) l.Text))))
-        If a.Length > 1 Then
+        If a.Length > 2 Then
+            Controls(frm).First(Function(c) c.Name = a(2)).Text = a(1)
+        ElseIf a.Length > 1 Then
             Controls(frm).First(Function(c) TypeOf c Is TextBox OrElse (TypeOf c Is ComboBox AndAlso CType(c, ComboBox).DropDownStyle <> ComboBoxStyle.DropDownList)).Text = a(1)
         End If
         dtUnanswered = Date.MaxValue
-        If btn Is Nothing Then frm.Close() Else btn.PerformClick()
+        ' Pressed after this tick returns, so that a dialog the press opens is answered in turn.
+        ctlInvoke.BeginInvoke(New Action(Sub()
+                                             Try
+                                                 If btn Is Nothing Then frm.Close() Else btn.PerformClick()
+                                             Catch ex As Exception
+                                                 Messages.Add("[exception] " & ex.ToString)
+                                             End Try
+                                         End Sub))
     End Sub
 
     Private Function Controls(c As Control) As IEnumerable(Of Control)
@@ -145,9 +163,19 @@ Public Module UI
         GetType(Control).GetMethod("OnMouse" & sEvent, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(ctl, {New MouseEventArgs(button, 1, pt.X, pt.Y, nDelta)})
     End Sub
 
-    ''' <summary>Clicks a control as the mouse does.</summary>
-    Friend Sub Click(ctl As Control)
-        GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(ctl, {EventArgs.Empty})
+    ''' <summary>Raises an event ("Click", "LostFocus") on a control or menu item as Windows Forms does.</summary>
+    Friend Sub Raise(obj As Object, sEvent As String)
+        obj.GetType.GetMethod("On" & sEvent, BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, {GetType(EventArgs)}, Nothing).Invoke(obj, {EventArgs.Empty})
+    End Sub
+
+    ''' <summary>
+    ''' Picks a file from the recent-file list that hovering the menu item shows, as a user does.
+    ''' </summary>
+    Friend Sub PickRecent(item As ToolStripMenuItem, list As List(Of String), sPath As String)
+        Main.ManageList(list, sPath)
+        Raise(item, "MouseEnter")
+        Main.lbFileSelect.SelectedIndex = 0
+        Raise(Main.lbFileSelect, "Click")
     End Sub
 
     ''' <summary>The pixel of the map where a position is drawn.</summary>
