@@ -87,6 +87,7 @@ Friend Module Export
         Dim sFolder As String = Path.GetDirectoryName(sPath_SBX)
         If bFSX Then
             listFile.Add("BGLProjectFolder=" & sFolder)
+            listFile.Add("NoOfLWCIs=0")     'marks the sBuilderX form, which Import .SBX looks for
         Else
             listFile.Add("ClassGridVIEW=0")
         End If

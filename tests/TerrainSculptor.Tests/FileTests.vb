@@ -1,0 +1,123 @@
+Imports System.IO
+
+''' <summary>The file jobs under Mono, through the menus and the program's own file code.</summary>
+Public Class FileTests
+
+    <Fact>
+    Sub ProjectSavedOpenedAndAppendedGivesTheSameLists()
+        UI.Run(Sub()
+                   Sample.Project()
+                   Dim sPath As String = Path.Combine(Sample.Folder, "project.tsd")
+                   File.Delete(sPath)
+                   UI.Answer("Save|" & sPath)
+                   Main.mnuFiles_SaveAs.PerformClick()
+                   Assert.True(File.Exists(sPath))
+                   Assert.Contains(Application.OpenForms.Cast(Of Form), Function(f) TypeOf f Is MessageBox_NonModal AndAlso f.Controls(0).Text = "Data Saved")
+
+                   Main.mnuFiles_New.PerformClick()
+                   UI.Answer("Open|" & sPath)
+                   Main.mnuFiles_Open.PerformClick()
+                   Assert.Equal({"Flat", "Sculpt Nodes"}, listNodes.Select(Function(l) l.Name))
+                   Assert.Equal(4, listNodes(0).Nodes.Count)
+                   Assert.Equal(120, listNodes(0).AllElev_M)
+                   Assert.Equal(130, listNodes(1).Nodes(0).Elev_M)
+
+                   UI.Answer("Open|" & sPath)
+                   Main.mnuFiles_Append.PerformClick()
+                   Assert.Equal(3, listNodes.Count)
+                   Assert.Equal(2, listNodes(1).Nodes.Count)
+               End Sub)
+    End Sub
+
+    <Fact>
+    Sub SbxExportsAreImportedBackInBothForms()
+        UI.Run(Sub()
+                   For Each item In {Main.mnuIE_ExportToSBX_FS9, Main.mnuIE_ExportToSBX_FSX}
+                       Sample.Project()
+                       Main.mnuNodes_Triangulate.PerformClick()
+                       Dim sPath As String = Path.Combine(Sample.Folder, item.Name & ".sbx")
+                       File.Delete(sPath)
+                       UI.Answer("Save|" & sPath)
+                       item.PerformClick()
+                       Assert.True(File.Exists(sPath))
+                       Import.bConsolidate = False
+                       UI.Answer("Import File")
+                       UI.PickRecent(Main.mnuIE_ImportSBX, listProjects_sbx, sPath)
+                       Assert.Contains("Import of " & item.Name & ".sbx", Main.Text)
+                       Dim flat As Nodelist2 = listNodes.Single(Function(l) l.Type = LineType.Contour And l.Flat)
+                       Assert.Equal(120, flat.AllElev_M)
+                       Assert.Equal(4, flat.Nodes.Count)
+                       Assert.Equal(GetTerrainGuid("Grass_Flatten"), flat.Terrain)
+                   Next
+               End Sub)
+    End Sub
+
+    <Fact>
+    Sub LwmWrittenAndImportedGivesTheSameFlattens()
+        UI.Run(Sub()
+                   Sample.Project()
+                   listNodes(0).AllElev_M = -12.75F
+                   Nodes_SetFlattenNodeElev(listNodes(0))
+                   Main.mnuNodes_Triangulate.PerformClick()
+                   bImport = False
+                   sFileName_Current = "lwm"
+                   sPath_BGL_LWM = Path.Combine(Sample.Folder, "x")
+                   File.Delete(Path.Combine(Sample.Folder, "lwm_LWM2.bgl"))
+                   UI.Answer("OK", "OK")
+                   Main.mnuIE_BGLforFS9.PerformClick()
+                   Assert.True(File.Exists(Path.Combine(Sample.Folder, "lwm_LWM3.bgl")))
+
+                   Import.bConsolidate = False
+                   UI.Answer("Import File", "OK")
+                   UI.PickRecent(Main.mnuIE_ImportBGL, listProjects_bgl, Path.Combine(Sample.Folder, "lwm_LWM2.bgl"))
+                   ' The flatten comes back cut at the LWM column boundary at -122.2998.
+                   Assert.Equal(2, listNodes.Count)
+                   Assert.All(listNodes, Sub(l) Assert.True(l.Type = LineType.Contour And l.Closed And l.Flat And l.AllElev_M = -12.75))
+                   Dim nodes = listNodes.SelectMany(Function(l) l.Nodes)
+                   Assert.Equal(47.497, nodes.Min(Function(n) n.Lat), 4)
+                   Assert.Equal(47.503, nodes.Max(Function(n) n.Lat), 4)
+                   Assert.Equal(-122.303, nodes.Min(Function(n) n.Lon), 3)
+                   Assert.Equal(-122.297, nodes.Max(Function(n) n.Lon), 3)
+               End Sub)
+    End Sub
+
+    <Fact>
+    Sub ProfileSavedLoadedAndCleared()
+        UI.Run(Sub()
+                   Sample.Project()
+                   Dim sPath As String = Path.Combine(Sample.Folder, "profile.tsp")
+                   File.Delete(sPath)
+                   UI.Answer("Save|" & sPath)
+                   Main.mnuNodes_SaveProfileAs.PerformClick()
+                   Assert.True(File.Exists(sPath))
+
+                   Main.mnuNodes.ShowDropDown()
+                   Main.mnuNodes.HideDropDown()
+                   Main.mnuNodes_ClearProfile.PerformClick()
+                   Assert.Empty(listProfile.Nodes)
+
+                   UI.PickRecent(Main.mnuNodes_LoadProfile, listProjects_tsp, sPath)
+                   Assert.Equal(4, listProfile.Nodes.Count)
+                   Assert.Equal(100, listProfile.Nodes(0).Elev_M)
+               End Sub)
+    End Sub
+
+    <Fact>
+    Sub LocateElevationDifferencesSelectsTheNode()
+        UI.Run(Sub()
+                   Sample.Project()
+                   Dim corner As Node = listNodes(0).Nodes(0)
+                   listNodes(1).Nodes.Add(New Node(corner.Lat, corner.Lon, 125))
+                   UI.Answer("OK")
+                   Main.mnuNodes_ElevDiff.PerformClick()
+                   Main.mnuNodes.ShowDropDown()
+                   Main.mnuNodes.HideDropDown()
+                   Main.mnuNodes_LocateElevDiff.PerformClick()
+                   Dim dlg As ElevDiff = Application.OpenForms.OfType(Of ElevDiff).Single
+                   dlg.lbElevDiff.SelectedIndex = 0
+                   Assert.Contains(listNodes.SelectMany(Function(l) l.Nodes), Function(n) n.Selected And n.Lat = listNodes_ElevDiff(0).Lat And n.Lon = listNodes_ElevDiff(0).Lon)
+                   dlg.Close()
+               End Sub)
+    End Sub
+
+End Class
