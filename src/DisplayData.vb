@@ -59,7 +59,7 @@ Module DisplayData
     Private COLOR_HOVER As Color = Color.DeepSkyBlue
     Private COLOR_PROFILE As Color = Color.Teal
     Private COLOR_TRIANGLE As Color = Color.Silver
-    Private COLOR_TRIANGLE_FILL As Color = Color.FromArgb(64, Color.Khaki)
+    Private COLOR_TRIANGLE_FILL As Color = Color.LightYellow
 
     ' Select Rectangle
     Private rectSelect As Rectangle = Nothing

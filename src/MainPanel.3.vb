@@ -191,4 +191,12 @@ Partial Public Class MainPanel
         DrawData()
     End Sub
 
+    ''' <summary>
+    ''' The map is drawn again whenever a part of it is repainted, once the buffered paint is on the
+    ''' screen. While a select box is dragged, the mouse moves draw it.
+    ''' </summary>
+    Private Sub pbData_Paint(sender As Object, e As PaintEventArgs) Handles pbData.Paint
+        If Not bSelectBox Then BeginInvoke(New MethodInvoker(AddressOf DrawData))
+    End Sub
+
 End Class

@@ -389,7 +389,7 @@ Exit_Sub:
     End Sub
 
 
-    Private Sub pbData_MouseWheel(sender As Object, e As MouseEventArgs)
+    Private Sub pbData_MouseWheel(sender As Object, e As MouseEventArgs) Handles pbData.MouseWheel
         Dim p As Point = Me.PointToClient(System.Windows.Forms.Control.MousePosition)
         ' The rectangles use the controls' Location, so the cursor point is taken in form client
         ' coordinates.
@@ -514,6 +514,8 @@ Exit_Sub:
         Dim iNode1 As Integer = -1
 
         nMouse_X = e.X : nMouse_Y = e.Y
+        ' Delete, Ctrl+Z and Ctrl+Y reach the map's KeyDown once it holds the focus.
+        pbData.Focus()
 
         Select Case e.Button
             Case MouseButtons.Left, MouseButtons.Right
@@ -634,6 +636,9 @@ Exit_Sub:
                     If bTooltips AndAlso tt.Active = False Then
                         tt.SetToolTip(pbData, Node_TooltipText(list_MouseOver, iNode_MouseOver))
                         If tt.Active = False Then tt.Active = True
+                        ' Shown at once: the pointer is already inside the map, so no new
+                        ' MouseEnter starts the tip's own delay.
+                        tt.Show(tt.GetToolTip(pbData), pbData, e.X + 12, e.Y + 12, tt.AutoPopDelay)
                     End If
                     DisplayData.UpdateDisplay(list_MouseOver, iNode_MouseOver)
                 Else

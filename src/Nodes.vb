@@ -248,7 +248,7 @@ Public Module Nodes
           Node_AddInsertUpdate(list, iNode_Curr, undos(0).Nodes(0), bUndo, bGroup)
         Else
           iNode_Delete = iNode_Curr : If iNode_Delete < 0 Then iNode_Delete = -iNode_Delete - 1
-          Node_Delete(list, iNode_Delete, True, bGroup)
+          Node_Delete(list, iNode_Delete, bUndo, bGroup)
         End If
         If iNode_Curr < 0 Then iNode_Curr = iNode_Curr - 1 Else iNode_Curr = iNode_Curr + 1
       Next iNode
