@@ -391,7 +391,7 @@ Partial Public Class MainPanel
         Dim sHelpDocNames As String
         Dim ex As Exception
 
-        sHelpDocNames = Application.StartupPath & "\Terrain Sculptor.pdf"
+        sHelpDocNames = Application.StartupPath & IO.Path.DirectorySeparatorChar & "Terrain Sculptor.pdf"
 
         ' The manual is opened with the system's associated viewer. A missing file or missing
         ' viewer is reported, not raised.

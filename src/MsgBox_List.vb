@@ -431,7 +431,7 @@ Public Class MsgBox_List
     ''' </summary>
     Private Sub btnDump_Click(sender As Object, e As EventArgs) Handles btnDump.Click
         Dim thisProcess As New Process
-        Dim fn As String = Application.StartupPath & "\Dump.txt"
+        Dim fn As String = Application.StartupPath & IO.Path.DirectorySeparatorChar & "Dump.txt"
         If Files_Text.WriteTextFile_List(fn, list) = True Then
             Try
                 ' Initialize the process object so it starts the program corresponding
