@@ -21,9 +21,8 @@ Public Class MapTests
                    UI.WaitFor(Function() Math.Abs(nSim_Lon + 122.305) < 0.000001)
                    rectAC = Rectangle.Empty
                    Main.pbData.Invalidate()
-                   UI.Wait(300)
                    ' Drawn again after the repaint: the aircraft is where the map shows it.
-                   Assert.True(rectAC.Contains(UI.Pixel(47.5, -122.305)))
+                   UI.WaitFor(Function() rectAC.Contains(UI.Pixel(47.5, -122.305)))
                    bSelectBox = True
                    DrawData()
                    bSelectBox = False

@@ -141,11 +141,17 @@ Public Class SlipTests
                    Sample.AddRing(blend, 47.5, -122.3, 0.004, -2500)
                    Main.mnuNodes.ShowDropDown()
                    Main.mnuNodes.HideDropDown()
-                   UI.Answer("Profile Blends", "Abort", "[close]")
+                   UI.Answer("Profile Blends", "[close]")
                    Main.mnuNodes_MakeProfile.PerformClick()
-                   UI.WaitFor(Function() listProfile.Nodes.Count = 0 And Not bAbort)
-                   UI.Wait(500)
+                   UI.WaitFor(Function() listProfile.Nodes.Count > 0)
+                   UI.Answer("Abort")
+                   UI.WaitFor(Function() bAbort)
+                   UI.WaitFor(Function() Not bAbort)
+                   ' The partial profile is dropped, and the aircraft stops.
+                   Dim nLat As Double = nSim_Lat
+                   UI.Wait(1000)
                    Assert.Equal(0, listProfile.Nodes.Count)
+                   Assert.Equal(nLat, nSim_Lat)
                End Sub)
     End Sub
 
