@@ -304,7 +304,8 @@ Module DisplayData
                             pen.DashStyle = LINE_CONTOUR
                         End If
                         Dim pts() As Point = list.Nodes.Select(Function(n) NodePoint(n.Lat, n.Lon)).ToArray
-                        If list.Closed Then g.DrawPolygon(pen, pts) Else g.DrawLines(pen, pts)
+                        ' The profile bounds the triangulation, so it is drawn closed as Triangulate reads it.
+                        If list.Closed Or list.Type = 4 Then g.DrawPolygon(pen, pts) Else g.DrawLines(pen, pts)
                     End Using
                 End If
             Next
