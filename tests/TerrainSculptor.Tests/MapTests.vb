@@ -37,8 +37,7 @@ Public Class MapTests
                    Dim sculpt As Nodelist2 = listNodes(1)
                    sculpt.Nodes.Add(New Node(47.494, -122.3, 110))
                    Dim pt As Point = UI.Pixel(47.506, -122.3)
-                   UI.Mouse(Main.pbData, "Down", MouseButtons.Left, pt)
-                   UI.Mouse(Main.pbData, "Up", MouseButtons.Left, pt)
+                   UI.Click(47.506, -122.3)
                    Assert.True(sculpt.Nodes(0).Selected)
 
                    UI.Mouse(Main.pbData, "Down", MouseButtons.Left, pt)
@@ -50,8 +49,7 @@ Public Class MapTests
                    Assert.Equal(-122.3, sculpt.Nodes(0).Lon, 9)
 
                    ' The keys reach the map once a click has given it the focus.
-                   UI.Mouse(Main.pbData, "Down", MouseButtons.Left, pt)
-                   UI.Mouse(Main.pbData, "Up", MouseButtons.Left, pt)
+                   UI.Click(47.506, -122.3)
                    Assert.True(Main.pbData.Focused)
                    UI.Answer("OK")
                    Key(Keys.Delete)
@@ -101,9 +99,7 @@ Public Class MapTests
         UI.Run(Sub()
                    Sample.Project()
                    Dim flat As Nodelist2 = listNodes(0)
-                   Dim pt As Point = UI.Pixel(flat.Nodes(0).Lat, flat.Nodes(0).Lon)
-                   UI.Mouse(Main.pbData, "Down", MouseButtons.Left, pt)
-                   UI.Mouse(Main.pbData, "Up", MouseButtons.Left, pt)
+                   UI.Click(flat.Nodes(0).Lat, flat.Nodes(0).Lon)
                    UI.Raise(Main.cbPolyType, "DropDown")
                    Main.cbPolyType.SelectedItem = "Concrete_Flatten"
                    UI.Answer("Yes")

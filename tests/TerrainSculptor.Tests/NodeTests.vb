@@ -6,15 +6,9 @@ Public Class NodeTests
         Return ((n(1).Lon - n(0).Lon) * (n(2).Lat - n(0).Lat) - (n(2).Lon - n(0).Lon) * (n(1).Lat - n(0).Lat)) / 2
     End Function
 
-    Private Sub Click(nLat As Double, nLon As Double, Optional button As MouseButtons = MouseButtons.Left)
-        Dim pt As Point = UI.Pixel(nLat, nLon)
-        UI.Mouse(Main.pbData, "Down", button, pt)
-        UI.Mouse(Main.pbData, "Up", button, pt)
-    End Sub
-
     ''' <summary>Opens and closes the context menu at a position, as its Opening sets the items.</summary>
     Private Sub ContextMenuAt(nLat As Double, nLon As Double)
-        Click(nLat, nLon, MouseButtons.Right)
+        UI.Click(nLat, nLon, MouseButtons.Right)
         Main.cmnuEdit.Show(Main.pbData, UI.Pixel(nLat, nLon))
         Main.cmnuEdit.Close()
     End Sub
@@ -53,7 +47,7 @@ Public Class NodeTests
         UI.Run(Sub()
                    Sample.Project()
                    Dim flat As Nodelist2 = listNodes(0)
-                   Click(flat.Nodes(0).Lat, flat.Nodes(0).Lon)
+                   UI.Click(flat.Nodes(0).Lat, flat.Nodes(0).Lon)
                    ContextMenuAt(47.501, -122.301)
                    Assert.True(Main.cmnuStart_Hole.Enabled)
                    UI.Answer("Yes", "OK|120", "OK|Pond")
@@ -65,7 +59,7 @@ Public Class NodeTests
                    Assert.True(PtInPoly(hole.Nodes(0), flat.Nodes))
 
                    ' Add Node at Cursor on the sculpt list asks the elevation.
-                   Click(47.509, -122.309)
+                   UI.Click(47.509, -122.309)
                    ContextMenuAt(47.509, -122.309)
                    UI.Answer("OK|140")
                    Main.cmnuAddNodeAtCursor.PerformClick()
@@ -88,7 +82,7 @@ Public Class NodeTests
                    Assert.Equal(120, listNodes(0).Nodes(0).Elev_M)
 
                    Sample.Project()
-                   Click(47.497, -122.303)
+                   UI.Click(47.497, -122.303)
                    ContextMenuAt(47.497, -122.303)
                    Main.cmnuConvertToSculpts.PerformClick()
                    Assert.Equal(3, listNodes.Single(Function(l) l.Name = "Flat").Nodes.Count)
@@ -102,7 +96,7 @@ Public Class NodeTests
                    Sample.Project()
                    Prefs.SetUnits(True, True)
                    Dim flat As Nodelist2 = listNodes(0)
-                   Click(flat.Nodes(0).Lat, flat.Nodes(0).Lon)
+                   UI.Click(flat.Nodes(0).Lat, flat.Nodes(0).Lon)
                    Main.mnuNodes.ShowDropDown()
                    Main.mnuNodes_AdjustFlattenElev.ShowDropDown()
                    Assert.Equal("393.7", CSng(Main.tbAdjustFlattenElev.Text).ToString("0.0"))

@@ -163,6 +163,12 @@ Public Module UI
         GetType(Control).GetMethod("OnMouse" & sEvent, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(ctl, {New MouseEventArgs(button, 1, pt.X, pt.Y, nDelta)})
     End Sub
 
+    ''' <summary>Clicks the map at a position: the button goes down and up there.</summary>
+    Friend Sub Click(nLat As Double, nLon As Double, Optional button As MouseButtons = MouseButtons.Left)
+        Mouse(Main.pbData, "Down", button, Pixel(nLat, nLon))
+        Mouse(Main.pbData, "Up", button, Pixel(nLat, nLon))
+    End Sub
+
     ''' <summary>Raises an event ("Click", "LostFocus") on a control or menu item as Windows Forms does.</summary>
     Friend Sub Raise(obj As Object, sEvent As String)
         obj.GetType.GetMethod("On" & sEvent, BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, {GetType(EventArgs)}, Nothing).Invoke(obj, {EventArgs.Empty})
