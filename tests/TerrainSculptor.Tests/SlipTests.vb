@@ -142,9 +142,8 @@ Public Class SlipTests
                    Main.mnuNodes_MakeProfile.PerformClick()
                    UI.WaitFor(Function() listProfile.Nodes.Count > 0)
                    UI.Answer("Abort")
-                   UI.WaitFor(Function() bAbort)
-                   UI.WaitFor(Function() Not bAbort)
-                   ' The partial profile is dropped, and the aircraft stops.
+                   ' The bar closes and the partial profile is dropped, and the aircraft stops.
+                   UI.WaitFor(Function() listProfile.Nodes.Count = 0 AndAlso Not Global.Terrain_Sculptor.My.MyProject.Forms.ProgressBar.IsProgressBarOpen_1)
                    Dim nLat As Double = nSim_Lat
                    UI.Wait(1000)
                    Assert.Equal(0, listProfile.Nodes.Count)
