@@ -1251,7 +1251,8 @@ Public Class Import
                                             listSurround.Add(i04)
                                             Exit For
                                         Else
-                                            listNodes_ElevDiff.Add(listNodeLists(i03).Nodes(i04))
+                                            ' Only corners whose elevations differ are listed.
+                                            If Not bSame Then listNodes_ElevDiff.Add(listNodeLists(i03).Nodes(i04))
                                             Exit For
                                         End If
                                     End If

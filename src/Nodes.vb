@@ -723,7 +723,10 @@ Public Module Nodes
     If Not FileExists(sPath) Then sPath = GetFileToOpen(sDir, False, "", "tsp", "Please select the blend profile you wish to use.")
     If sPath <> "" Then
       MainPanel.ManageList(listProjects_tsp, sPath)
-      listProfile = GetData(sPath, False)(0)
+      listProfiles = GetData(sPath, False)
+      ' GetData has reported a file it could not read; the profile already loaded stays.
+      If listProfiles.Count = 0 Then Return False
+      listProfile = listProfiles(0)
       bProfileLoaded = True
       bProfileChanged = False
       For iNode As Int32 = 0 To listProfile.Nodes.Count - 1

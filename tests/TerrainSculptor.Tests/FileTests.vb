@@ -68,7 +68,7 @@ Public Class FileTests
                    Assert.True(File.Exists(Path.Combine(Sample.Folder, "lwm_LWM3.bgl")))
 
                    Import.bConsolidate = False
-                   UI.Answer("Import File", "OK")
+                   UI.Answer("Import File")
                    UI.PickRecent(Main.mnuIE_ImportBGL, listProjects_bgl, Path.Combine(Sample.Folder, "lwm_LWM2.bgl"))
                    ' The flatten comes back cut at the LWM column boundary at -122.2998.
                    Assert.Equal(2, listNodes.Count)
@@ -78,6 +78,8 @@ Public Class FileTests
                    Assert.Equal(47.503, nodes.Max(Function(n) n.Lat), 4)
                    Assert.Equal(-122.303, nodes.Min(Function(n) n.Lon), 3)
                    Assert.Equal(-122.297, nodes.Max(Function(n) n.Lon), 3)
+                   ' The shared corners are at the same elevation, so none is listed as differing.
+                   Assert.Empty(listNodes_ElevDiff)
                End Sub)
     End Sub
 
@@ -99,6 +101,14 @@ Public Class FileTests
                    UI.PickRecent(Main.mnuNodes_LoadProfile, listProjects_tsp, sPath)
                    Assert.Equal(4, listProfile.Nodes.Count)
                    Assert.Equal(100, listProfile.Nodes(0).Elev_M)
+
+                   ' A file that is not a profile is reported, and the profile loaded stays.
+                   Dim sText As String = Path.Combine(Sample.Folder, "notes.txt")
+                   File.WriteAllText(sText, "not a profile")
+                   UI.Answer("OK")
+                   UI.PickRecent(Main.mnuNodes_LoadProfile, listProjects_tsp, sText)
+                   Assert.StartsWith("Unable to retrieve data.", UI.Messages.Last)
+                   Assert.Equal(4, listProfile.Nodes.Count)
                End Sub)
     End Sub
 

@@ -12,7 +12,7 @@ Public Class SlipTests
                    Sample.Project()
                    Main.mnuNodes_Triangulate.PerformClick()
                    Assert.True(CompileLWM(Path.Combine(sDir, "field")))
-                   UI.Answer("Import File", "OK")
+                   UI.Answer("Import File")
                    UI.PickRecent(Main.mnuIE_ImportBGL, listProjects_bgl, Path.Combine(sDir, "field_LWM2.bgl"))
                    listProfile = New Nodelist2 With {.Type = LineType.Profile, .Closed = True}
                    Sample.AddRing(listProfile, 47.5, -122.3, 0.01, 100)
@@ -90,7 +90,7 @@ Public Class SlipTests
                    Dim sPath As String = Path.Combine(Sample.Folder, "tri")
                    Assert.True(CompileLWM(sPath))
                    Import.bConsolidate = False
-                   UI.Answer("Import File", "OK")
+                   UI.Answer("Import File")
                    UI.PickRecent(Main.mnuIE_ImportBGL, listProjects_bgl, sPath & "_LWM3.bgl")
                    Dim nArea As Double = listNodes.Sum(Function(l) Math.Abs(Area(l.Nodes)))
                    Assert.True(listNodes.Count >= 4)
