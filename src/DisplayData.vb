@@ -552,7 +552,9 @@ Module DisplayData
             ' The bar is hidden when the range fits the panel or no nodes are loaded.
             MainPanel.sb_V.Visible = (nBar > MainPanel.pbData.Height) And listNodes.Count > 0
             ' Maximum is set before Value. Value is the pixel offset of the view top below the
-            ' range top, so it stays between 0 and Maximum.
+            ' range top, so it stays between 0 and Maximum. A large step is the view's height,
+            ' which follows the window's size.
+            MainPanel.sb_V.LargeChange = MainPanel.pbData.Height
             MainPanel.sb_V.Maximum = nBar
             MainPanel.sb_V.Value = CInt((nStart - nLat_Orig) * nInc_Lat)
 
@@ -561,6 +563,7 @@ Module DisplayData
             nDummy = Math.Min(nLon_Min - nChange, nLon_Ctr - nLon_Span)
             nBar = CInt((Math.Max(nLon_Max + nChange, nLon_Ctr + nLon_Span) - nDummy) * nInc_Lon)
             MainPanel.sb_H.Visible = (nBar > MainPanel.pbData.Width) And listNodes.Count > 0
+            MainPanel.sb_H.LargeChange = MainPanel.pbData.Width
             MainPanel.sb_H.Maximum = nBar
             MainPanel.sb_H.Value = CInt((nLon_Orig - nDummy) * nInc_Lon)
 

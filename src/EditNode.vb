@@ -194,8 +194,8 @@ Public Class EditNode
 
         If Single.TryParse(tbElev.Text, editedNode.Elev_M) Then
             editedNode.Elev_M = editedNode.Elev_M * k2M_Elev
-            editedNode.Lat = GetNumericPos(tbLat.Text, False)
-            editedNode.Lon = GetNumericPos(tbLon.Text, False)
+            editedNode.Lat = GetNumericPos(tbLat.Text, sUnits_Posn = "R")
+            editedNode.Lon = GetNumericPos(tbLon.Text, sUnits_Posn = "R")
             ' Terrain is written only for the types that have cbTerrain enabled.
             If list.Type = NodeType.Sculpt Or list.Type = NodeType.Contour Or list.Type = NodeType.Blend Then
                 editedNode.Terrain = GetFlattenTypeGuid(cbTerrain.Text)

@@ -381,7 +381,7 @@ Module Geography
     '-------------------------------------------------------------------------------
     'Purpose: Format position for display
     'In: nPos = Position to be formatted
-    '    sUnits = Angle format, D = Decimals, DM = Decimals minutes, DMS = Degs, Mins, Secs
+    '    sUnits = Angle format, D = Decimals, R = Radians, DM = Decimals minutes, DMS = Degs, Mins, Secs
     '    bLat = Is latitude
     'Out: Formatted position string
     '-------------------------------------------------------------------------------
@@ -391,6 +391,9 @@ Module Geography
     If sUnits.Equals("D") Then
       'Decimal degrees
       sPos = Format(nPos, "0.00000000")
+    ElseIf sUnits.Equals("R") Then
+      'Radians
+      sPos = Format(nPos * DEG2RAD, "0.00000000")
     Else
       If nPos < 0.0# Then
         nPos = -nPos

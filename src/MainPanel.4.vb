@@ -805,8 +805,10 @@ Partial Public Class MainPanel
         End If
     End Sub
     '
-    Private Sub tb_KeyDown_mnuNodes(sender As Object, e As KeyEventArgs) Handles tbRecenter_Lon.KeyDown, tbRecenter_Lat.KeyDown, tbContourElev.KeyDown, tbAdjustFlattenElev.KeyDown
+    Private Sub tb_KeyDown_mnuNodes(sender As Object, e As KeyEventArgs) Handles tbRecenter_Lon.KeyDown, tbRecenter_Lat.KeyDown, tbContourElev.KeyDown, tbAdjustFlattenElev.KeyDown, _
+        tbRecenter_Lon.KeyUp, tbRecenter_Lat.KeyUp, tbContourElev.KeyUp, tbAdjustFlattenElev.KeyUp
         'used by all tbScrollableMenuItem textboxes in mnuNodes
+        ' Under Mono the drop-down takes Enter's KeyDown and closes, so the box sees only KeyUp.
         If e.KeyCode = Keys.Enter Then
             'set the focus to the form (not pbData!)
             Me.Focus()

@@ -153,6 +153,8 @@ Partial Public Class MainPanel
 
         Dim nPos As Double
         Dim FB As Integer
+        ' A position shown in radians is read as a plain number and turned into degrees.
+        Dim kPos As Double = If(sUnits_Posn = "R", RAD2DEG, 1)
 
         ' FB is the bound EvaluatePos checks against: 90 for latitude, 180 for longitude.
         If sender Is tbRecenter_Lat Then
@@ -163,9 +165,9 @@ Partial Public Class MainPanel
 
         ' Each box moves only its own axis and keeps the other centre coordinate.
         If sender Is tbRecenter_Lat AndAlso Geography.EvaluatePos(Me.tbRecenter_Lat.Text, nPos, FB, "NS", False) Then
-            NewDisplayCenter(nPos, nLon_Ctr)
+            NewDisplayCenter(nPos * kPos, nLon_Ctr)
         ElseIf sender Is tbRecenter_Lon AndAlso Geography.EvaluatePos(Me.tbRecenter_Lon.Text, nPos, FB, "EW", False) Then
-            NewDisplayCenter(nLat_Ctr, nPos)
+            NewDisplayCenter(nLat_Ctr, nPos * kPos)
         Else
             MsgBox("Must be a valid latitude or longitude")
             ' Focus returns to the box, so the user stays there until the entry is valid.
@@ -237,6 +239,8 @@ Partial Public Class MainPanel
         mnuOptions_Tooltips.Checked = bTooltips
         mnuOptions_HotCursor.Checked = bHotCursor_Enabled
 
+        ' The list is filled afresh on each opening.
+        cbDefaultFlatten.Items.Clear()
         cbDefaultFlatten.Text = GetTerrainName(guidTerrain_Default)
 
         ' The box is sized to the name's width plus 15 pixels of padding.
@@ -252,10 +256,11 @@ Partial Public Class MainPanel
 
     Private Sub tb_KeyDown_MnuOptions(sender As Object, e As KeyEventArgs) _
         Handles tbSelectBdr.KeyDown, tbBreakout.KeyDown, tbConsolidate_Elev.KeyDown, _
-        tbConsolidate_Lateral.KeyDown
+        tbConsolidate_Lateral.KeyDown, tbSelectBdr.KeyUp, tbBreakout.KeyUp, tbConsolidate_Elev.KeyUp, _
+        tbConsolidate_Lateral.KeyUp
 
         ' Enter moves focus to the form, which fires the LostFocus handlers that validate and
-        ' store the value.
+        ' store the value. Under Mono the drop-down takes Enter's KeyDown, so KeyUp does it.
         If e.KeyCode = Keys.Enter Then Me.Focus()
 
     End Sub
@@ -799,9 +804,11 @@ Partial Public Class MainPanel
 
         If list Is Nothing Then Exit Sub
 
-        list.Nodes(iNode).Lat = nSim_Lat
-        list.Nodes(iNode).Lon = nSim_Lon
-        Node_AddInsertUpdate(list, iNode, list.Nodes(iNode), False, False)
+        ' A copy is moved, so the list keeps its own node for Undo.
+        Dim nodeMoved As Node = list.Nodes(iNode).Clone
+        nodeMoved.Lat = nSim_Lat
+        nodeMoved.Lon = nSim_Lon
+        Node_AddInsertUpdate(list, iNode, nodeMoved, False, False)
         ' The moved node becomes the only selection.
         Node_SelectSingle(list, iNode, True, True)
 

@@ -352,8 +352,9 @@ Exit_Sub:
     Private Sub sbScroll(sender As Object, se As ScrollEventArgs) Handles _
      sb_H.Scroll, sb_V.Scroll
         ' Scroll units become degrees through nInc_Lon and nInc_Lat. Vertical is subtracted
-        ' because latitude falls as the bar moves down.
-        Dim nInc As Integer = se.NewValue - se.OldValue  ' new value - old value
+        ' because latitude falls as the bar moves down. The bar still holds the old value while
+        ' Scroll is raised (OldValue is -1 under Mono); the EndScroll that follows gives 0.
+        Dim nInc As Integer = se.NewValue - CType(sender, ScrollBar).Value  ' new value - old value
         If nInc = 0 Then Exit Sub
         If sender Is sb_H Then nLon_Ctr += nInc / nInc_Lon _
             Else nLat_Ctr -= nInc / nInc_Lat

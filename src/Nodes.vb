@@ -266,7 +266,8 @@ Public Module Nodes
     For iNode = 0 To listProfile.Nodes.Count - 1
       If listProfile.Nodes(iNode).Selected Then iSelected += 1
     Next iNode
-    For Each list In listNodes
+    ' Holes are child lists of their contours.
+    For Each list In listNodes.Concat(listNodes.SelectMany(Function(l) l.Children))
       For Each nodeCurr In list.Nodes
         If nodeCurr IsNot Nothing Then
           If nodeCurr.Selected Then iSelected += 1
@@ -281,7 +282,7 @@ Public Module Nodes
     For iNode = 0 To listProfile.Nodes.Count - 1
       listProfile.Nodes(iNode).Selected = False
     Next iNode
-    For Each list In listNodes
+    For Each list In listNodes.Concat(listNodes.SelectMany(Function(l) l.Children))
       For iNode = 0 To list.Nodes.Count - 1
         If list.Nodes(iNode) IsNot Nothing Then list.Nodes(iNode).Selected = False
       Next iNode

@@ -95,6 +95,29 @@ Public Class MapTests
     End Sub
 
     <Fact>
+    Sub ScrollBarsMoveTheViewByTheAmountScrolled()
+        UI.Run(Sub()
+                   Sample.Project()
+                   For i As Integer = 1 To 8
+                       UI.Mouse(Main.btnZoomIn, "Down", MouseButtons.Left, Point.Empty)
+                       UI.Mouse(Main.btnZoomIn, "Up", MouseButtons.Left, Point.Empty)
+                   Next
+                   Dim sb As HScrollBar = Main.sb_H, n As Double = nLon_Ctr, nValue As Integer = sb.Value
+                   Assert.True(sb.Visible)
+                   ' The right arrow: one small step right, and the thumb follows.
+                   UI.Mouse(sb, "Down", MouseButtons.Left, New Point(sb.Width - 3, sb.Height \ 2))
+                   UI.Mouse(sb, "Up", MouseButtons.Left, New Point(sb.Width - 3, sb.Height \ 2))
+                   Assert.Equal(nValue + sb.SmallChange, sb.Value)
+                   Assert.Equal(n + sb.SmallChange / nInc_Lon, nLon_Ctr, 9)
+                   ' The track left of the thumb: a large step left.
+                   UI.Mouse(sb, "Down", MouseButtons.Left, New Point(sb.Height + 2, sb.Height \ 2))
+                   UI.Mouse(sb, "Up", MouseButtons.Left, New Point(sb.Height + 2, sb.Height \ 2))
+                   Assert.Equal(n + (sb.Value - nValue) / nInc_Lon, nLon_Ctr, 9)
+                   Assert.True(sb.Value < nValue)
+               End Sub)
+    End Sub
+
+    <Fact>
     Sub PolyTypeChangesTheSelectedFlattenAfterAsking()
         UI.Run(Sub()
                    Sample.Project()

@@ -57,9 +57,14 @@ Public Class NodeTests
                    Assert.Equal("Pond", hole.Name)
                    Assert.Single(hole.Nodes)
                    Assert.True(PtInPoly(hole.Nodes(0), flat.Nodes))
+                   ' Selections are cleared and counted in holes too.
+                   Assert.False(hole.Nodes(0).Selected)
+                   UI.Click(hole.Nodes(0).Lat, hole.Nodes(0).Lon)
+                   Assert.Equal(1, Node_CountSelected())
 
                    ' Add Node at Cursor on the sculpt list asks the elevation.
                    UI.Click(47.509, -122.309)
+                   Assert.False(hole.Nodes(0).Selected)
                    ContextMenuAt(47.509, -122.309)
                    UI.Answer("OK|140")
                    Main.cmnuAddNodeAtCursor.PerformClick()
@@ -100,14 +105,16 @@ Public Class NodeTests
                    Main.mnuNodes.ShowDropDown()
                    Main.mnuNodes_AdjustFlattenElev.ShowDropDown()
                    Assert.Equal("393.7", CSng(Main.tbAdjustFlattenElev.Text).ToString("0.0"))
-                   Main.tbAdjustFlattenElev.Text = "410"
-                   UI.Raise(Main.tbAdjustFlattenElev, "LostFocus")
                    Main.mnuNodes.HideDropDown()
+                   UI.Enter(Main.tbAdjustFlattenElev, "410")
                    Assert.Equal(410 * 0.304801, flat.AllElev_M, 3)
                    Assert.All(flat.Nodes, Sub(n) Assert.Equal(flat.AllElev_M, n.Elev_M))
 
-                   Main.tbRecenter_Lat.Text = "47.6"
-                   UI.Raise(Main.tbRecenter_Lat, "LostFocus")
+                   ' Enter applies the box, or says what is wrong with it.
+                   UI.Answer("OK")
+                   UI.Enter(Main.tbRecenter_Lat, "abc")
+                   Assert.Equal("Must be a valid latitude or longitude", UI.Messages.Last)
+                   UI.Enter(Main.tbRecenter_Lat, "47.6")
                    Assert.Equal(47.6, nLat_Ctr, 6)
                    Main.mnuNodes_ShowAllData.PerformClick()
                    Assert.InRange(nLat_Ctr, 47.49, 47.51)
@@ -115,7 +122,7 @@ Public Class NodeTests
     End Sub
 
     <Fact>
-    Sub PreferencesInFeetShowElevationsInFeet()
+    Sub PreferencesSetTheElevationUnitsAndThePositionFormat()
         UI.Run(Sub()
                    Sample.Project()
                    Using p As New Preferences
@@ -125,6 +132,21 @@ Public Class NodeTests
                    Assert.Contains("393.7 Ft.", Node_TooltipText(listNodes(0), 0))
                    Prefs.SetUnits(True, False)
                    Assert.Contains("120.00 M.", Node_TooltipText(listNodes(0), 0))
+
+                   ' Radians are shown, and read back by Edit Node.
+                   Using p As New Preferences
+                       p.rbFormat_Posn_R.Checked = True
+                   End Using
+                   Cursor.Position = Main.pbData.PointToScreen(UI.Pixel(47.5, -122.3))
+                   Main.CursorPos()
+                   Assert.Matches("^Cursor Pos'n: 0\.8290\d+ -2\.1345\d+$", Main.lblCursor.Text)
+                   UI.Click(47.506, -122.3)
+                   ContextMenuAt(47.506, -122.3)
+                   UI.Answer("Save Changes")
+                   Main.cmnuEditNode.PerformClick()
+                   sUnits_Posn = "D"
+                   Assert.Equal(47.506, listNodes(1).Nodes(0).Lat, 6)
+                   Assert.Equal(-122.3, listNodes(1).Nodes(0).Lon, 6)
                End Sub)
     End Sub
 

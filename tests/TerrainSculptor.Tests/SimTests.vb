@@ -59,6 +59,9 @@ Public Class SimTests
                    Main.cmnuMoveNodeToAC.PerformClick()
                    Assert.Equal(47.4985, listNodes(0).Nodes(0).Lat, 7)
                    Assert.Equal(-122.3015, listNodes(0).Nodes(0).Lon, 7)
+                   Main.btnUndo.PerformClick()
+                   Assert.Equal(47.497, listNodes(0).Nodes(0).Lat, 7)
+                   Main.btnRedo.PerformClick()
 
                    PutAircraft(47.52, -122.28)
                    Main.mnuNodes_Recenter_AC.PerformClick()

@@ -30,8 +30,7 @@ Public Class SlipTests
     Sub OptionBoxesStoreTheirValues()
         UI.Run(Sub()
                    Prefs.SetUnits(False, False)
-                   Main.tbSelectBdr.Text = "7"
-                   UI.Raise(Main.tbSelectBdr, "LostFocus")
+                   UI.Enter(Main.tbSelectBdr, "7")
                    Main.tbBreakout.Text = "4"
                    UI.Raise(Main.tbBreakout, "LostFocus")
                    Main.tbConsolidate_Lateral.Text = "20"
@@ -40,6 +39,24 @@ Public Class SlipTests
                    Assert.Equal(4, nMouseBreakout)
                    Assert.Equal(20, nSamePlace_M)
                    nSelectBdr = 5 : nMouseBreakout = 3 : nSamePlace_M = 15
+               End Sub)
+    End Sub
+
+    ''' <summary>MainPanel: each opening of Options lists every flatten type once, and keeps the default picked.</summary>
+    <Fact>
+    Sub DefaultFlattenTypeIsListedOnceAndKept()
+        UI.Run(Sub()
+                   Dim guidWas As Guid = guidTerrain_Default
+                   Main.mnuOptions.ShowDropDown()
+                   Main.cbDefaultFlatten.SelectedItem = "Concrete_Flatten"
+                   Main.mnuOptions.HideDropDown()
+                   Main.mnuOptions.ShowDropDown()
+                   Main.mnuOptions.HideDropDown()
+                   Dim items As List(Of Object) = Main.cbDefaultFlatten.Items.Cast(Of Object).ToList
+                   Assert.Equal(items.Distinct.Count, items.Count)
+                   Assert.Contains("Concrete_Flatten", items)
+                   Assert.Equal(GetTerrainGuid("Concrete_Flatten"), guidTerrain_Default)
+                   guidTerrain_Default = guidWas
                End Sub)
     End Sub
 

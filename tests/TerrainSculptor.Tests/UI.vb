@@ -175,6 +175,24 @@ Public Module UI
     End Sub
 
     ''' <summary>
+    ''' Types into a menu's text box and presses Enter as under Mono: the open menus take Enter's
+    ''' KeyDown and close, then the box, still focused, gets the KeyUp.
+    ''' </summary>
+    Friend Sub Enter(tb As ToolStripTextBox, sText As String)
+        Dim menus As New List(Of ToolStripDropDownItem)
+        Dim item As ToolStripItem = tb.OwnerItem
+        Do While item IsNot Nothing
+            menus.Insert(0, CType(item, ToolStripDropDownItem))
+            item = item.OwnerItem
+        Loop
+        menus.ForEach(Sub(m) m.ShowDropDown())
+        tb.Focus()
+        tb.Text = sText
+        menus(0).HideDropDown()
+        GetType(Control).GetMethod("OnKeyUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(tb.Control, {New KeyEventArgs(Keys.Enter)})
+    End Sub
+
+    ''' <summary>
     ''' Picks a file from the recent-file list that hovering the menu item shows, as a user does.
     ''' </summary>
     Friend Sub PickRecent(item As ToolStripMenuItem, list As List(Of String), sPath As String)
