@@ -165,13 +165,13 @@ Partial Public Class MainPanel
         ' also changes. The comparison is exact, so any Double difference counts.
         If nPrev_Lat <> nSim_Lat OrElse nPrev_Lon <> nSim_Lon OrElse nPrev_Hdg <> nSim_Hdg Then
             bACMoved = True
-            ProfileBlend.UpdatePosn()
-            DisplayAC()
-            ' The previous values are stored after DisplayAC, so the next comparison is against
-            ' the last drawn position.
+            ' The previous values are stored before the profile step, whose progress bar lets the
+            ' window run its timers, so a reading taken meanwhile is not a second move.
             nPrev_Lat = nSim_Lat
             nPrev_Lon = nSim_Lon
             nPrev_Hdg = nSim_Hdg
+            ProfileBlend.UpdatePosn()
+            DisplayAC()
         End If
     End Sub
     '
