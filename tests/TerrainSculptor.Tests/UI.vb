@@ -13,7 +13,7 @@ Public Module UI
     Private thread As Thread
     Private ctlInvoke As Control
     Private ReadOnly queueAnswers As New Queue(Of String())
-    ''' <summary>The text of each dialog answered, in order.</summary>
+    ''' <summary>The text of each dialog answered in the current test, in order.</summary>
     Friend ReadOnly Messages As New List(Of String)
     Private WithEvents tmrAnswer As System.Windows.Forms.Timer
     Private dtUnanswered As Date = Date.MaxValue
@@ -54,13 +54,14 @@ Public Module UI
         End If
         Dim exCaught As Exception = Nothing, sDialogs As String = ""
         ctlInvoke.Invoke(New Action(Sub()
-                                        Dim nFirst As Integer = Messages.Count
+                                        ' A test waits only on the dialogs that it answers itself.
+                                        Messages.Clear()
                                         Try
                                             If Not Main.Visible Then Start()
                                             action()
                                         Catch ex As Exception
                                             exCaught = ex
-                                            sDialogs = String.Join(" || ", Messages.Skip(nFirst)).Replace(vbLf, " ")
+                                            sDialogs = String.Join(" || ", Messages).Replace(vbLf, " ")
                                         End Try
                                     End Sub))
         If exCaught IsNot Nothing Then Throw New Exception(exCaught.Message & vbLf & "Dialogs answered: " & sDialogs, exCaught)
