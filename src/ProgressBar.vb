@@ -124,8 +124,10 @@ Public Class ProgressBar
             frmProgressBar_1.Close()
             frmProgressBar_1 = Nothing
         End If
-        ' Disabling the timer cancels a window still in its delay, since no Tick will fire.
+        ' Disabling the timer cancels a window still in its delay, since no Tick will fire. Its
+        ' handler is taken off too, so that the next bar opens one window, not two.
         If tmrPB_1 IsNot Nothing Then tmrPB_1.Enabled = False
+        RemoveHandler tmrPB_1.Tick, AddressOf CreateProgressBar
     End Sub
     Public Sub CloseProgressBar_2()
         If frmProgressBar_2 IsNot Nothing Then
@@ -133,6 +135,7 @@ Public Class ProgressBar
             frmProgressBar_2 = Nothing
         End If
         If tmrPB_2 IsNot Nothing Then tmrPB_2.Enabled = False
+        RemoveHandler tmrPB_2.Tick, AddressOf CreateProgressBar
     End Sub
 
     Public Sub CloseProgressBars()

@@ -146,17 +146,21 @@ Public Class SlipTests
                End Sub)
     End Sub
 
-    ''' <summary>ProfileBlend: Abort stops the profile and discards it.</summary>
+    ''' <summary>ProfileBlend: Abort stops the profile and discards it; ProgressBar: one window a bar.</summary>
     <Fact>
     Sub AbortStopsTheProfileBlend()
         UI.Run(Sub()
                    Sample.Project()
                    Dim blend As Nodelist2 = Nodes_AddNewList(listNodes, LineType.Blend, -2500, True, "Blend Outline", Guid.Empty, False)
                    Sample.AddRing(blend, 47.5, -122.3, 0.004, -2500)
+                   ' Triangulate's bar closes within its delay, before its window opens.
+                   Main.mnuNodes_Triangulate.PerformClick()
                    Main.mnuNodes.ShowDropDown()
                    Main.mnuNodes.HideDropDown()
                    UI.Answer("Profile Blends", "[close]")
                    Main.mnuNodes_MakeProfile.PerformClick()
+                   UI.WaitFor(Function() Application.OpenForms.OfType(Of ProgressBar).Any)
+                   Assert.Single(Application.OpenForms.OfType(Of ProgressBar))
                    UI.WaitFor(Function() listProfile.Nodes.Count > 0)
                    UI.Answer("Abort")
                    ' The bar closes and the partial profile is dropped, and the aircraft stops.
