@@ -51,6 +51,18 @@ Public Module UI
             thread.IsBackground = True
             thread.Start()
             ready.WaitOne()
+            ' Before the test domain unloads, the windows are released and the window thread ends:
+            ' Mono then finalizes every object, and GDI+ objects still drawn with by a running
+            ' window thread were freed twice, which brought the test host down.
+            AddHandler AppDomain.CurrentDomain.DomainUnload, Sub()
+                                                                 ctlInvoke.Invoke(New Action(Sub()
+                                                                                                 For Each f As Form In Application.OpenForms.Cast(Of Form).ToList
+                                                                                                     f.Dispose()
+                                                                                                 Next
+                                                                                                 Application.ExitThread()
+                                                                                             End Sub))
+                                                                 thread.Join()
+                                                             End Sub
         End If
         Dim exCaught As Exception = Nothing, sDialogs As String = ""
         ctlInvoke.Invoke(New Action(Sub()
