@@ -429,8 +429,6 @@ Module DisplayData
                     For iNode = 0 To listProfile.Nodes.Count - 1
                         x = CInt((listProfile.Nodes(iNode).Lon - nLon_Orig) * nInc_Lon)
                         y = CInt((nLat_Orig - listProfile.Nodes(iNode).Lat) * nInc_Lat)
-                        ' The brush used before is released before the next, not left to the finalizer.
-                        If brush IsNot Nothing Then brush.Dispose()
                         If listProfile.Nodes(iNode).Selected Then
                             brush = New SolidBrush(COLOR_SELECTED)
                         ElseIf iNode = iNode_MouseOver AndAlso listProfile Is list_MouseOver Then
