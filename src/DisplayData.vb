@@ -557,6 +557,7 @@ Module DisplayData
             MainPanel.sb_V.LargeChange = MainPanel.pbData.Height
             MainPanel.sb_V.Maximum = nBar
             MainPanel.sb_V.Value = CInt((nStart - nLat_Orig) * nInc_Lat)
+            MainPanel.sb_V.Tag = MainPanel.sb_V.Value
 
             ' Horizontal Scroll Setup
             nChange = 40 / nInc_Lon ' Padding on the screen left/right
@@ -566,6 +567,7 @@ Module DisplayData
             MainPanel.sb_H.LargeChange = MainPanel.pbData.Width
             MainPanel.sb_H.Maximum = nBar
             MainPanel.sb_H.Value = CInt((nLon_Orig - nDummy) * nInc_Lon)
+            MainPanel.sb_H.Tag = MainPanel.sb_H.Value
 
         End If
 

@@ -144,6 +144,7 @@ Partial Public Class MainPanel
         Handles mnuNodes_ShowAllData.Click
 
         Init_DataView(True)
+        DisplayArea()
         RefreshDisplay()
 
     End Sub
@@ -163,10 +164,13 @@ Partial Public Class MainPanel
             FB = 180
         End If
 
-        ' Each box moves only its own axis and keeps the other centre coordinate.
-        If sender Is tbRecenter_Lat AndAlso Geography.EvaluatePos(Me.tbRecenter_Lat.Text, nPos, FB, "NS", False) Then
+        ' Each box moves only its own axis and keeps the other centre coordinate. A position in
+        ' radians is held to the same bound once in degrees.
+        If sender Is tbRecenter_Lat AndAlso Geography.EvaluatePos(Me.tbRecenter_Lat.Text, nPos, FB, "NS", False) _
+         AndAlso Math.Abs(nPos * kPos) < FB Then
             NewDisplayCenter(nPos * kPos, nLon_Ctr)
-        ElseIf sender Is tbRecenter_Lon AndAlso Geography.EvaluatePos(Me.tbRecenter_Lon.Text, nPos, FB, "EW", False) Then
+        ElseIf sender Is tbRecenter_Lon AndAlso Geography.EvaluatePos(Me.tbRecenter_Lon.Text, nPos, FB, "EW", False) _
+         AndAlso Math.Abs(nPos * kPos) < FB Then
             NewDisplayCenter(nLat_Ctr, nPos * kPos)
         Else
             MsgBox("Must be a valid latitude or longitude")

@@ -185,16 +185,17 @@ Exit_Sub:
             Else
                 ' Removes every selected node from all lists and the profile. Descending indices
                 ' keep the remaining positions valid during deletion.
-                For i2 = listNodes.Count - 1 To 0 Step -1
-                    i3 = listNodes(i2).Nodes.Count - 1
+                ' Holes are child lists of their contours.
+                For Each list As Nodelist2 In listNodes.Concat(listNodes.SelectMany(Function(l) l.Children)).Reverse
+                    i3 = list.Nodes.Count - 1
                     Do While i3 >= 0
-                        If listNodes(i2).Nodes(i3).Selected Then Node_Delete(listNodes(i2), i3, False, False)
+                        If list.Nodes(i3).Selected Then Node_Delete(list, i3, False, False)
                         i3 -= 1
                     Loop
                     For i4 = listProfile.Nodes.Count - 1 To 0 Step -1
                         If listProfile.Nodes(i4).Selected Then Node_Delete(listProfile, i4, False, False)
                     Next i4
-                Next i2
+                Next list
             End If
         Next i1
         ' Lists left with no nodes by the deletes above are removed here, before bounds and
@@ -352,9 +353,11 @@ Exit_Sub:
     Private Sub sbScroll(sender As Object, se As ScrollEventArgs) Handles _
      sb_H.Scroll, sb_V.Scroll
         ' Scroll units become degrees through nInc_Lon and nInc_Lat. Vertical is subtracted
-        ' because latitude falls as the bar moves down. The bar still holds the old value while
-        ' Scroll is raised (OldValue is -1 under Mono); the EndScroll that follows gives 0.
-        Dim nInc As Integer = se.NewValue - CType(sender, ScrollBar).Value  ' new value - old value
+        ' because latitude falls as the bar moves down. The step is taken from the value the view
+        ' was last placed at, kept in the bar's Tag: under Mono OldValue is -1, and while the
+        ' thumb is dragged the bar already holds the new value.
+        Dim nInc As Integer = se.NewValue - CInt(CType(sender, ScrollBar).Tag)  ' new value - old value
+        CType(sender, ScrollBar).Tag = se.NewValue
         If nInc = 0 Then Exit Sub
         If sender Is sb_H Then nLon_Ctr += nInc / nInc_Lon _
             Else nLat_Ctr -= nInc / nInc_Lat

@@ -108,6 +108,9 @@ Partial Public Class MainPanel
         ' Try/Finally makes MyBase.Dispose run even if disposing the components throws, so the
         ' form's window handle and child controls are always released.
         Try
+            ' Mono releases no drop-down with its menu item, and its finalizer then fails at exit
+            ' on a text or combo box that had been shown, so the drop-downs go first.
+            If disposing Then DisposeDropDowns(mnu.Items) : DisposeDropDowns(cmnuEdit.Items)
             ' Components are only touched when disposing is True. On a finalizer call (False)
             ' other managed objects may already be gone. components stays Nothing when the
             ' designer created no components, hence the check.
@@ -117,6 +120,14 @@ Partial Public Class MainPanel
         Finally
             MyBase.Dispose(disposing)
         End Try
+    End Sub
+
+    Private Sub DisposeDropDowns(items As ToolStripItemCollection)
+        For Each item As ToolStripDropDownItem In items.OfType(Of ToolStripDropDownItem).ToList
+            If Not item.HasDropDownItems Then Continue For
+            DisposeDropDowns(item.DropDownItems)
+            item.DropDown.Dispose()
+        Next
     End Sub
 
     Friend WithEvents mnuIE_ExportToSBX_FSX As ToolStripMenuItem

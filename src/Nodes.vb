@@ -642,6 +642,7 @@ Public Module Nodes
     ' Delete empty node lists
     Dim iList As Int32
     For iList = listNodes.Count - 1 To 0 Step -1
+      listNodes(iList).Children.RemoveAll(Function(l) l.Nodes.Count = 0)
       If listNodes(iList).Nodes.Count = 0 Then listNodes.RemoveAt(iList)
     Next
   End Sub

@@ -114,6 +114,17 @@ Public Class MapTests
                    UI.Mouse(sb, "Up", MouseButtons.Left, New Point(sb.Height + 2, sb.Height \ 2))
                    Assert.Equal(n + (sb.Value - nValue) / nInc_Lon, nLon_Ctr, 9)
                    Assert.True(sb.Value < nValue)
+                   ' The thumb dragged right: the view follows it as it moves and where it is let go.
+                   Dim r As Rectangle = CType(GetType(ScrollBar).GetField("thumb_pos", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(sb), Rectangle)
+                   Dim pt As New Point(r.X + r.Width \ 2, sb.Height \ 2)
+                   n = nLon_Ctr : nValue = sb.Value
+                   UI.Mouse(sb, "Down", MouseButtons.Left, pt)
+                   UI.Mouse(sb, "Move", MouseButtons.Left, pt + New Size(30, 0))
+                   Assert.True(sb.Value > nValue)
+                   Assert.Equal(n + (sb.Value - nValue) / nInc_Lon, nLon_Ctr, 9)
+                   UI.Mouse(sb, "Move", MouseButtons.Left, pt + New Size(60, 0))
+                   UI.Mouse(sb, "Up", MouseButtons.Left, pt + New Size(60, 0))
+                   Assert.Equal(n + (sb.Value - nValue) / nInc_Lon, nLon_Ctr, 9)
                End Sub)
     End Sub
 

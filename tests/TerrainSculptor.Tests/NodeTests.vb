@@ -71,6 +71,22 @@ Public Class NodeTests
                    Dim sculpt As Nodelist2 = listNodes.Single(Function(l) l.Type = LineType.Sculpt)
                    Assert.Equal(2, sculpt.Nodes.Count)
                    Assert.Contains(sculpt.Nodes, Function(n) n.Elev_M = 140 AndAlso Math.Abs(n.Lat - 47.509) < 0.0001)
+
+                   ' Delete takes selected hole nodes (Undo gives them back) and a hole left empty.
+                   Sample.AddRing(hole, 47.5, -122.3, 0.002, 120)
+                   UI.Click(hole.Nodes(1).Lat, hole.Nodes(1).Lon)
+                   ContextMenuAt(hole.Nodes(1).Lat, hole.Nodes(1).Lon)
+                   UI.Answer("OK")
+                   Main.cmnuDelete.PerformClick()
+                   Assert.Equal(4, hole.Nodes.Count)
+                   Main.btnUndo.PerformClick()
+                   Assert.Equal(5, hole.Nodes.Count)
+                   UI.Click(hole.Nodes(1).Lat, hole.Nodes(1).Lon)
+                   ContextMenuAt(hole.Nodes(1).Lat, hole.Nodes(1).Lon)
+                   Main.cmnuSelectPeerNodes.PerformClick()
+                   UI.Answer("OK")
+                   Main.cmnuDelete.PerformClick()
+                   Assert.Empty(flat.Children)
                End Sub)
     End Sub
 
@@ -144,6 +160,11 @@ Public Class NodeTests
                    ContextMenuAt(47.506, -122.3)
                    UI.Answer("Save Changes")
                    Main.cmnuEditNode.PerformClick()
+                   ' Re-Center holds a position in radians to a valid latitude.
+                   UI.Answer("OK")
+                   UI.Enter(Main.tbRecenter_Lat, "47.5")
+                   Assert.Equal("Must be a valid latitude or longitude", UI.Messages.Last)
+                   Assert.InRange(nLat_Ctr, 47.49, 47.51)
                    sUnits_Posn = "D"
                    Assert.Equal(47.506, listNodes(1).Nodes(0).Lat, 6)
                    Assert.Equal(-122.3, listNodes(1).Nodes(0).Lon, 6)
