@@ -183,10 +183,9 @@ Exit_Sub:
                     "you proceed, the ""children"" will also be deleted.  Delete this entity?", _
                     MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then DeleteNodeList(listNodes(i1))
             Else
-                ' Removes every selected node from all lists and the profile. Descending indices
-                ' keep the remaining positions valid during deletion.
-                ' Holes are child lists of their contours.
-                For Each list As Nodelist2 In listNodes.Concat(listNodes.SelectMany(Function(l) l.Children)).Reverse
+                ' Removes every selected node from all lists, holes included, and the profile.
+                ' Descending indices keep the remaining positions valid during deletion.
+                For Each list As Nodelist2 In NodeLists_WithHoles().Reverse
                     i3 = list.Nodes.Count - 1
                     Do While i3 >= 0
                         If list.Nodes(i3).Selected Then Node_Delete(list, i3, False, False)

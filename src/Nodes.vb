@@ -266,8 +266,7 @@ Public Module Nodes
     For iNode = 0 To listProfile.Nodes.Count - 1
       If listProfile.Nodes(iNode).Selected Then iSelected += 1
     Next iNode
-    ' Holes are child lists of their contours.
-    For Each list In listNodes.Concat(listNodes.SelectMany(Function(l) l.Children))
+    For Each list In NodeLists_WithHoles()
       For Each nodeCurr In list.Nodes
         If nodeCurr IsNot Nothing Then
           If nodeCurr.Selected Then iSelected += 1
@@ -282,7 +281,7 @@ Public Module Nodes
     For iNode = 0 To listProfile.Nodes.Count - 1
       listProfile.Nodes(iNode).Selected = False
     Next iNode
-    For Each list In listNodes.Concat(listNodes.SelectMany(Function(l) l.Children))
+    For Each list In NodeLists_WithHoles()
       For iNode = 0 To list.Nodes.Count - 1
         If list.Nodes(iNode) IsNot Nothing Then list.Nodes(iNode).Selected = False
       Next iNode
@@ -428,6 +427,11 @@ Public Module Nodes
   End Function
 #End Region
 #Region " General "
+
+  Friend Function NodeLists_WithHoles() As IEnumerable(Of Nodelist2)
+    ' The node lists, then their holes, which are child lists of their contours
+    Return listNodes.Concat(listNodes.SelectMany(Function(l) l.Children))
+  End Function
 
   Friend Function ChkSelectedOnScreen() As Boolean
     Dim bOffscreen As Boolean = False
