@@ -216,6 +216,7 @@ Public Module Download
         sMsg_Problem = sMsg_Problem_
         sMsg_Link = sMsg_Link
         sPB = sPB_
+        bIsZip = sPath_Save.EndsWith(".zip", StringComparison.OrdinalIgnoreCase)
 
         Try
             bNoConnect = False

@@ -965,6 +965,7 @@ Module Files_Binary
             End If
         Catch ex As Exception When TypeOf ex Is OverflowException OrElse TypeOf ex Is ArgumentException OrElse TypeOf ex Is IndexOutOfRangeException
             MsgBox("Airport """ & sICAO & """ included in the file """ & sPath & """ appears to be in a non-standard format")
+            GetAirportData = 0
         End Try
 
         data = New Byte() {}
@@ -995,7 +996,7 @@ Module Files_Binary
             procCompile.WaitForExit()
             ' Success is judged only from the word "error" in standard output. The exit code and
             ' standard error are not checked.
-            If sOut.IndexOf("error", StringComparison.OrdinalIgnoreCase) > 0 Then
+            If sOut.IndexOf("error", StringComparison.OrdinalIgnoreCase) >= 0 Then
                 sMsg = sOut
             End If
 
@@ -1273,12 +1274,12 @@ Module Files_Binary
             nBytes = bSource.Length
         End If
         ReDim bDest(nBytes - 1)
-        For i = 0 To Math.Min(nBytes, bSource.Length) - 1
+        For i = 0 To Math.Min(nBytes, bSource.Length - iOffset) - 1
             bDest(i) = bSource(iOffset)
             iOffset += 1
         Next
-        For i = i To nBytes - i - 1
-            bDest(iOffset) = 0
+        For i = i To nBytes - 1
+            bDest(i) = 0
         Next
         Return bDest
     End Function

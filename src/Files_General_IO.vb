@@ -211,7 +211,7 @@ Module Files_General_IO
                 If sTemplate = TEMPLATE_TRAFFIC Then
                     sType = "compiled traffic"
                 Else
-                    sType = (sTemplate & "  ").Substring(1).Trim.ToLower & " text"
+                    sType = sTemplate.ToLower & " text"
                 End If
                 iResponse = MsgBox("By convention, " & sType & " files have names begining with """ _
                                 & sTemplate & """.  Do you wish this name to be prepended?",
@@ -302,6 +302,8 @@ Module Files_General_IO
         sFileName = ""
         If odlgFile.ShowDialog() = Windows.Forms.DialogResult.OK Then
             sFileName = odlgFile.FileName
+            If callForCheck IsNot Nothing Then sFileName = callForCheck(sFileName)
+            If bUpdate AndAlso sFileName <> "" Then sInitialDirectory = System.IO.Path.GetDirectoryName(sFileName)
         End If
         odlgFile.Dispose()
         Return sFileName
@@ -1071,8 +1073,9 @@ Wrapup1:
 
             sPath_New = System.IO.Path.GetDirectoryName(sPath_Old) & "\" & sName_New
             ' My.Computer.FileSystem.RenameFile throws when the target name exists, so any file
-            ' already holding the new name is first sent to the Recycle Bin.
-            DeleteFile(sPath_New, True)
+            ' already holding the new name is first sent to the Recycle Bin, unless that name is
+            ' the old file's own in another case.
+            If Not sPath_New.Equals(sPath_Old, StringComparison.OrdinalIgnoreCase) Then DeleteFile(sPath_New, True)
 
             Try
                 ' sName_New must be a bare name; this call rejects names that carry a path.
@@ -1105,7 +1108,7 @@ Wrapup1:
                 ' An existing target blocks the rename unless bDeleteNew is set and the target was
                 ' recycled. A failed delete falls through to the "already exists" message and
                 ' returns 0.
-                If Not FolderExists(sPath_New, False) OrElse (bDeleteNew And DeleteFolder(sPath_New, True, True)) Then
+                If Not FolderExists(sPath_New, False) OrElse (bDeleteNew AndAlso DeleteFolder(sPath_New, True, True)) Then
                     Try
                         My.Computer.FileSystem.RenameDirectory(sPath_Old, sName_New)
                         RenameFolder = 1

@@ -196,19 +196,22 @@ Module Files_Text
 						'FE FF UTF-16, big endian 
 						'00 00 FE FF UTF-32, big-endian 
 
+						' Each mark keeps the file in its own encoding.
 						If (bBOM(0) = &HEF AndAlso
 							bBOM(1) = &HBB AndAlso
-							bBOM(2) = &HBF) OrElse
-							(bBOM(0) = &HFF AndAlso
-							bBOM(1) = &HFE) OrElse
-							(bBOM(0) = &HFE AndAlso
-							bBOM(1) = &HFF) OrElse
-							(bBOM(0) = &H0 AndAlso
+							bBOM(2) = &HBF) Then
+							enc = Encoding.UTF8
+						ElseIf (bBOM(0) = &HFF AndAlso
+							bBOM(1) = &HFE) Then
+							enc = Encoding.Unicode
+						ElseIf (bBOM(0) = &HFE AndAlso
+							bBOM(1) = &HFF) Then
+							enc = Encoding.BigEndianUnicode
+						ElseIf (bBOM(0) = &H0 AndAlso
 							bBOM(1) = &H0 AndAlso
 							bBOM(2) = &HFE AndAlso
 							bBOM(3) = &HFF) Then
-
-							enc = Encoding.Unicode
+							enc = New UTF32Encoding(True, True)
 						End If
 					End If
 				End If

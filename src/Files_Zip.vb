@@ -17,7 +17,7 @@ Module Files_Zip
 
 	''' <summary>
 	''' A missing file shows a message whatever bMsg is and returns False. With bCheckContents, each
-	''' path gets the full extract test only on its first call.
+	''' path gets the full extract test until it first passes.
 	''' </summary>
 	Friend Function IsZip(ByVal sFile As String,
 								 ByVal bCheckContents As Boolean,
@@ -40,16 +40,14 @@ Module Files_Zip
 			If Files_General_IO.FileExists(sFile) Then
 
 				If bCheckContents Then
-					' The path is recorded before the test, so later calls skip the extract test
-					' even if the first one failed.
+					' A path is recorded once its extract test has passed, so later calls skip it.
 					If listZipsChecked.IndexOf(sFile) >= 0 Then
 						bCheckContents = False
-					Else
-						listZipsChecked.Add(sFile)
 					End If
 				End If
 
 				bResult = ZipFile.IsZipFile(sFile, bCheckContents)
+				If bResult AndAlso bCheckContents Then listZipsChecked.Add(sFile)
 
 				If Not bResult And bMsg Then
 					MsgBox("The file """ & sFile & _
@@ -414,7 +412,7 @@ Module Files_Zip
 
 	''' <summary>
 	''' If the file exists and bDeleteOld is False, or the delete reports failure, nothing is
-	''' written and True is still returned. Errors are reported whatever bMsg is.
+	''' written and False is returned. Errors are reported whatever bMsg is.
 	''' </summary>
 	Friend Function CreateZip(ByVal sFile_Compressed As String,
 									   ByVal sFolderToZip As String,
@@ -445,9 +443,10 @@ Module Files_Zip
 					zip.AddDirectory(sFolderToZip, "")
 					zip.Save(sFile_Compressed)
 				End Using
+				Return True
 			End If
 
-			Return True
+			Return False
 
 		Catch ex As System.Exception
 			Files_General_IO.ExMessage(

@@ -23,7 +23,7 @@ Public Class MsgBox_List
     End Sub
 
     Friend Sub MultiLineMsg(ByRef msg As String, titlebar As String, title As String)
-        list.Clear()
+        list = New List(Of String)
         For Each str As String In Split(msg, vbCrLf)
             list.Add(str)
         Next
@@ -368,7 +368,7 @@ Public Class MsgBox_List
         If nPage_PrintPage = 1 Then
             'layout page
             n = 0
-            For j As Integer = 0 To lbList.Items.Count - 2
+            For j As Integer = 0 To lbList.Items.Count - 1
                 n = Math.Max(CInt(e.Graphics.MeasureString(lbList.Items(j).ToString, font_PrintPage_Title).Width), n)
             Next
             bLandscape = (n > e.MarginBounds.Width)

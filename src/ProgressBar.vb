@@ -147,10 +147,14 @@ Public Class ProgressBar
         CenterInform(Me)
     End Sub
     Private Sub Form_Closing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
-        ' A close from the window itself passes the form as sender, so this branch runs only on a
-        ' direct call with Nothing.
+        ' A close from the window itself passes the form as sender, which is then no longer the
+        ' open bar; a direct call with Nothing closes both bars.
         If sender Is Nothing Then
             CloseProgressBars()
+        ElseIf sender Is frmProgressBar_1 Then
+            frmProgressBar_1 = Nothing
+        ElseIf sender Is frmProgressBar_2 Then
+            frmProgressBar_2 = Nothing
         End If
     End Sub
 

@@ -143,7 +143,7 @@ Module Utilities
         For Each s In list
             sMsg &= s & vbCrLf
         Next
-        sMsg = sMsg.Substring(0, sMsg.Length - 1)
+        If list.Count > 0 Then sMsg = sMsg.Substring(0, sMsg.Length - 2)
     End Sub
     Friend Sub AddStringToList(ByVal s As String, ByRef list As List(Of String))    'add a multiline string to a list
         Dim ix1 As Integer                                       'extract the lines from s and add to ltOrig
@@ -543,6 +543,7 @@ lParseLoop: ix1 = s.Substring(ix2).IndexOf(vbCrLf)
         ReDim nColWidth(aTitles.Count - 1)          'set the column width array length to the longest
         ReDim isNumeric(aTitles.Count - 1)
         lv.Clear()
+        lv.Groups.Clear()
         For ix As Integer = 0 To aTitles.Count - 1
             nColWidth(ix) = CInt(g.MeasureString(aTitles(ix).Trim, lv.Font).Width)    'get the width for the title for that slot
         Next
@@ -577,7 +578,7 @@ lParseLoop: ix1 = s.Substring(ix2).IndexOf(vbCrLf)
             End If
         Next
         ' With fewer than two entries, an empty item is added.
-        If listItems.Count < 2 Then lv.Items.Add("")
+        If listItems.Count < 2 Then lv.Items.Add("").SubItems(0).Tag = ""
         For ix As Integer = 0 To aTitles.Count - 1
             ' Columns are added after the items, each 10 pixels wider than its widest text.
             lv.Columns.Add(aTitles(ix).Trim, nColWidth(ix) + 10, HorizontalAlignment.Left)
@@ -586,7 +587,7 @@ lParseLoop: ix1 = s.Substring(ix2).IndexOf(vbCrLf)
     End Sub
     ''' <summary>
     ''' Appends one tab-joined line per item, the format LoadListView reads. It takes each cell's
-    ''' Text, which after AdjustListviewColumns may end in "..."; the full value is in Tag.
+    ''' full value from Tag, as AdjustListviewColumns may have shortened its Text with "...".
     ''' </summary>
     Friend Sub SaveListView(ByVal lv As ListView, ByVal listItems As List(Of String))
         Dim sItem As String
@@ -594,7 +595,7 @@ lParseLoop: ix1 = s.Substring(ix2).IndexOf(vbCrLf)
             sItem = ""
             Dim itm As ListViewItem = lv.Items(ix)
             For iy As Integer = 0 To itm.SubItems.Count - 1
-                sItem &= vbTab & itm.SubItems(iy).Text
+                sItem &= vbTab & If(itm.SubItems(iy).Tag, itm.SubItems(iy).Text).ToString
             Next
             ' Substring(1) drops the leading tab.
             If sItem <> "" Then listItems.Add(sItem.Substring(1))  'initcapped result can be null if I give the program null data
@@ -627,7 +628,7 @@ lParseLoop: ix1 = s.Substring(ix2).IndexOf(vbCrLf)
                     ' 160 and 321.
                     nColWidth(ix) += CInt((lv.Width - totWidth - 20) * nColWidth(ix) / totWidth)  'height of invisible vert scrollbar
                     For iy As Integer = 0 To lv.Items.Count - 1
-                        If iy >= lv.Items(iy).SubItems.Count Then Exit For
+                        If ix >= lv.Items(iy).SubItems.Count Then Continue For
                         If ix < lv.Items(iy).SubItems.Count Then
                             s = lv.Items(iy).SubItems(ix).Tag.ToString
                             Dim w As SizeF = g.MeasureString(s, lv.Font)
@@ -962,8 +963,8 @@ lParseLoop: ix1 = s.Substring(ix2).IndexOf(vbCrLf)
             Dim sy As String = TryCast(y, String)
             ' Any argument that is Nothing or not a String compares equal.
             If sx Is Nothing OrElse sy Is Nothing Then Return 0
-            Dim thisMarker As Integer = 0, thisNumericChunk As Integer = 0
-            Dim thatMarker As Integer = 0, thatNumericChunk As Integer = 0
+            Dim thisMarker As Integer = 0, thisNumericChunk As String = ""
+            Dim thatMarker As Integer = 0, thatNumericChunk As String = ""
             While (thisMarker < sx.Length OrElse thatMarker < sy.Length)
                 ' A string that runs out first sorts first.
                 If thisMarker >= sx.Length Then Return -1
@@ -991,13 +992,13 @@ lParseLoop: ix1 = s.Substring(ix2).IndexOf(vbCrLf)
                 ' alphabetically.
                 Dim result As Integer = 0
                 If (Char.IsDigit(thisChunk(0)) AndAlso Char.IsDigit(thatChunk(0))) Then
-                    ' Digit runs are compared by value, so "02" and "2" are equal and the
-                    ' comparison moves on. A run larger than Int32.MaxValue makes Convert.ToInt32
-                    ' throw OverflowException.
-                    thisNumericChunk = Convert.ToInt32(thisChunk.ToString())
-                    thatNumericChunk = Convert.ToInt32(thatChunk.ToString())
-                    If (thisNumericChunk < thatNumericChunk) Then result = -1
-                    If (thisNumericChunk > thatNumericChunk) Then result = 1
+                    ' Digit runs are compared by value, whatever their length: padded with leading
+                    ' zeros to one length, so "02" and "2" are equal and the comparison moves on.
+                    Dim nDigits As Integer = Math.Max(thisChunk.Length, thatChunk.Length)
+                    thisNumericChunk = thisChunk.ToString().PadLeft(nDigits, "0"c)
+                    thatNumericChunk = thatChunk.ToString().PadLeft(nDigits, "0"c)
+                    If (String.CompareOrdinal(thisNumericChunk, thatNumericChunk) < 0) Then result = -1
+                    If (String.CompareOrdinal(thisNumericChunk, thatNumericChunk) > 0) Then result = 1
                 Else
                     ' Non-digit runs use the culture-sensitive String.CompareTo.
                     result = thisChunk.ToString().CompareTo(thatChunk.ToString())

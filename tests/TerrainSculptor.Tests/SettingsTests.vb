@@ -11,6 +11,10 @@ Public Class SettingsTests
                    Main.Bounds = New Rectangle(20, 30, 900, 600)
                    UI.Start()
                    Assert.Contains("Units - Elevation=M.", IO.File.ReadAllLines(Application.StartupPath & "/TS.ini"))
+                   ' A TS.ini in UTF-8 with its mark is written back in UTF-8.
+                   IO.File.WriteAllText(Application.StartupPath & "/TS.ini", "Show Tooltips=False", Text.Encoding.UTF8)
+                   UI.Start()
+                   Assert.Equal({&HEF, &HBB, &HBF}, IO.File.ReadAllBytes(Application.StartupPath & "/TS.ini").Take(3).Select(Function(b) CInt(b)))
 
                    ' What a new process holds before reading TS.ini
                    Prefs.SetUnits(True, True)

@@ -146,6 +146,23 @@ Public Class SlipTests
                End Sub)
     End Sub
 
+    ''' <summary>ProgressBar: a bar closed from its own window is no longer open, and the next one opens.</summary>
+    <Fact>
+    Sub ProgressBarClosedFromItsWindowIsNoLongerOpen()
+        UI.Run(Sub()
+                   Dim pb As ProgressBar = Global.Terrain_Sculptor.My.MyProject.Forms.ProgressBar
+                   pb.NewProgressBar_1(10, "One", "", ProgressBarStyle.Continuous, False)
+                   UI.WaitFor(Function() Application.OpenForms.OfType(Of ProgressBar).Any)
+                   Application.OpenForms.OfType(Of ProgressBar).Single.Close()
+                   Assert.False(pb.IsProgressBarOpen_1)
+                   pb.IncProgressBar_1(1)
+                   pb.NewProgressBar_1(10, "Two", "", ProgressBarStyle.Continuous, False)
+                   UI.WaitFor(Function() Application.OpenForms.OfType(Of ProgressBar).Any)
+                   Assert.Equal("Two", Application.OpenForms.OfType(Of ProgressBar).Single.lblInform.Text)
+                   pb.CloseProgressBar_1()
+               End Sub)
+    End Sub
+
     ''' <summary>ProfileBlend: Abort stops the profile and discards it; ProgressBar: one window a bar.</summary>
     <Fact>
     Sub AbortStopsTheProfileBlend()
