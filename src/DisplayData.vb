@@ -194,7 +194,7 @@ Module DisplayData
         Dim nLeft As Double = 0
 
         ' Set the View to the outer limits of the currently loaded data
-        If listNodes.Count > 0 Then
+        If listNodes.Exists(Function(l) l.Nodes.Count > 0) Then
 
             ' Find the data limits
             nBottom = 90
@@ -226,6 +226,10 @@ Module DisplayData
             nBottom = nSim_Lat - 0.01
             nRight = nSim_Lon + 0.01
             nLeft = nSim_Lon - 0.01
+
+        Else
+            ' No data and the aircraft on screen: the view keeps its limits.
+            Exit Sub
 
         End If
 
@@ -429,6 +433,8 @@ Module DisplayData
                     For iNode = 0 To listProfile.Nodes.Count - 1
                         x = CInt((listProfile.Nodes(iNode).Lon - nLon_Orig) * nInc_Lon)
                         y = CInt((nLat_Orig - listProfile.Nodes(iNode).Lat) * nInc_Lat)
+                        ' The brush used before is released before the next.
+                        If brush IsNot Nothing Then brush.Dispose()
                         If listProfile.Nodes(iNode).Selected Then
                             brush = New SolidBrush(COLOR_SELECTED)
                         ElseIf iNode = iNode_MouseOver AndAlso listProfile Is list_MouseOver Then
@@ -500,6 +506,9 @@ Module DisplayData
             CalcScalingFactors(nChangeFactor, True)
 
         Catch ex As OverflowException
+            ' The scale was changed before the overflow, and goes back with the zoom.
+            nInc_Lat /= Sqrt(nChangeFactor)
+            nInc_Lon /= Sqrt(nChangeFactor)
             LimitZoom()
         End Try
 

@@ -70,7 +70,7 @@ Public Class EditNode
 
         For Each sName As String In FlattenTypeList(cbTerrain.DropDownWidth)
             cbTerrain.Items.Add(sName)
-            w = GetStringWidth(cbTerrain.Text)
+            w = GetStringWidth(sName)
             If w + 15 > cbTerrain.Width Then cbTerrain.Width = w + 15
         Next
 

@@ -94,6 +94,7 @@ Public Class ElevDiff
                     If listNodes(indx1).Nodes(indx2).Lat = nodeSel.Lat AndAlso listNodes(indx1).Nodes(indx2).Lon = nodeSel.Lon AndAlso listNodes(indx1).Nodes(indx2).Elev_M = nodeSel.Elev_M Then
                         Node_SelectSingle(listNodes(indx1), indx2, True, True)
                         RefreshDisplay()
+                        Exit Sub
                     End If
                 Next
             Next

@@ -639,9 +639,9 @@ Partial Public Class MainPanel
                 End If
                 sFile = GetFileForSave(sFolder, False, sFilename, "", "bgl", True, Nothing, "Please specify/select the "".bgl"" file to create. (The filename will automatically be suffixed with ""_CVX"".)")
                 If sFile <> "" Then
-                    ' The chosen path is recorded as typed, before the suffix is normalised below,
-                    ' so it can differ from the file actually written.
-                    sPath_LastFileLoaded = sFile
+                    ' The chosen path is the export's own, not the project's that Save writes to;
+                    ' it is normalised to the file actually written below.
+                    sPath_BGL_CVX = sFile
                     If sFile.EndsWith(".bgl", StringComparison.OrdinalIgnoreCase) Then
                         sFile = sFile.Substring(0, sFile.Length - 4)
                     End If
@@ -667,6 +667,7 @@ Partial Public Class MainPanel
         'continue constructing the final main list of "SBX node data"
         '
         If sender Is tbProjects_sbx AndAlso tbProjects_sbx.Text = "" Then Exit Sub 'cleared by SelectFile
+        If Not CheckForChanges("Import file", 0) Then Exit Sub
         listNodes.Clear()
         '
         If sender Is mnuIE_ImportSBX Then
@@ -685,6 +686,7 @@ Partial Public Class MainPanel
         'continue constructing the final main list of "BGL node data"
         '
         If sender Is tbProjects_bgl AndAlso tbProjects_bgl.Text = "" Then Exit Sub 'cleared by SelectFile
+        If Not CheckForChanges("Import file", 0) Then Exit Sub
         listNodes.Clear()
         '
         If sender Is mnuIE_ImportBGL Then

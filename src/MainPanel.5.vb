@@ -557,7 +557,7 @@ Partial Public Class MainPanel
 
         '  6) Edit Profile Node
         cmnuEditNode.Enabled = (list_Captured IsNot Nothing) AndAlso (list_Captured.Type <> 0) AndAlso (nSelectedNodes = 1)
-        If cmnuEditNode.Enabled Then tbContourElev.Text = (list_Selected.AllElev_M / k2M_Elev).ToString("#.00")
+        If cmnuEditNode.Enabled AndAlso list_Selected IsNot Nothing Then tbContourElev.Text = (list_Selected.AllElev_M / k2M_Elev).ToString("#.00")
 
         '  7) Contour Flatten
         cmnuContourElev.Enabled = (list_Selected IsNot Nothing) AndAlso list_Selected.Type = 5 AndAlso list_Selected.Flat
@@ -762,8 +762,8 @@ Partial Public Class MainPanel
                     End If
                 Next
 
-                ' no current sculpt item - create a new one
-                If iIndex < 0 Then
+                ' no current sculpt item for a type 0 list - create a new one
+                If iIndex < 0 AndAlso list.Type = 0 Then
                     ' The new list is appended, so its index is the last one.
                     list = Nodes_AddNewList(listNodes, 1, -2500, False, "", guidTerrain_Current, True)
                     iIndex = listNodes.Count - 1

@@ -58,7 +58,12 @@ Exit_Sub:
                 If nElev_Max - nElev_Min <= nSameElev_M OrElse Single.TryParse(InputBox("These nodes differ significantly in elevation.  You may specify a new elevation (in " & _
                         sUnits_Elev & _
                         "), leave it at the system-calculated average or cancel", "Terrain Sculptor", i.ToString("0.##")), _
-                        i) Then i *= k2M_Elev
+                        i) Then
+                    i *= k2M_Elev
+                Else
+                    ' Cancelled, or not a number: nothing is consolidated.
+                    Exit Sub
+                End If
             End If
 
             ' consolidate
@@ -184,8 +189,10 @@ Exit_Sub:
                     MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then DeleteNodeList(listNodes(i1))
             Else
                 ' Removes every selected node from all lists, holes included, and the profile.
-                ' Descending indices keep the remaining positions valid during deletion.
+                ' Descending indices keep the remaining positions valid during deletion. A list
+                ' with children, all selected, is left to its own question above.
                 For Each list As Nodelist2 In NodeLists_WithHoles().Reverse
+                    If list.Children.Count > 0 AndAlso list.Nodes.All(Function(n) n.Selected) Then Continue For
                     i3 = list.Nodes.Count - 1
                     Do While i3 >= 0
                         If list.Nodes(i3).Selected Then Node_Delete(list, i3, False, False)

@@ -153,6 +153,17 @@ Public Module Nodes
       Return DirectCast(Utilities.DeepCopy(Me), NodeList)
     End Function ' Clone()
   End Class
+
+  ' Old binary files are read into their own types only; a file naming any other type does not
+  ' contain node data.
+  Private Class NodeListBinder
+    Inherits Runtime.Serialization.SerializationBinder
+    Public Overrides Function BindToType(assemblyName As String, typeName As String) As Type
+      Dim t As Type = Type.GetType(typeName & ", " & assemblyName)
+      If {GetType(List(Of NodeList)), GetType(NodeList), GetType(List(Of Node)), GetType(Node), GetType(List(Of Int32)), GetType(Guid)}.Contains(t) Then Return t
+      Throw New InvalidCastException
+    End Function
+  End Class
 #End Region
 
 #Region " Undo/Redo "
@@ -190,7 +201,7 @@ Public Module Nodes
       If iNode > list.Nodes.Count Then iNode = list.Nodes.Count
       list.Nodes.Insert(iNode, node)
       undoItem.NodeIndex = -iNode - 1
-      If undoItem.Nodes.Count > 0 Then undoItem.Nodes(0) = Nothing
+      If undoItem.Nodes.Count > 0 Then undoItem.Nodes(undoItem.Nodes.Count - 1) = Nothing
     End If
     list_Captured = list
     iNode_Captured = iNode
@@ -204,14 +215,14 @@ Public Module Nodes
     If list Is Nothing Then Exit Sub
     Dim undos As List(Of Undo)
     If bUndo Then undos = listRedo Else undos = listUndo
-    If bGroup Then
+    If bGroup And undos.Count > 0 Then
       undoItem = undos(0)
     Else
       undoItem.List = list
       undoItem.NodeIndex = -iNode - 1
     End If
     undoItem.Nodes.Add(list.Nodes(iNode))
-    If bGroup Then undos(0) = undoItem Else undos.Insert(0, undoItem)
+    If bGroup And undos.Count > 0 Then undos(0) = undoItem Else undos.Insert(0, undoItem)
     list.Nodes.RemoveAt(iNode)
     listLines_Flatten.Clear()
     listTriangles.Clear()
@@ -242,13 +253,14 @@ Public Module Nodes
       iNode_Curr = undos(0).NodeIndex
       Node_ClearSelections()
       For iNode = 0 To undos(0).Nodes.Count - 1
+        ' The group's first step starts a new entry, the later ones join it.
         If iNode_Curr >= 0 Then
-          Node_AddInsertUpdate(list, iNode_Curr, undos(0).Nodes(0), bUndo, bGroup)
-        ElseIf undos(0).Nodes(0) IsNot Nothing Then
-          Node_AddInsertUpdate(list, iNode_Curr, undos(0).Nodes(0), bUndo, bGroup)
+          Node_AddInsertUpdate(list, iNode_Curr, undos(0).Nodes(iNode), bUndo, bGroup And iNode > 0)
+        ElseIf undos(0).Nodes(iNode) IsNot Nothing Then
+          Node_AddInsertUpdate(list, iNode_Curr, undos(0).Nodes(iNode), bUndo, bGroup And iNode > 0)
         Else
           iNode_Delete = iNode_Curr : If iNode_Delete < 0 Then iNode_Delete = -iNode_Delete - 1
-          Node_Delete(list, iNode_Delete, bUndo, bGroup)
+          Node_Delete(list, iNode_Delete, bUndo, bGroup And iNode > 0)
         End If
         If iNode_Curr < 0 Then iNode_Curr = iNode_Curr - 1 Else iNode_Curr = iNode_Curr + 1
       Next iNode
@@ -625,7 +637,7 @@ Public Module Nodes
           nodeCurr = listNodes(iList).Nodes(iNode)
           If nodeCurr.Selected Then
             If listNodes(iList).Type <> LineType.Blend Then listNodes(iList).Nodes(iNode).Terrain = listNodes(iList).Terrain
-            If nodeCurr.Selected Then Node_AddInsertUpdate(listNodes(iListParent), -1, nodeCurr, True, True)
+            If nodeCurr.Selected Then Node_AddInsertUpdate(listNodes(iListParent), -1, nodeCurr, False, False)
             bNodesChanged = True
           End If
         Next iNode
@@ -635,7 +647,7 @@ Public Module Nodes
     For iList = 0 To listNodes.Count - 1
       If listNodes(iList).Type <> LineType.Sculpt Then
         For iNode = listNodes(iList).Nodes.Count - 1 To 0 Step -1
-          If listNodes(iList).Nodes(iNode).Selected Then Node_Delete(listNodes(iList), iNode, True, True)
+          If listNodes(iList).Nodes(iNode).Selected Then Node_Delete(listNodes(iList), iNode, False, False)
         Next iNode
       End If
     Next iList
@@ -758,10 +770,10 @@ Public Module Nodes
           list = DirectCast(serializer.Deserialize(stream_input), List(Of Nodelist2))
         Else
           If bList Then
-            listBACKWARDS = DirectCast(New Runtime.Serialization.Formatters.Binary.BinaryFormatter().Deserialize(stream_input), List(Of NodeList))
+            listBACKWARDS = DirectCast(New Runtime.Serialization.Formatters.Binary.BinaryFormatter With {.Binder = New NodeListBinder}.Deserialize(stream_input), List(Of NodeList))
           Else ' Old profile file
             listBACKWARDS.Add(New NodeList)
-            listBACKWARDS.Item(0) = DirectCast(New Runtime.Serialization.Formatters.Binary.BinaryFormatter().Deserialize(stream_input), NodeList)
+            listBACKWARDS.Item(0) = DirectCast(New Runtime.Serialization.Formatters.Binary.BinaryFormatter With {.Binder = New NodeListBinder}.Deserialize(stream_input), NodeList)
           End If
         End If
         stream_input.Close()

@@ -29,6 +29,41 @@ Public Class FileTests
                End Sub)
     End Sub
 
+    ''' <summary>A project in the old binary form opens; one holding other types is refused unread.</summary>
+    <Fact>
+    Sub OldBinaryProjectOpensAndOtherTypesAreRefused()
+        UI.Run(Sub()
+                   bNodesChanged = False
+                   Dim sPath As String = Path.Combine(Sample.Folder, "old.tsd")
+                   Dim old As New NodeList With {.Name = "Old", .Type = LineType.Sculpt}
+                   old.Nodes.Add(New Node(47.5, -122.3, 90))
+                   Using fs As New FileStream(sPath, FileMode.Create)
+                       Dim bf As New Runtime.Serialization.Formatters.Binary.BinaryFormatter
+                       bf.Serialize(fs, New List(Of NodeList) From {old})
+                   End Using
+                   UI.Answer("Open|" & sPath)
+                   Main.mnuFiles_Open.PerformClick()
+                   Assert.Equal(90, listNodes.Single.Nodes.Single.Elev_M)
+
+                   Using fs As New FileStream(sPath, FileMode.Create)
+                       Dim bf As New Runtime.Serialization.Formatters.Binary.BinaryFormatter
+                       bf.Serialize(fs, New Marker)
+                   End Using
+                   UI.Answer("Open|" & sPath, "OK")
+                   Main.mnuFiles_Open.PerformClick()
+                   Assert.Equal("This file does not appear to contain node data.", UI.Messages.Last)
+                   Assert.False(Marker.bMade)
+               End Sub)
+    End Sub
+
+    <Serializable>
+    Public Class Marker : Implements Runtime.Serialization.IDeserializationCallback
+        Friend Shared bMade As Boolean
+        Sub OnDeserialization(sender As Object) Implements Runtime.Serialization.IDeserializationCallback.OnDeserialization
+            bMade = True
+        End Sub
+    End Class
+
     <Fact>
     Sub SbxExportsAreImportedBackInBothForms()
         UI.Run(Sub()
@@ -41,7 +76,12 @@ Public Class FileTests
                        item.PerformClick()
                        Assert.True(File.Exists(sPath))
                        Import.bConsolidate = False
-                       UI.Answer("Import File")
+                       ' Unsaved changes are not dropped unasked.
+                       bNodesChanged = True
+                       UI.Answer("No")
+                       UI.PickRecent(Main.mnuIE_ImportSBX, listProjects_sbx, sPath)
+                       Assert.Equal(2, listNodes.Count)
+                       UI.Answer("Yes", "Import File")
                        UI.PickRecent(Main.mnuIE_ImportSBX, listProjects_sbx, sPath)
                        Assert.Contains("Import of " & item.Name & ".sbx", Main.Text)
                        Dim flat As Nodelist2 = listNodes.Single(Function(l) l.Type = LineType.Contour And l.Flat)

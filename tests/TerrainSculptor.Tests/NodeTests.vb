@@ -87,6 +87,40 @@ Public Class NodeTests
                    UI.Answer("OK")
                    Main.cmnuDelete.PerformClick()
                    Assert.Empty(flat.Children)
+
+                   ' A contour with a hole, all selected, is kept when its deletion is declined,
+                   ' while another list's selected node goes.
+                   Sample.AddRing(Nodes_AddNewList(flat.Children, LineType.Hole, 120, True, "Hole", Guid.Empty, False), 47.5, -122.3, 0.002, 120)
+                   flat.Nodes.ForEach(Sub(n) n.Selected = True)
+                   sculpt.Nodes(1).Selected = True
+                   UI.Answer("OK", "No")
+                   Main.cmnuDelete.PerformClick()
+                   Assert.Equal(4, flat.Nodes.Count)
+                   Assert.Single(flat.Children)
+                   Assert.Single(sculpt.Nodes)
+               End Sub)
+    End Sub
+
+    <Fact>
+    Sub NodeAddedToTheListUnderTheCursorWhenNoneIsSelected()
+        UI.Run(Sub()
+                   Sample.Project()
+                   ' A sculpt node's peers selected: no list is selected, and the menu opens.
+                   UI.Click(47.506, -122.3)
+                   Main.cmnuSelectPeerNodes.PerformClick()
+                   ContextMenuAt(47.506, -122.3)
+                   Assert.True(Main.cmnuEditNode.Enabled)
+
+                   ' With no sculpt list, a node added on a contour's peers goes into the contour.
+                   listNodes.RemoveAt(1)
+                   Dim flat As Nodelist2 = listNodes(0)
+                   UI.Click(flat.Nodes(0).Lat, flat.Nodes(0).Lon)
+                   Main.cmnuSelectPeerNodes.PerformClick()
+                   ContextMenuAt(flat.Nodes(1).Lat, flat.Nodes(1).Lon)
+                   Main.cmnuAddNodeAtCursor.PerformClick()
+                   Assert.Single(listNodes)
+                   Assert.Equal(5, flat.Nodes.Count)
+                   Assert.Equal(120, flat.Nodes.Last.Elev_M)
                End Sub)
     End Sub
 
@@ -102,12 +136,28 @@ Public Class NodeTests
                    Assert.Single(listNodes(0).Nodes)
                    Assert.Equal(120, listNodes(0).Nodes(0).Elev_M)
 
+                   ' Elevations that differ ask for one; Cancel consolidates nothing.
+                   Sample.Project()
+                   listNodes(0).Nodes(1).Elev_M = 150
+                   listNodes(0).Nodes(0).Selected = True
+                   listNodes(0).Nodes(1).Selected = True
+                   ContextMenuAt(47.51, -122.31)
+                   UI.Answer("Cancel")
+                   Main.cmnuConsolidateSelectedNodes.PerformClick()
+                   Assert.Equal(4, listNodes(0).Nodes.Count)
+
                    Sample.Project()
                    UI.Click(47.497, -122.303)
                    ContextMenuAt(47.497, -122.303)
                    Main.cmnuConvertToSculpts.PerformClick()
                    Assert.Equal(3, listNodes.Single(Function(l) l.Name = "Flat").Nodes.Count)
                    Assert.Contains(listNodes.Where(Function(l) l.Type = LineType.Sculpt).SelectMany(Function(l) l.Nodes), Function(n) n.Lat = 47.497 AndAlso n.Lon = -122.303)
+                   ' The conversion can be undone.
+                   Main.btnUndo.PerformClick()
+                   Main.btnUndo.PerformClick()
+                   Assert.Equal(47.497, listNodes(0).Nodes(0).Lat, 9)
+                   Assert.Equal(4, listNodes(0).Nodes.Count)
+                   Assert.Single(listNodes(1).Nodes)
                End Sub)
     End Sub
 

@@ -67,6 +67,10 @@ Public Class SimTests
                    Main.mnuNodes_Recenter_AC.PerformClick()
                    Assert.Equal(47.52, nLat_Ctr, 6)
                    Assert.Equal(-122.28, nLon_Ctr, 6)
+                   ' A new project with the aircraft on screen keeps the view.
+                   bNodesChanged = False
+                   Main.mnuFiles_New.PerformClick()
+                   Assert.InRange(nLat_Ctr, 47.49, 47.53)
                End Sub)
     End Sub
 
