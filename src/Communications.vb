@@ -148,6 +148,7 @@ Module Communications_SimConnect
 
         fsx_simconnect.MapClientEventToSimEvent(Event_ID.PAUSE_OFF, "pause_off")
         fsx_simconnect.MapClientEventToSimEvent(Event_ID.PAUSE_ON, "pause_on")
+        fsx_simconnect.MapClientEventToSimEvent(Event_ID.REFRESH_SCENERY, "refresh_scenery")
 
     End Sub
 
@@ -249,7 +250,7 @@ Module Communications_SimConnect
 
     Friend Sub RefreshScenery()
         If bConnected Then
-            fsx_simconnect.MapClientEventToSimEvent(Event_ID.REFRESH_SCENERY, "refresh_scenery")
+            fsx_simconnect.TransmitClientEvent(0, Event_ID.REFRESH_SCENERY, 0, Group_ID.GROUP_1, Microsoft.FlightSimulator.SimConnect.SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
         End If
     End Sub
 
@@ -556,16 +557,16 @@ Module Communications
             End If
 
             If Not bStabilised Then
-                ' Only a growing distance re-sends the move and counts as a retry. An equal or
-                ' shrinking distance just waits for the next tick.
-                If nDist > nDist_Prev Then
+                ' A distance that does not shrink re-sends the move to the target and counts as a
+                ' retry. A shrinking distance just waits for the next tick.
+                If nDist >= nDist_Prev Then
                     'try moving the sim again    ' resarch suggests that the eg. non mesh transition problem occurs at the plane is slightly away from the target location (by just a little)
                     '                              retry nRetries times
                     nRetries += 1
                     If bSimConnect Then
-                        MoveUserAC_SimConnect(nLat, nLon, nHdg, nAlt_M)
+                        MoveUserAC_SimConnect(nPosn_Lat, nPosn_Lon, nHdg, nAlt_M)
                     Else
-                        MoveUserAC_FSUIPC(nLat, nLon, nHdg, nAlt_M)
+                        MoveUserAC_FSUIPC(nPosn_Lat, nPosn_Lon, nHdg, nAlt_M)
                     End If
 
                 End If
@@ -605,10 +606,10 @@ Module Communications
 
 
         ElseIf nRetries > 10 Then
-            ' Reached only after more than 10 retries while the distance is not growing, because a
-            ' growing distance at that point already counts as settled. It is shown again on each
-            ' such tick.
+            ' Reached after more than 10 retries while the distance is not growing, because a
+            ' growing distance at that point already counts as settled. The wait then ends.
             MsgBox("Terrain Sculptor is unable to complete this profile.  Please try again")
+            bWaitingForStable = False
         End If
 
     End Sub

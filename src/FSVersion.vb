@@ -133,6 +133,7 @@ Module FSVersion
     ''' Enumerates the top-level windows and returns whatever edition EnumWindowProc stored.
     ''' </summary>
     Friend Function GetRunningVersion() As Integer
+        fFSVer = FSVER_NONE
         EnumWindows(AddressOf EnumWindowProc, 0)
         Return fFSVer
     End Function
@@ -223,6 +224,8 @@ Module FSVersion
         sTitle = FSControls_MakeFSVerString(fFSVer)
         MsgBox("Please locate BGLComp.exe for " & sTitle & " with the next dialog. (It is usually found in the BGL_Compiler section of the Environment SDK")
         Do
+            ' A name rejected on the last pass is not kept, so Cancel ends the loop.
+            GetCompilerPath_User = ""
             fd.CheckFileExists = False
             fd.Filter = "EXE Files (*.exe)|*.exe|All files (*.*)|*.*"
             If fd.ShowDialog = System.Windows.Forms.DialogResult.OK Then GetCompilerPath_User = fd.FileName
@@ -648,7 +651,7 @@ NextAttempt:
         For iI = 0 To controls.Count - 1
             If Not (controls(iI).value Is Nothing) Then
                 If controls(iI).fsver <> -1 Then
-                    controls(iI).value(controls(iI).fsver) = GetIniVar(label & FSControls_MakeFSVerString(iI) & suffix, list)
+                    controls(iI).value(controls(iI).fsver) = GetIniVar(label & FSControls_MakeFSVerString(controls(iI).fsver) & suffix, list)
                 Else
                     If Not (controls(iI).rb Is Nothing) Then
                         sLine = controls(iI).rb.Text
@@ -667,7 +670,7 @@ NextAttempt:
         For iI = 0 To controls.Count - 1
             If Not (controls(iI).value Is Nothing) Then
                 If controls(iI).fsver <> -1 Then
-                    list.Add(label & FSControls_MakeFSVerString(iI) & suffix & "=" & controls(iI).value(controls(iI).fsver))
+                    list.Add(label & FSControls_MakeFSVerString(controls(iI).fsver) & suffix & "=" & controls(iI).value(controls(iI).fsver))
                 Else
                     If Not (controls(iI).rb Is Nothing) Then
                         sLine = controls(iI).rb.Text
@@ -1218,12 +1221,13 @@ NextItem:
                 End If
             Next
             iText = 0
+            ' The check boxes' width is taken whether or not a row has a button.
+            iWidthCheck = 0
+            For iI = 0 To controls.Count - 1
+                If Not (controls(iI).chk Is Nothing) Then iWidthCheck = Math.Max(iWidthCheck, controls(iI).chk.Width)
+            Next
             If sSample <> "" Then
                 Using g As Drawing.Graphics = frm.CreateGraphics
-                    iWidthCheck = 0
-                    For iI = 0 To controls.Count - 1
-                        If Not (controls(iI).chk Is Nothing) Then iWidthCheck = Math.Max(iWidthCheck, controls(iI).chk.Width)
-                    Next
                     iText = CInt(g.MeasureString(sSample, frm.Font).Width) + (frm.Font.Height * 2)
                 End Using
             End If
@@ -1529,7 +1533,9 @@ NextItem:
             If Not (controls(iI).chk Is Nothing) Then
                 controls(iI).chk.Checked = bSelect
             End If
-            Exit While
+            ' The last row with a value is the one selected; rows after it are cleared.
+            If bSelect Then Exit While
+            iI -= 1
         End While
         If iI >= 0 Then
             Return controls(iI).fsver
@@ -1722,11 +1728,11 @@ NextItem:
                     Exit For
                 ElseIf sender Is controls(iI).rb Then
                     controls(iI).rb.Checked = CType(sender, RadioButton).Checked
-                    FSControls_GetPathInFS = controls(iI).value(iI)
+                    FSControls_GetPathInFS = controls(iI).value(If(controls(iI).fsver <> -1, controls(iI).fsver, 0))
                     Exit For
                 ElseIf sender Is controls(iI).chk Then
                     controls(iI).chk.Checked = CType(sender, CheckBox).Checked
-                    FSControls_GetPathInFS = controls(iI).value(iI)
+                    FSControls_GetPathInFS = controls(iI).value(If(controls(iI).fsver <> -1, controls(iI).fsver, 0))
                     Exit For
                 End If
             End If
@@ -1820,8 +1826,8 @@ NextItem:
 
     ''' <summary>
     ''' Strips .bgl or .txt, then tests the name's end for "_" plus an edition string or suffix,
-    ''' from PV9 down. For example, "apt_P3Dv4.bgl" gives "apt_P3Dv4", where "_P3Dv4" sits at 9 - 5
-    ''' - 1 = 3, so the result is PV4 (6). Returns -1 when nothing matches.
+    ''' from PV9 down. For example, "apt_P3Dv4.bgl" gives "apt_P3Dv4", which ends with "_P3Dv4", so
+    ''' the result is PV4 (6). Returns -1 when nothing matches.
     ''' </summary>
     Friend Function GetFSVerFromFileNameSuffix(ByVal sFileName As String) As Integer
         Dim asFSVer_Suffix() As String = New String(FSVER_ALL - 1) {}
@@ -1830,9 +1836,9 @@ NextItem:
         asFSVer_Suffix(0) = "9" : asFSVer_Suffix(1) = "X" : asFSVer_Suffix(2) = "" : asFSVer_Suffix(3) = "PV1" : asFSVer_Suffix(4) = "PV2" : asFSVer_Suffix(5) = "PV3" : asFSVer_Suffix(6) = "PV4" : asFSVer_Suffix(7) = "PV5" : asFSVer_Suffix(8) = "PV6" : asFSVer_Suffix(9) = "PV7" : asFSVer_Suffix(10) = "PV8" : asFSVer_Suffix(11) = "PV9"
         If sFileName.EndsWith(".bgl", StringComparison.OrdinalIgnoreCase) Or sFileName.EndsWith(".txt", StringComparison.OrdinalIgnoreCase) Then sFileName = sFileName.Substring(0, sFileName.Length - 4)
         For fsV = FSVER_TOP To FSVER_FS9 Step -1
-            If sFileName.LastIndexOf("_" & FSVER_STR(fsV), System.StringComparison.OrdinalIgnoreCase) = (sFileName.Length - FSVER_STR(fsV).Length - 1) Then
+            If sFileName.EndsWith("_" & FSVER_STR(fsV), System.StringComparison.OrdinalIgnoreCase) Then
                 Exit For
-            ElseIf sFileName.LastIndexOf("_" & asFSVer_Suffix(fsV), System.StringComparison.OrdinalIgnoreCase) = (sFileName.Length - asFSVer_Suffix(fsV).Length - 1) Then
+            ElseIf sFileName.EndsWith("_" & asFSVer_Suffix(fsV), System.StringComparison.OrdinalIgnoreCase) Then
                 Exit For
             End If
         Next

@@ -29,6 +29,13 @@ Public Class SimTests
                    Main.cmnuACtoNode.PerformClick()
                    Assert.Equal(node.Lat, Sim.Lat, 9)
                    Assert.Equal(node.Lon, Sim.Lon, 9)
+
+                   ' A move that waits to settle and drifts off its target is sent back there.
+                   PutAircraft(47.49, -122.31)
+                   SetUserACPosn(47.5, -122.3, 0, 100, True, False)
+                   Sim.Lat = 47.502
+                   UI.WaitFor(Function() Math.Abs(nSim_Lat - 47.5) < 0.0000001)
+                   Assert.Equal(47.5, Sim.Lat, 7)
                End Sub)
     End Sub
 
