@@ -336,8 +336,8 @@ Module FS9_Compiler
         Next
         Do While listNodes_QMV1.Count >= nNODES_IN_TRIANGLE + 1
             indexLargestNode = 0
-            For index = 1 To nNODES_IN_TRIANGLE
-                ' Picks the west-most corner (smallest Lon).
+            For index = 1 To listNodes_QMV1.Count - 1
+                ' Picks the west-most corner (smallest Lon), boundary nodes included.
                 If listNodes_QMV1(index).Lon < listNodes_QMV1(indexLargestNode).Lon Then indexLargestNode = index
             Next
             listNodes_QMV2 = New List(Of Node_LWM)

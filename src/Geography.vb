@@ -113,7 +113,7 @@ Module Geography
     Dim fLat, fLon As Double
 
     fLat = (nLat2 - nLat1) * DEG2M
-    fLon = (nLon2 - nLon1) * DEG2NM * Math.Cos((nLat1 + nLat2) / 2)
+    fLon = (nLon2 - nLon1) * DEG2M * Math.Cos((nLat1 + nLat2) / 2 * DEG2RAD)
     CoarseDistance_Deg2M = Math.Sqrt(fLat * fLat + fLon * fLon)
 
     Exit Function
@@ -424,7 +424,7 @@ Module Geography
     '-------------------------------------------------------------------------------
     'Purpose: Convert sexagesimal position to numeric, reverse of FormatPos()
     'In: sPos = Position as string in format N52 21 43.21
-    '    bRadians = Return value in radians, otherwise decimal degrees
+    '    bRadians = sPos holds radians, returned in decimal degrees
     'Out: Position in number format, either in decimals or radians
     '-------------------------------------------------------------------------------
     Dim nPos As Double
@@ -592,7 +592,9 @@ Module Geography
           Next 'j
         End If
       Else
-        bError = False
+        ' Radians are read as degrees are, then converted.
+        bError = Not EvaluatePos(sPos, nPos, nMax, sLead, False)
+        nPos *= DEG2RAD
       End If
 
       If Not bError Then
@@ -684,11 +686,11 @@ Module Geography
     Dim n32 As Integer
     Dim n16 As Short
 
-    ' k64 is 2^63, so exactly +180° falls outside Long and CLng throws OverflowException.
+    ' k64 is 2^63, so exactly +180° falls outside Long; it is the same meridian as -180°.
+    If nRadians * RAD2DEG >= 180 Then nRadians -= 2 * Math.PI
     n = CLng(nRadians * RAD2DEG / 180 * k64)
-    ' This is a floating division, and CInt rounds it to the nearest integer rather than
-    ' truncating.
-    n32 = CInt(n / 4294967296.0#)
+    ' The upper 32 bits, as a shift keeps them.
+    n32 = CInt(n >> 32)
     ' The left shift discards the upper 32 bits. The arithmetic right shift then keeps bits 16–31
     ' of n, sign-extended into a Short.
     n16 = CShort((n << 32) >> 48)

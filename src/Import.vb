@@ -74,14 +74,14 @@ Public Class Import
         End Function
 
         Friend Overloads Sub Dispose() Implements IDisposable.Dispose
-            Me.Dispose()
+            Points.Clear()
             GC.SuppressFinalize(Me)
         End Sub
 
     End Class
 
     ''' <summary>
-    ''' All values are text, parsed by CollectPoints under the current culture. width is never read
+    ''' All values are text, parsed by CollectPoints with a dot for the decimals, whatever the culture. width is never read
     ''' there.
     ''' </summary>
     <Serializable()> _
@@ -104,7 +104,6 @@ Public Class Import
         End Function
 
         Friend Overloads Sub Dispose() Implements IDisposable.Dispose
-            Me.Dispose()
             GC.SuppressFinalize(Me)
         End Sub
     End Class
@@ -749,7 +748,7 @@ Public Class Import
 
             If fileSBX(0).Equals("[Main]") Then
                 fileSBX.RemoveAt(0)
-                Do Until fileSBX(0).StartsWith("[")
+                Do Until fileSBX.Count = 0 OrElse fileSBX(0).StartsWith("[")
                     If fileSBX(0).StartsWith("NoOfLWCIs=", StringComparison.OrdinalIgnoreCase) Then bFSX = True
                     fileSBX.RemoveAt(0)
                 Loop
@@ -855,7 +854,7 @@ Public Class Import
                             ' lands in the lowest bits and bits past 64 are dropped. An
                             ' unparseable field counts as 0.
                             sLine = sLine.Substring(sLine.IndexOf("//"))
-                            sLine = sLine.Substring(0, sLine.Length - 2) 'remove last "/"
+                            sLine = sLine.Substring(0, sLine.Length - 1) 'remove last "/"
                             ID = 0
                             Do Until sLine = ""
                                 iSpace = sLine.LastIndexOf("//")
@@ -866,9 +865,9 @@ Public Class Import
                             importThis.Subtype = ID.ToString
 
                         Else
-                            ' An unknown type skips the rest of the section. Type stays "", so the
-                            ' item is not added.
-                            i00 = i01
+                            ' An unknown type skips the rest of the section, up to the next header.
+                            ' Type stays "", so the item is not added.
+                            i00 = i01 - 1
 
                         End If
 
@@ -1037,8 +1036,8 @@ Public Class Import
                             ' dblLat holds an altitude difference here. The item counts as closed
                             ' only if every consecutive pair is within 0.25, so a For that runs to
                             ' completion leaves nListNode at 0.
-                            dblLat = Math.Abs(Double.Parse(importSegment.Points(nListNode).Alt_M) _
-                                    - Double.Parse(importSegment.Points(nListNode - 1).Alt_M))
+                            dblLat = Math.Abs(Double.Parse(importSegment.Points(nListNode).Alt_M, Globalization.CultureInfo.InvariantCulture) _
+                                    - Double.Parse(importSegment.Points(nListNode - 1).Alt_M, Globalization.CultureInfo.InvariantCulture))
                             If dblLat > 0.25 Then Exit For
                         Next
                         bClosed = (nListNode <= 0)
@@ -1055,9 +1054,10 @@ Public Class Import
                     nodeFlatten = New List(Of Node)
                     For Each importNode In importSegment.Points
                         nodePoint = New Node
-                        nodePoint.Lat = Double.Parse(importNode.Lat)
-                        nodePoint.Lon = Double.Parse(importNode.Lon)
-                        nodePoint.Elev_M = Single.Parse(importNode.Alt_M)
+                        ' The files write numbers with a dot, whatever the culture.
+                        nodePoint.Lat = Double.Parse(importNode.Lat, Globalization.CultureInfo.InvariantCulture)
+                        nodePoint.Lon = Double.Parse(importNode.Lon, Globalization.CultureInfo.InvariantCulture)
+                        nodePoint.Elev_M = Single.Parse(importNode.Alt_M, Globalization.CultureInfo.InvariantCulture)
                         nodePoint.Terrain = guidNode
                         nodeFlatten.Add(nodePoint)
                     Next
@@ -1281,9 +1281,15 @@ Public Class Import
                             ' those two ends.
                             TweakNode(listNodeLists(i01).Nodes(listBase(listBase.Count - 1)), listNodeLists(i03).Nodes(listSurround(listSurround.Count - 1)))
 
+                            ' Each removal moves the later nodes down one, so the indices left are
+                            ' moved with them.
                             Do While listBase.Count > 2
-                                listNodeLists(i01).Nodes.RemoveAt(listBase(1))
+                                Dim iRemoved As Integer = listBase(1)
+                                listNodeLists(i01).Nodes.RemoveAt(iRemoved)
                                 listBase.RemoveAt(1)
+                                For i As Integer = 0 To listBase.Count - 1
+                                    If listBase(i) > iRemoved Then listBase(i) -= 1
+                                Next
                             Loop
 
                             ' New nodes go right after the first shared base vertex. For a 6-node

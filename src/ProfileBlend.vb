@@ -88,7 +88,7 @@ Public Class ProfileBlend
         Dim nSample As Int32
 
         If tbSpacing.Text <> "" Then
-            If Int32.TryParse(tbSpacing.Text, nSample) Then
+            If Int32.TryParse(tbSpacing.Text, nSample) AndAlso nSample > 0 Then
                 ' The entry is in the user's distance units and is stored in metres.
                 nSpacing_M = nSample * Common.k2M_Dist
             Else
@@ -222,8 +222,9 @@ Public Class ProfileBlend
                     ' is more than the default 5, so a node is saved.
                     listProfile.Nodes.Add(nodeLast)
                 Else
-                    'in some strip, so recalc slope across strip
-                    nStrip_Grade += (nSlope - nStrip_Grade) / ((nProfile_Len_M - nStrip_Len_M) / nSpacing_M)
+                    'in some strip, so recalc slope across strip: the mean of its samples
+                    nStrip_Len_M += nSpacing_M
+                    nStrip_Grade += (nSlope - nStrip_Grade) / (nStrip_Len_M / nSpacing_M)
                 End If
                 nodeLast = nodeSim
                 ' Within 1.5 spacings of the baseline end, the next target jumps to the end point
@@ -251,8 +252,10 @@ Public Class ProfileBlend
                     While (iNode_Blend < listNodes(iList_Blend).Nodes.Count)
                         'connected directly to a NODE and thus MUST be PROFILE, so save Elev
                         listProfile.Nodes.Add(nodeSim)
-                        ' The baseline end point is always added, whatever the strip grades are.
+                        ' The baseline end point is always added, whatever the strip grades are,
+                        ' and the next strip's first slope is taken from it.
                         bLastNodeSaved = True
+                        nodeLast = nodeSim
                         'now get ready for next baseline for BLEND
                         'save old end node as new start node
                         nBaseline_Start_Lat = listNodes(iList_Blend).Nodes(iNode_Blend).Lat
@@ -311,7 +314,8 @@ Public Class ProfileBlend
     Private Sub MoveAC()
         Dim nGrade As Double
 
-        nGrade = nProfile_Len_M / nBaseline_Len_M
+        ' A baseline of no length has its start and end at one place.
+        If nBaseline_Len_M > 0 Then nGrade = nProfile_Len_M / nBaseline_Len_M
 
         SetUserACPosn(nBaseline_Start_Lat + (nBaseline_End_Lat - nBaseline_Start_Lat) * nGrade, nBaseline_Start_Lon + (nBaseline_End_Lon - nBaseline_Start_Lon) * nGrade, nBaseline_Hdg, Math.Min(nSim_Alt_M, nSim_GroundElev_M + 10), True, False)
 

@@ -641,7 +641,7 @@ Module Triangulate
 
                                             'trwap order to make sure triangle is wound anticlockwise
                                             If Not PolyWindingIsCCW_LL(tri.nodes) Then
-                                                tri.nodes(2) = nodePrevious
+                                                tri.nodes(2) = nodePrevious2
                                                 tri.nodes(1) = nodeLeft
                                             End If
 

@@ -67,6 +67,10 @@ Public Class FileTests
     <Fact>
     Sub SbxExportsAreImportedBackInBothForms()
         UI.Run(Sub()
+                   ' Written and read with a dot for the decimals where the culture uses a comma.
+                   Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+                   Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+                   Try
                    For Each item In {Main.mnuIE_ExportToSBX_FS9, Main.mnuIE_ExportToSBX_FSX}
                        Sample.Project()
                        Main.mnuNodes_Triangulate.PerformClick()
@@ -74,7 +78,9 @@ Public Class FileTests
                        File.Delete(sPath)
                        UI.Answer("Save|" & sPath)
                        item.PerformClick()
-                       Assert.True(File.Exists(sPath))
+                       Assert.Contains("Lat1=47.497", File.ReadAllLines(sPath))
+                       ' A section of a type not imported does not cost the next one its first line.
+                       If item Is Main.mnuIE_ExportToSBX_FS9 Then File.WriteAllText(sPath, File.ReadAllText(sPath).Replace("[Poly.1]", "[Poly.0]" & vbCrLf & "Name=Road" & vbCrLf & "Type=Road" & vbCrLf & vbCrLf & "[Poly.1]"))
                        Import.bConsolidate = False
                        ' Unsaved changes are not dropped unasked.
                        bNodesChanged = True
@@ -88,7 +94,19 @@ Public Class FileTests
                        Assert.Equal(120, flat.AllElev_M)
                        Assert.Equal(4, flat.Nodes.Count)
                        Assert.Equal(GetTerrainGuid("Grass_Flatten"), flat.Terrain)
+                       Assert.Equal("Flat", flat.Name)
                    Next
+                   Finally
+                       Threading.Thread.CurrentThread.CurrentCulture = culture
+                   End Try
+
+                   ' A file of the main section alone imports nothing, without failing.
+                   Dim sMain As String = Path.Combine(Sample.Folder, "main.sbx")
+                   File.WriteAllText(sMain, "[Main]" & vbCrLf & "NoOfPolys=0" & vbCrLf)
+                   bNodesChanged = False
+                   UI.Answer("Import File", "[close]")
+                   UI.PickRecent(Main.mnuIE_ImportSBX, listProjects_sbx, sMain)
+                   Assert.DoesNotContain(UI.Messages, Function(m) m.StartsWith("[exception]"))
                End Sub)
     End Sub
 
@@ -120,6 +138,33 @@ Public Class FileTests
                    Assert.Equal(-122.297, nodes.Max(Function(n) n.Lon), 3)
                    ' The shared corners are at the same elevation, so none is listed as differing.
                    Assert.Empty(listNodes_ElevDiff)
+               End Sub)
+    End Sub
+
+    ''' <summary>Import's consolidation joins two flattens that share a run of corners into one outline.</summary>
+    <Fact>
+    Sub ImportJoinsFlattensThatShareCorners()
+        UI.Run(Sub()
+                   Dim sText As String = "[Main]" & vbCrLf & "NoOfLWCIs=0" & vbCrLf
+                   Dim rings = {{(47.5, -122.3), (47.5, -122.297), (47.501, -122.297), (47.502, -122.297), (47.503, -122.297), (47.503, -122.3)},
+                                {(47.5, -122.297), (47.5, -122.294), (47.503, -122.294), (47.503, -122.297), (47.502, -122.297), (47.501, -122.297)}}
+                   For i As Integer = 0 To 1
+                       sText &= vbCrLf & "[Poly." & (i + 1) & "]" & vbCrLf & "Name=Part" & i & vbCrLf & "Type=FLX" & vbCrLf & "Guid=" & GetTerrainGuid("Grass_Flatten").ToString("B") & vbCrLf
+                       For j As Integer = 0 To 5
+                           sText &= String.Format(Globalization.CultureInfo.InvariantCulture, "Lat{0}={1}{3}Lon{0}={2}{3}Alt{0}=120{3}", j + 1, rings(i, j).Item1, rings(i, j).Item2, vbCrLf)
+                       Next
+                   Next
+                   Dim sPath As String = Path.Combine(Sample.Folder, "parts.sbx")
+                   File.WriteAllText(sPath, sText)
+                   bNodesChanged = False
+                   Import.bConsolidate = True
+                   UI.Answer("Import File")
+                   UI.PickRecent(Main.mnuIE_ImportSBX, listProjects_sbx, sPath)
+                   Import.bConsolidate = False
+                   Dim flat As Nodelist2 = listNodes.Single(Function(l) l.Nodes.Count > 0)
+                   Assert.Equal(6, flat.Nodes.Count)
+                   Assert.True(PolyWindingIsCCW_LL(flat.Nodes))
+                   Assert.All({(47.5, -122.3), (47.5, -122.297), (47.5, -122.294), (47.503, -122.294), (47.503, -122.297), (47.503, -122.3)}, Sub(c) Assert.Contains(flat.Nodes, Function(n) Math.Abs(n.Lat - c.Item1) < 0.000001 AndAlso Math.Abs(n.Lon - c.Item2) < 0.000001))
                End Sub)
     End Sub
 

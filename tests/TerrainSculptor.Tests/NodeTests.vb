@@ -21,6 +21,12 @@ Public Class NodeTests
                    Assert.Equal(0.02 * 0.02 - 0.006 * 0.006, listTriangles.Sum(Function(t) Area(t)), 9)
                    Assert.All(listTriangles, Sub(t) Assert.True(Area(t) > 0))
                    Assert.Equal("Flat", listPolys.Single.Name)
+
+                   ' Triangles take a flatten's corners at the flatten's elevation.
+                   Sample.Project()
+                   listNodes(0).AllElev_M = 125
+                   Main.mnuNodes_Triangulate.PerformClick()
+                   Assert.All(listTriangles.SelectMany(Function(t) t.nodes).Where(Function(n) listNodes(0).Nodes.Exists(Function(c) c.Lat = n.Lat AndAlso c.Lon = n.Lon)), Sub(n) Assert.Equal(125, n.Elev_M))
                End Sub)
     End Sub
 
