@@ -1,5 +1,6 @@
 ' STAND-IN: not the SDK's shp2vec. It reads the polygon shapefiles in a folder, each shape's points
-' as (longitude, latitude, altitude in metres) and its "Guid" attribute as the terrain type, and
+' as (longitude, latitude, altitude in metres) and its "Guid" attribute as the terrain type (a ring
+' of no area, such as a triangle of three points in line, covers nothing and is left out), and
 ' writes them into that folder as CVX<name>.bgl, in this layout (little-endian):
 '   4 bytes     01 02 92 19 (the start of an FSX .bgl file)
 '   Int32       number of polygons; then for each polygon:
@@ -22,7 +23,7 @@ Module Shp2Vec
         End If
         Dim listPolys As New List(Of Tuple(Of Guid, Coordinate()))
         For Each sFile As String In Directory.GetFiles(args(0), "*.shp")
-            For Each feature In Shapefile.ReadAllFeatures(sFile)
+            For Each feature In Shapefile.ReadAllFeatures(sFile, New Shapefiles.Readers.ShapefileReaderOptions With {.GeometryBuilderMode = Shapefiles.Readers.GeometryBuilderMode.QuickFixInvalidShapes})
                 Dim guidTerrain As Guid = Guid.Parse(CStr(feature.Attributes("Guid")))
                 For i As Integer = 0 To feature.Geometry.NumGeometries - 1
                     Dim ring As Coordinate() = CType(feature.Geometry.GetGeometryN(i), Polygon).ExteriorRing.Coordinates
