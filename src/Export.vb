@@ -91,7 +91,7 @@ Friend Module Export
         Else
             listFile.Add("ClassGridVIEW=0")
         End If
-        listFile.Add("LatDispCenter=" & nLat_Ctr.ToString(Globalization.CultureInfo.InvariantCulture) & vbCrLf & "LonDispCenter=" & nLon_Ctr.ToString(Globalization.CultureInfo.InvariantCulture))
+        listFile.Add("LatDispCenter=" & nLat_Ctr.ToString(CultureInfo.InvariantCulture) & vbCrLf & "LonDispCenter=" & nLon_Ctr.ToString(CultureInfo.InvariantCulture))
         listFile.Add("Zoom=13")
 
         'Iterate through lines
@@ -121,7 +121,7 @@ Friend Module Export
                 Dim sPtIndx As String = (indxNode + 1).ToString
 
                 ' Each entry holds three lines, with keys numbered from 1 to match NoOfPoints.
-                listFile.Add("Lat" & sPtIndx & "=" & nodeSel.Lat.ToString(Globalization.CultureInfo.InvariantCulture) & vbCrLf & "Lon" & sPtIndx & "=" & nodeSel.Lon.ToString(Globalization.CultureInfo.InvariantCulture) & vbCrLf & "Alt" & sPtIndx & "=" & nodeSel.Elev_M.ToString(Globalization.CultureInfo.InvariantCulture))
+                listFile.Add("Lat" & sPtIndx & "=" & nodeSel.Lat.ToString(CultureInfo.InvariantCulture) & vbCrLf & "Lon" & sPtIndx & "=" & nodeSel.Lon.ToString(CultureInfo.InvariantCulture) & vbCrLf & "Alt" & sPtIndx & "=" & nodeSel.Elev_M.ToString(CultureInfo.InvariantCulture))
 
                 If Not bFSX Then
                     ' Strict comparisons keep the earliest point on ties. For elevations 10, 30,
@@ -146,7 +146,7 @@ Friend Module Export
             Else
                 ' The field order is max elevation, min elevation, point of max, then point of
                 ' min.
-                sLine &= "Type=LWM//Flatten//" & nAlt.ToString(Globalization.CultureInfo.InvariantCulture) & "//" & nAltMin.ToString(Globalization.CultureInfo.InvariantCulture) & "//" & nIndxPolyMax.ToString & "//" & nIndxPolyMin.ToString & vbCrLf & "Color=" & nColorLineStart.ToString
+                sLine &= "Type=LWM//Flatten//" & nAlt.ToString(CultureInfo.InvariantCulture) & "//" & nAltMin.ToString(CultureInfo.InvariantCulture) & "//" & nIndxPolyMax.ToString & "//" & nIndxPolyMin.ToString & vbCrLf & "Color=" & nColorLineStart.ToString
             End If
 
             'Insert the shape header ahead of its points
@@ -183,7 +183,7 @@ Friend Module Export
 
                 'Process each of the points in this line
                 Dim sPtIndx As String = (indxNode + 1).ToString
-                listFile.Add("Lat" & sPtIndx & "=" & nodeSel.Lat.ToString(Globalization.CultureInfo.InvariantCulture) & vbCrLf & "Lon" & sPtIndx & "=" & nodeSel.Lon.ToString(Globalization.CultureInfo.InvariantCulture) & vbCrLf & "Alt" & sPtIndx & "=" & nodeSel.Elev_M.ToString(Globalization.CultureInfo.InvariantCulture))
+                listFile.Add("Lat" & sPtIndx & "=" & nodeSel.Lat.ToString(CultureInfo.InvariantCulture) & vbCrLf & "Lon" & sPtIndx & "=" & nodeSel.Lon.ToString(CultureInfo.InvariantCulture) & vbCrLf & "Alt" & sPtIndx & "=" & nodeSel.Elev_M.ToString(CultureInfo.InvariantCulture))
 
                 If Not bFSX Then
                     If nodeSel.Elev_M > nAlt Then
@@ -205,7 +205,7 @@ Friend Module Export
             If bFSX Then
                 sLine &= "Type=FLX" & vbCrLf & "Guid=" & guidTerrain.ToString("B").ToUpper & vbCrLf & "Color=" & nColorLineStart.ToString("x6") & "00" & vbCrLf & "NoOfChilds=0"
             Else
-                sLine &= "Type=LWM//Flatten//" & nAlt.ToString(Globalization.CultureInfo.InvariantCulture) & "//" & nAltMin.ToString(Globalization.CultureInfo.InvariantCulture) & "//" & nIndxPolyMax.ToString & "//" & nIndxPolyMin.ToString & vbCrLf & "Color=" & nColorLineStart.ToString
+                sLine &= "Type=LWM//Flatten//" & nAlt.ToString(CultureInfo.InvariantCulture) & "//" & nAltMin.ToString(CultureInfo.InvariantCulture) & "//" & nIndxPolyMax.ToString & "//" & nIndxPolyMin.ToString & vbCrLf & "Color=" & nColorLineStart.ToString
 
             End If
 

@@ -81,8 +81,8 @@ Public Class Import
     End Class
 
     ''' <summary>
-    ''' All values are text, parsed by CollectPoints with a dot for the decimals, whatever the culture. width is never read
-    ''' there.
+    ''' All values are text, parsed by CollectPoints with a dot for the decimals, whatever the
+    ''' culture. width is never read there.
     ''' </summary>
     <Serializable()> _
     Friend Class importPoint
@@ -1036,8 +1036,8 @@ Public Class Import
                             ' dblLat holds an altitude difference here. The item counts as closed
                             ' only if every consecutive pair is within 0.25, so a For that runs to
                             ' completion leaves nListNode at 0.
-                            dblLat = Math.Abs(Double.Parse(importSegment.Points(nListNode).Alt_M, Globalization.CultureInfo.InvariantCulture) _
-                                    - Double.Parse(importSegment.Points(nListNode - 1).Alt_M, Globalization.CultureInfo.InvariantCulture))
+                            dblLat = Math.Abs(Double.Parse(importSegment.Points(nListNode).Alt_M, CultureInfo.InvariantCulture) _
+                                    - Double.Parse(importSegment.Points(nListNode - 1).Alt_M, CultureInfo.InvariantCulture))
                             If dblLat > 0.25 Then Exit For
                         Next
                         bClosed = (nListNode <= 0)
@@ -1055,9 +1055,9 @@ Public Class Import
                     For Each importNode In importSegment.Points
                         nodePoint = New Node
                         ' The files write numbers with a dot, whatever the culture.
-                        nodePoint.Lat = Double.Parse(importNode.Lat, Globalization.CultureInfo.InvariantCulture)
-                        nodePoint.Lon = Double.Parse(importNode.Lon, Globalization.CultureInfo.InvariantCulture)
-                        nodePoint.Elev_M = Single.Parse(importNode.Alt_M, Globalization.CultureInfo.InvariantCulture)
+                        nodePoint.Lat = Double.Parse(importNode.Lat, CultureInfo.InvariantCulture)
+                        nodePoint.Lon = Double.Parse(importNode.Lon, CultureInfo.InvariantCulture)
+                        nodePoint.Elev_M = Single.Parse(importNode.Alt_M, CultureInfo.InvariantCulture)
                         nodePoint.Terrain = guidNode
                         nodeFlatten.Add(nodePoint)
                     Next
@@ -1287,8 +1287,8 @@ Public Class Import
                                 Dim iRemoved As Integer = listBase(1)
                                 listNodeLists(i01).Nodes.RemoveAt(iRemoved)
                                 listBase.RemoveAt(1)
-                                For i As Integer = 0 To listBase.Count - 1
-                                    If listBase(i) > iRemoved Then listBase(i) -= 1
+                                For i04 = 0 To listBase.Count - 1
+                                    If listBase(i04) > iRemoved Then listBase(i04) -= 1
                                 Next
                             Loop
 

@@ -254,13 +254,14 @@ Public Module Nodes
       Node_ClearSelections()
       For iNode = 0 To undos(0).Nodes.Count - 1
         ' The group's first step starts a new entry, the later ones join it.
+        Dim bJoin As Boolean = bGroup And iNode > 0
         If iNode_Curr >= 0 Then
-          Node_AddInsertUpdate(list, iNode_Curr, undos(0).Nodes(iNode), bUndo, bGroup And iNode > 0)
+          Node_AddInsertUpdate(list, iNode_Curr, undos(0).Nodes(iNode), bUndo, bJoin)
         ElseIf undos(0).Nodes(iNode) IsNot Nothing Then
-          Node_AddInsertUpdate(list, iNode_Curr, undos(0).Nodes(iNode), bUndo, bGroup And iNode > 0)
+          Node_AddInsertUpdate(list, iNode_Curr, undos(0).Nodes(iNode), bUndo, bJoin)
         Else
           iNode_Delete = iNode_Curr : If iNode_Delete < 0 Then iNode_Delete = -iNode_Delete - 1
-          Node_Delete(list, iNode_Delete, bUndo, bGroup And iNode > 0)
+          Node_Delete(list, iNode_Delete, bUndo, bJoin)
         End If
         If iNode_Curr < 0 Then iNode_Curr = iNode_Curr - 1 Else iNode_Curr = iNode_Curr + 1
       Next iNode

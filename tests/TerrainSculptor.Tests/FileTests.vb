@@ -71,31 +71,31 @@ Public Class FileTests
                    Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
                    Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
                    Try
-                   For Each item In {Main.mnuIE_ExportToSBX_FS9, Main.mnuIE_ExportToSBX_FSX}
-                       Sample.Project()
-                       Main.mnuNodes_Triangulate.PerformClick()
-                       Dim sPath As String = Path.Combine(Sample.Folder, item.Name & ".sbx")
-                       File.Delete(sPath)
-                       UI.Answer("Save|" & sPath)
-                       item.PerformClick()
-                       Assert.Contains("Lat1=47.497", File.ReadAllLines(sPath))
-                       ' A section of a type not imported does not cost the next one its first line.
-                       If item Is Main.mnuIE_ExportToSBX_FS9 Then File.WriteAllText(sPath, File.ReadAllText(sPath).Replace("[Poly.1]", "[Poly.0]" & vbCrLf & "Name=Road" & vbCrLf & "Type=Road" & vbCrLf & vbCrLf & "[Poly.1]"))
-                       Import.bConsolidate = False
-                       ' Unsaved changes are not dropped unasked.
-                       bNodesChanged = True
-                       UI.Answer("No")
-                       UI.PickRecent(Main.mnuIE_ImportSBX, listProjects_sbx, sPath)
-                       Assert.Equal(2, listNodes.Count)
-                       UI.Answer("Yes", "Import File")
-                       UI.PickRecent(Main.mnuIE_ImportSBX, listProjects_sbx, sPath)
-                       Assert.Contains("Import of " & item.Name & ".sbx", Main.Text)
-                       Dim flat As Nodelist2 = listNodes.Single(Function(l) l.Type = LineType.Contour And l.Flat)
-                       Assert.Equal(120, flat.AllElev_M)
-                       Assert.Equal(4, flat.Nodes.Count)
-                       Assert.Equal(GetTerrainGuid("Grass_Flatten"), flat.Terrain)
-                       Assert.Equal("Flat", flat.Name)
-                   Next
+                       For Each item In {Main.mnuIE_ExportToSBX_FS9, Main.mnuIE_ExportToSBX_FSX}
+                           Sample.Project()
+                           Main.mnuNodes_Triangulate.PerformClick()
+                           Dim sPath As String = Path.Combine(Sample.Folder, item.Name & ".sbx")
+                           File.Delete(sPath)
+                           UI.Answer("Save|" & sPath)
+                           item.PerformClick()
+                           Assert.Contains("Lat1=47.497", File.ReadAllLines(sPath))
+                           ' A section of a type not imported does not cost the next one its first line.
+                           If item Is Main.mnuIE_ExportToSBX_FS9 Then File.WriteAllText(sPath, File.ReadAllText(sPath).Replace("[Poly.1]", "[Poly.0]" & vbCrLf & "Name=Road" & vbCrLf & "Type=Road" & vbCrLf & vbCrLf & "[Poly.1]"))
+                           Import.bConsolidate = False
+                           ' Unsaved changes are not dropped unasked.
+                           bNodesChanged = True
+                           UI.Answer("No")
+                           UI.PickRecent(Main.mnuIE_ImportSBX, listProjects_sbx, sPath)
+                           Assert.Equal(2, listNodes.Count)
+                           UI.Answer("Yes", "Import File")
+                           UI.PickRecent(Main.mnuIE_ImportSBX, listProjects_sbx, sPath)
+                           Assert.Contains("Import of " & item.Name & ".sbx", Main.Text)
+                           Dim flat As Nodelist2 = listNodes.Single(Function(l) l.Type = LineType.Contour And l.Flat)
+                           Assert.Equal(120, flat.AllElev_M)
+                           Assert.Equal(4, flat.Nodes.Count)
+                           Assert.Equal(GetTerrainGuid("Grass_Flatten"), flat.Terrain)
+                           Assert.Equal("Flat", flat.Name)
+                       Next
                    Finally
                        Threading.Thread.CurrentThread.CurrentCulture = culture
                    End Try
