@@ -30,6 +30,17 @@ Public Module UI
         End Get
     End Property
 
+    ''' <summary>Releases the windows, then ends the window thread and waits for it.</summary>
+    Private Sub EndWindowThread(sender As Object, e As EventArgs)
+        ctlInvoke.Invoke(New Action(Sub()
+                                        For Each f As Form In Application.OpenForms.Cast(Of Form).ToList
+                                            f.Dispose()
+                                        Next
+                                        Application.ExitThread()
+                                    End Sub))
+        thread.Join()
+    End Sub
+
     ''' <summary>
     ''' Runs the action on the window thread. The program is started first if it is not running.
     ''' </summary>
@@ -54,15 +65,7 @@ Public Module UI
             ' Before the test domain unloads, the windows are released and the window thread ends:
             ' Mono then finalizes every object, and GDI+ objects still drawn with by a running
             ' window thread were freed twice, which brought the test host down.
-            AddHandler AppDomain.CurrentDomain.DomainUnload, Sub()
-                                                                 ctlInvoke.Invoke(New Action(Sub()
-                                                                                                 For Each f As Form In Application.OpenForms.Cast(Of Form).ToList
-                                                                                                     f.Dispose()
-                                                                                                 Next
-                                                                                                 Application.ExitThread()
-                                                                                             End Sub))
-                                                                 thread.Join()
-                                                             End Sub
+            AddHandler AppDomain.CurrentDomain.DomainUnload, AddressOf EndWindowThread
         End If
         Dim exCaught As Exception = Nothing, sDialogs As String = ""
         ctlInvoke.Invoke(New Action(Sub()
