@@ -233,17 +233,17 @@ Module Communications_SimConnect
 
     Friend Sub PauseUserAC_SimConnect(ByVal nPause As Integer)
         If (fsx_simconnect Is Nothing) = False Then
-            Dim Event_Freeze_Life As Event_ID
+            Dim eventPause As Event_ID
             ' 0 unpauses and a positive value pauses. A negative value pauses only when
             ' bPauseAfterSlew is set; otherwise nothing is sent.
             If nPause = 0 Then
-                Event_Freeze_Life = Event_ID.PAUSE_OFF
+                eventPause = Event_ID.PAUSE_OFF
             ElseIf nPause > 0 Or bPauseAfterSlew Then
-                Event_Freeze_Life = Event_ID.PAUSE_ON
+                eventPause = Event_ID.PAUSE_ON
             Else
                 Exit Sub
             End If
-            fsx_simconnect.TransmitClientEvent(0, Event_Freeze_Life, 0, Group_ID.GROUP_1, Microsoft.FlightSimulator.SimConnect.SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
+            fsx_simconnect.TransmitClientEvent(0, eventPause, 0, Group_ID.GROUP_1, Microsoft.FlightSimulator.SimConnect.SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
         End If
     End Sub
 
@@ -286,8 +286,6 @@ Module Communications
     Private nAlt_Prev As Double
 
 #Region "Win32 API declarations"
-
-    Const WM_KEYDOWN As Integer = &H100 '256
 
     <DllImport("kernel32.dll", SetLastError:=True)> _
     Public Function LoadLibrary(ByVal lpFileName As String) As IntPtr
@@ -393,9 +391,7 @@ Module Communications
             'determine version
             FSUIPCConnection.Process()
 
-            ' The Process call above fills fsuipcFSVersion. This local hides the module-level
-            ' sVersion, which only the window search in the Catch sets.
-            Dim sVersion As String
+            ' The Process call above fills fsuipcFSVersion.
             If fsuipcFSVersion.Value = 7 Then
                 sVersion = "FS9"
             ElseIf fsuipcFSVersion.Value = 8 Then
@@ -445,23 +441,21 @@ Module Communications
 
 
     Private Function EnumWindowsProc_FS(ByVal hWnd As Integer, ByVal lParam As Integer) As Boolean
-        Dim sSimVersion As String = ""
-        Dim ptr As IntPtr = Marshal.AllocHGlobal(WM_KEYDOWN)
+        Dim sWindowText As String = ""
 
         ' One extra character leaves room for the terminating null that GetWindowText writes.
-        sSimVersion = sSimVersion.PadRight(GetWindowTextLength(hWnd) + 1)
-        If GetWindowText(hWnd, sSimVersion, sSimVersion.Length) Then
-            GetWindowText(hWnd, sSimVersion, 254)
-            If sSimVersion.StartsWith("Microsoft Flight Simulator 2004", StringComparison.OrdinalIgnoreCase) Then
+        sWindowText = sWindowText.PadRight(GetWindowTextLength(hWnd) + 1)
+        If GetWindowText(hWnd, sWindowText, sWindowText.Length) Then
+            GetWindowText(hWnd, sWindowText, 254)
+            If sWindowText.StartsWith("Microsoft Flight Simulator 2004", StringComparison.OrdinalIgnoreCase) Then
                 sVersion = "FS9"
-            ElseIf sSimVersion.StartsWith("Microsoft Flight Simulator X", StringComparison.OrdinalIgnoreCase) Then
+            ElseIf sWindowText.StartsWith("Microsoft Flight Simulator X", StringComparison.OrdinalIgnoreCase) Then
                 sVersion = "FSX"
-            ElseIf sSimVersion.StartsWith("Lockheed Martin" & Chr(174).ToString & " Prepar3D", StringComparison.OrdinalIgnoreCase) Then
+            ElseIf sWindowText.StartsWith("Lockheed Martin" & Chr(174).ToString & " Prepar3D", StringComparison.OrdinalIgnoreCase) Then
                 sVersion = "P3D"
             End If
 
         End If
-        Marshal.FreeHGlobal(ptr)
 
         'finished if we have a version, else continue with enumeration
         Return sVersion = ""
@@ -633,11 +627,11 @@ Module Communications
         MainPanel.MakeTitle()
     End Sub
 
-    Friend Sub PauseUserAC(ByVal fFlag As Integer)  ' true/false
+    Friend Sub PauseUserAC(ByVal nPause As Integer)
         If bSimConnect Then
-            PauseUserAC_SimConnect(fFlag)
+            PauseUserAC_SimConnect(nPause)
         Else
-            PauseUserAC_FSUIPC(fFlag)
+            PauseUserAC_FSUIPC(nPause)
         End If
         ' Lets the window process pending messages, including the sim's, before returning.
         Application.DoEvents()
@@ -732,8 +726,6 @@ Module Communications
             ' A heading of exactly 180 is not written, which leaves the sim's heading unchanged.
             If Not nHdg = 180 Then
                 fsuipcHeading.Value = nHdg / K_FSUIPC_HDG2DEG
-            Else
-                nHdg = Integer.MaxValue
             End If
             fsuipcAltitude.Value = nAlt_M / K_FSUIPC_ALT2M
 
