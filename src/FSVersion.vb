@@ -17,7 +17,7 @@ Module FSVersion
     Friend FSVER_STR() As String = {"FS9", "FSX", "FSX:SE", "P3Dv1", "P3Dv2", "P3Dv3", "P3Dv4", "P3Dv5", "P3Dv6", "P3Dv7", "P3Dv8", "P3Dv9"}
     Friend FSVER_STR_ABV() As String = {"FS9", "FSX", "SE", "PV1", "PV2", "PV3", "PV4", "PV5", "PV6", "PV7", "PV8", "PV9"}
     Friend sPathFS(FSVER_ALL - 1), sBaseFolderFS(FSVER_ALL - 1), sPath_CfgFS(FSVER_ALL - 1), sPath_BGLComp(FSVER_ALL - 1), sPath_SDK(FSVER_ALL - 1), sPath_Shp2Vec(FSVER_ALL - 1) As String
-    Private fFSVer As Integer = -1
+    Private fFSVer As Integer = FSVER_NONE
     Private Const INI_VERSION_P3D As String = "Target P3D FSVER"
     Friend bMsgIssued_SL As Boolean = False
 
@@ -30,7 +30,7 @@ Module FSVersion
     Friend Function FindFSVersions() As Boolean
         Dim sReg() As String
         Dim sRegKeys(,) As String = New String(FSVER_ALL - 1, 2) {}
-        Dim [iF] As Integer
+        Dim iFSVer As Integer
 
         FindFSVersions = False
 
@@ -49,48 +49,48 @@ Module FSVersion
 
         sReg = New String() {"Flight Simulator\10.0", "AppPath", "FSX.exe"}
 
-        For [iF] = FSVER_FS9 To FSVER_PV9
-            If sBaseFolderFS([iF]) = "" Or Not FileExists(sBaseFolderFS([iF]) & "\" & sRegKeys([iF], 2), False) Then
-                sBaseFolderFS([iF]) = GetRegItem(sRegKeys([iF], 0), sRegKeys([iF], 1), True, False, sRegKeys([iF], 2))
+        For iFSVer = FSVER_FS9 To FSVER_PV9
+            If sBaseFolderFS(iFSVer) = "" Or Not FileExists(sBaseFolderFS(iFSVer) & "\" & sRegKeys(iFSVer, 2), False) Then
+                sBaseFolderFS(iFSVer) = GetRegItem(sRegKeys(iFSVer, 0), sRegKeys(iFSVer, 1), True, False, sRegKeys(iFSVer, 2))
                 ' SE falls back to the FSX key's AppPath only when neither SE nor FSX was found,
                 ' so a folder already taken by FSX is not also listed as SE. PV4 and later also
                 ' try AppPath when SetupPath gives nothing.
-                If [iF] = FSVER_SE And sBaseFolderFS([iF]) = "" And sBaseFolderFS(FSVER_FSX) = "" Then
-                    sBaseFolderFS([iF]) = GetRegItem(sReg(0), sReg(1), True, False, sReg(2))
-                ElseIf [iF] >= FSVER_PV4 And sBaseFolderFS([iF]) = "" Then
-                    sBaseFolderFS([iF]) = GetRegItem(sRegKeys([iF], 0), "AppPath", True, False, sRegKeys([iF], 2))
+                If iFSVer = FSVER_SE And sBaseFolderFS(iFSVer) = "" And sBaseFolderFS(FSVER_FSX) = "" Then
+                    sBaseFolderFS(iFSVer) = GetRegItem(sReg(0), sReg(1), True, False, sReg(2))
+                ElseIf iFSVer >= FSVER_PV4 And sBaseFolderFS(iFSVer) = "" Then
+                    sBaseFolderFS(iFSVer) = GetRegItem(sRegKeys(iFSVer, 0), "AppPath", True, False, sRegKeys(iFSVer, 2))
                 End If
             End If
 
-            sPathFS([iF]) = sBaseFolderFS([iF])
-            If sPathFS([iF]) <> "" Then
+            sPathFS(iFSVer) = sBaseFolderFS(iFSVer)
+            If sPathFS(iFSVer) <> "" Then
                 ' Stored paths are kept while they still exist. The SDK must be resolved before
                 ' the compiler and shp2vec, because both are built from sPath_SDK(iF).
-                If Not FileExists(sPath_CfgFS([iF])) Then sPath_CfgFS([iF]) = GetFSCfgFilePath([iF])
-                If Not FolderExists(sPath_SDK([iF])) Then sPath_SDK([iF]) = GetPathToSDK([iF])
-                If Not FileExists(sPath_BGLComp([iF])) Then sPath_BGLComp([iF]) = GetCompilerPath_Version([iF])
-                If Not FileExists(sPath_Shp2Vec([iF])) Then sPath_Shp2Vec([iF]) = GetShp2Vec([iF])
+                If Not FileExists(sPath_CfgFS(iFSVer)) Then sPath_CfgFS(iFSVer) = GetFSCfgFilePath(iFSVer)
+                If Not FolderExists(sPath_SDK(iFSVer)) Then sPath_SDK(iFSVer) = GetPathToSDK(iFSVer)
+                If Not FileExists(sPath_BGLComp(iFSVer)) Then sPath_BGLComp(iFSVer) = GetCompilerPath_Version(iFSVer)
+                If Not FileExists(sPath_Shp2Vec(iFSVer)) Then sPath_Shp2Vec(iFSVer) = GetShp2Vec(iFSVer)
                 FindFSVersions = True
             Else
                 ' Clears the derived paths of an edition that is not installed, so values read
                 ' from the ini do not outlive it.
-                sPath_CfgFS([iF]) = ""
-                sPath_SDK([iF]) = ""
-                sPath_BGLComp([iF]) = ""
-                sPath_Shp2Vec([iF]) = ""
+                sPath_CfgFS(iFSVer) = ""
+                sPath_SDK(iFSVer) = ""
+                sPath_BGLComp(iFSVer) = ""
+                sPath_Shp2Vec(iFSVer) = ""
             End If
 
-            ' [iF] < FSVER_P3D covers FSX, SE and PV1. When one of these resolved to the same
+            ' iFSVer < FSVER_P3D covers FSX, SE and PV1. When one of these resolved to the same
             ' folder as FS9, FS9 is cleared so that folder is offered only as the later edition.
-            If [iF] >= FSVER_FSX And [iF] < FSVER_P3D AndAlso sPathFS(0).Equals(sPathFS([iF]), StringComparison.OrdinalIgnoreCase) Then
-                sPathFS(0) = ""
-                sBaseFolderFS(0) = ""
+            If iFSVer >= FSVER_FSX And iFSVer < FSVER_P3D AndAlso sPathFS(FSVER_FS9).Equals(sPathFS(iFSVer), StringComparison.OrdinalIgnoreCase) Then
+                sPathFS(FSVER_FS9) = ""
+                sBaseFolderFS(FSVER_FS9) = ""
             End If
         Next
     End Function
 
-    Delegate Function MyDelegateCallBack(ByVal hwnd As Integer, ByVal lParam As Integer) As Boolean
-    Declare Function EnumWindows Lib "User32" (ByVal x As MyDelegateCallBack, ByVal y As Integer) As Integer
+    Delegate Function EnumWindowsCallBack(ByVal hwnd As Integer, ByVal lParam As Integer) As Boolean
+    Declare Function EnumWindows Lib "User32" (ByVal lpEnumFunc As EnumWindowsCallBack, ByVal lParam As Integer) As Integer
     Declare Auto Function GetClassName Lib "User32" (ByVal hWnd As Int32, ByVal lpClassName As StringBuilder, ByVal nMaxCount As Int32) As Int32
     Declare Auto Function GetWindowText Lib "User32" (ByVal hWnd As Int32, ByVal lpString As StringBuilder, ByVal nMaxCount As Int32) As Int32
     ''' <summary>
@@ -99,32 +99,29 @@ Module FSVersion
     ''' fFSVer holds an edition, or on an error.
     ''' </summary>
     Public Function EnumWindowProc(ByVal hWnd As Integer, ByVal lParam As Integer) As Boolean
-        Dim sbClassWindow As New StringBuilder(255)
+        Dim sbClassName As New StringBuilder(255)
         Dim sbWindowTitle As New StringBuilder(255)
         Dim sFilter As String = "Lockheed Martin" & Chr(174).ToString & " Prepar3D" & Chr(174).ToString
-        Dim ex As Exception
 
         Try
-            ' sbClassWindow receives the window text and sbWindowTitle the class name. The tests
-            ' below read sbClassWindow.
-            GetClassName(hWnd, sbWindowTitle, 255)
-            GetWindowText(hWnd, sbClassWindow, 255)
+            GetClassName(hWnd, sbClassName, 255)
+            GetWindowText(hWnd, sbWindowTitle, 255)
 
-            If sbClassWindow.ToString.StartsWith("Microsoft Flight Simulator X", StringComparison.OrdinalIgnoreCase) Then
+            If sbWindowTitle.ToString.StartsWith("Microsoft Flight Simulator X", StringComparison.OrdinalIgnoreCase) Then
                 fFSVer = FSVER_FSX ' Does not register FSVER_SE or PVx
-            ElseIf sbClassWindow.ToString.StartsWith(sFilter, StringComparison.OrdinalIgnoreCase) Then
-                If sbClassWindow.Length = sFilter.Length Then
+            ElseIf sbWindowTitle.ToString.StartsWith(sFilter, StringComparison.OrdinalIgnoreCase) Then
+                If sbWindowTitle.Length = sFilter.Length Then
                     fFSVer = FSVER_PV1
                 Else
                     ' The two characters after sFilter are skipped and the number after them is
                     ' read. For example, sFilter followed by " v4" gives Val("4") = 4, and 4 + 4 -
                     ' 2 = 6, which is FSVER_PV4. A text exactly equal to sFilter is v1.
-                    fFSVer = FSVER_P3D + CInt(Val(sbClassWindow.ToString.Substring(sFilter.Length + 2))) - 2
+                    fFSVer = FSVER_P3D + CInt(Val(sbWindowTitle.ToString.Substring(sFilter.Length + 2))) - 2
                 End If
             End If
 
             Return fFSVer = FSVER_NONE
-        Catch ex
+        Catch ex As Exception
             MsgBox(ex.Message)
             Return False
         End Try
@@ -253,7 +250,7 @@ Module FSVersion
         Dim Comp As New Process
         Dim sError As String = "", sOutput As String = ""
 
-        If fFSVer <> -1 Then
+        If fFSVer <> FSVER_NONE Then
             Comp.StartInfo.FileName = CurrentCompilerPath(fFSVer)
             If Not (FileExists(Comp.StartInfo.FileName, False)) Then Comp.StartInfo.FileName = GetCompilerPath_User(fFSVer)
             If Comp.StartInfo.FileName <> "" Then
@@ -449,7 +446,7 @@ NextAttempt:
             listACTopFolders.Clear()
         End If
         If fFSVer = FSVER_FS9 Then
-            listACTopFolders.Add(sPathFS(0) & "\Aircraft")
+            listACTopFolders.Add(sPathFS(FSVER_FS9) & "\Aircraft")
         Else ' FSX & Prepar3D should read from cfg
             listACTopFolders.AddRange(GetCfgData(sPath_CfgFS(fFSVer), "Main", New String() {"SimObjectPaths."}, fFSVer))
             If fFSVer >= FSVER_PV2 Then
@@ -650,7 +647,7 @@ NextAttempt:
 
         For iI = 0 To controls.Count - 1
             If Not (controls(iI).value Is Nothing) Then
-                If controls(iI).fsver <> -1 Then
+                If controls(iI).fsver <> FSVER_NONE Then
                     controls(iI).value(controls(iI).fsver) = GetIniVar(label & FSControls_MakeFSVerString(controls(iI).fsver) & suffix, list)
                 Else
                     If Not (controls(iI).rb Is Nothing) Then
@@ -669,7 +666,7 @@ NextAttempt:
 
         For iI = 0 To controls.Count - 1
             If Not (controls(iI).value Is Nothing) Then
-                If controls(iI).fsver <> -1 Then
+                If controls(iI).fsver <> FSVER_NONE Then
                     list.Add(label & FSControls_MakeFSVerString(controls(iI).fsver) & suffix & "=" & controls(iI).value(controls(iI).fsver))
                 Else
                     If Not (controls(iI).rb Is Nothing) Then
@@ -936,7 +933,7 @@ NextItem:
 
         Dim listAltered() As String = Nothing
         Dim fSuccess As Boolean = False, sDetail As String = ""
-        Dim iMaxArea As Integer, iMaxLayer As Integer, iArea As Integer, iDel As Integer, iMdl As Integer
+        Dim iMaxArea As Integer, iMaxLayer As Integer, iArea As Integer, iDel As Integer, iLine As Integer
         Dim sLine As String, sText As String
         Dim sRemote As String, iI As Integer, sPath_CfgSL As String, sRoot As String
 
@@ -959,24 +956,24 @@ NextItem:
                     sText = GetStringValue(sLine, False)
                     ' This is a prefix test, so areas for subfolders of sLocal match too.
                     If sText.StartsWith(sLocal, StringComparison.OrdinalIgnoreCase) OrElse (sRoot & "\" & sText).StartsWith(sLocal, StringComparison.OrdinalIgnoreCase) Then
-                        iMdl = iArea + 1
-                        Do While iMdl < listAltered.Count AndAlso Not listAltered(iMdl).TrimStart(New Char() {}).StartsWith("[Area.", StringComparison.OrdinalIgnoreCase)
-                            If listAltered(iMdl).TrimStart(New Char() {}).StartsWith("Title", StringComparison.OrdinalIgnoreCase) Then Exit Do
-                            iMdl += 1
+                        iLine = iArea + 1
+                        Do While iLine < listAltered.Count AndAlso Not listAltered(iLine).TrimStart(New Char() {}).StartsWith("[Area.", StringComparison.OrdinalIgnoreCase)
+                            If listAltered(iLine).TrimStart(New Char() {}).StartsWith("Title", StringComparison.OrdinalIgnoreCase) Then Exit Do
+                            iLine += 1
                         Loop
-                        If listAltered(iMdl).TrimStart(New Char() {}).StartsWith("Title", StringComparison.OrdinalIgnoreCase) Then sDetail = GetStringValue(listAltered(iMdl).Trim, False)
+                        If listAltered(iLine).TrimStart(New Char() {}).StartsWith("Title", StringComparison.OrdinalIgnoreCase) Then sDetail = GetStringValue(listAltered(iLine).Trim, False)
                         If bDelete And iArea >= 0 Then
                             If MsgBox("Scenery Library item for " & Chr(34) & sDetail & Chr(34) & " to be deleted. OK?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                                 ' Compaction below starts at the title line of the first confirmed
                                 ' area. Lines before it are written back unchanged.
-                                If iDel = -1 Then iDel = iMdl
-                                iMdl = iArea
+                                If iDel = -1 Then iDel = iLine
+                                iLine = iArea
                                 ' Blanks the area from its header up to the next [Area. header, or
                                 ' to the end of the file.
                                 Do
-                                    listAltered(iMdl) = ""
-                                    iMdl += 1
-                                Loop While iMdl < listAltered.Count AndAlso Not listAltered(iMdl).TrimStart(New Char() {}).StartsWith("[Area.", StringComparison.OrdinalIgnoreCase)
+                                    listAltered(iLine) = ""
+                                    iLine += 1
+                                Loop While iLine < listAltered.Count AndAlso Not listAltered(iLine).TrimStart(New Char() {}).StartsWith("[Area.", StringComparison.OrdinalIgnoreCase)
                             End If
                         ElseIf sLocal.Equals(sText, StringComparison.OrdinalIgnoreCase) OrElse sLocal.Equals(sRoot & "\" & sText, StringComparison.OrdinalIgnoreCase) Then
                             ' An exact match ends the scan and leaves its title in sDetail. A
@@ -1017,19 +1014,19 @@ NextItem:
                     UpdateSceneryLibrary = -1
                 End If
             ElseIf bDelete And iDel >= 0 Then
-                iMdl = iDel
+                iLine = iDel
 
                 For iI = iDel To listAltered.Count - 1
                     ' A line is kept unless both it and the line before it are blank, so each run
                     ' of blank lines left by a deletion shrinks to one. For example, text, "", "",
                     ' "", [Area.005] becomes text, "", [Area.005].
                     If iI = 0 Or listAltered(iI).Trim <> "" Or listAltered(iI - 1).Trim <> "" Then
-                        listAltered(iMdl) = listAltered(iI)
-                        iMdl += 1
+                        listAltered(iLine) = listAltered(iI)
+                        iLine += 1
                     End If
                 Next
                 ' Drops the slots left over after the kept lines were moved down.
-                ReDim Preserve listAltered(iMdl - 1)
+                ReDim Preserve listAltered(iLine - 1)
                 DeleteFile(sPath_CfgSL, False)
                 If WriteTextFile(sPath_CfgSL, Join(listAltered, vbCrLf)) Then
                     UpdateSceneryLibrary = 1
@@ -1054,14 +1051,14 @@ NextItem:
         Dim fSuccess As Boolean = False, sDetail As String = ""
         Dim asLines() As String = Nothing
         Dim iArea As Integer, iLayer As Integer
-        Dim sPath_ANR As String
+        Dim sRoot As String
         Dim sPath_CfgSL As String
 
         SceneryLibraryItem = 0
         fSuccess = False
         sPath_CfgSL = FindSceneryLibrary(fFSVer)
         If sPath_CfgSL <> "" Then
-            sPath_ANR = FSControls_GetFSPath(fFSVer)
+            sRoot = FSControls_GetFSPath(fFSVer)
             If ReadTextFile_Line(sPath_CfgSL, asLines) > 0 Then
 
                 iArea = 0
@@ -1070,7 +1067,7 @@ NextItem:
                     sLine = sLine.Trim
                     If sLine.TrimStart(New Char() {}).StartsWith("Local") Then
                         sDetail = GetStringValue(sLine, False)
-                        If sPath_Local.Equals(sDetail, StringComparison.OrdinalIgnoreCase) OrElse sPath_Local.Equals(sPath_ANR & "\" & sDetail, StringComparison.OrdinalIgnoreCase) Then
+                        If sPath_Local.Equals(sDetail, StringComparison.OrdinalIgnoreCase) OrElse sPath_Local.Equals(sRoot & "\" & sDetail, StringComparison.OrdinalIgnoreCase) Then
                             Return CInt(IIf(bCreate, 0, 1))
                         End If
                     ElseIf bCreate Then
@@ -1084,7 +1081,7 @@ NextItem:
                     End If
                 Next
                 If bCreate Then
-                    If sPath_Local.StartsWith(sPath_ANR) Then sPath_Local = sPath_Local.Substring(sPath_ANR.Length + 1).TrimEnd(New Char() {})
+                    If sPath_Local.StartsWith(sRoot) Then sPath_Local = sPath_Local.Substring(sRoot.Length + 1).TrimEnd(New Char() {})
                     ' The number is padded to three digits, so 43 becomes "[Area.043]". Unlike
                     ' UpdateSceneryLibrary, no Remote line is written.
                     sDetail = vbCrLf & "[Area." & Format(iArea + 1, "000") & "]" _
@@ -1458,10 +1455,10 @@ NextItem:
     Private Sub Handler_tb_KeyDown(sender As Object, e As KeyEventArgs)
     End Sub
     Friend Sub FSControls_Enable(ByRef controls As List(Of FSControl), ByVal bAnd As Boolean)
-        EnableControls(controls, -1, bAnd)
+        EnableControls(controls, FSVER_NONE, bAnd)
     End Sub
     Friend Sub FSControls_Enable_One(ByRef controls As List(Of FSControl), ByVal fFSver As Integer, ByVal bAnd As Boolean)
-        If fFSver > -1 And fFSver <= (FSVER_ALL - 1) Then EnableControls(controls, fFSver, bAnd)
+        If fFSver > FSVER_NONE And fFSver <= (FSVER_ALL - 1) Then EnableControls(controls, fFSver, bAnd)
     End Sub
     ''' <summary>
     ''' fFSver -1 covers every row. A radio button or check box is enabled only when bAnd is set,
@@ -1471,24 +1468,24 @@ NextItem:
         Dim bEnable As Boolean, iI As Integer
 
         For iI = 0 To controls.Count - 1
-            bEnable = bAnd AndAlso (fFSver = -1 Or controls(iI).fsver = fFSver)
+            bEnable = bAnd AndAlso (fFSver = FSVER_NONE Or controls(iI).fsver = fFSver)
             If bEnable Then
-                If controls(iI).fsver <> -1 AndAlso sPathFS(controls(iI).fsver) = "" Then bEnable = False
+                If controls(iI).fsver <> FSVER_NONE AndAlso sPathFS(controls(iI).fsver) = "" Then bEnable = False
                 If bEnable AndAlso Not (controls(iI).value Is Nothing) Then
-                    If controls(iI).fsver <> -1 AndAlso controls(iI).value(controls(iI).fsver) = "" Then bEnable = False
-                    If bEnable AndAlso controls(iI).fsver = -1 AndAlso controls(iI).value(0) = "" Then bEnable = False
+                    If controls(iI).fsver <> FSVER_NONE AndAlso controls(iI).value(controls(iI).fsver) = "" Then bEnable = False
+                    If bEnable AndAlso controls(iI).fsver = FSVER_NONE AndAlso controls(iI).value(0) = "" Then bEnable = False
                 End If
             End If
             If Not controls(iI).rb Is Nothing Then controls(iI).rb.Enabled = bEnable
             If Not controls(iI).chk Is Nothing Then controls(iI).chk.Enabled = bEnable
             ' Text boxes and buttons ignore bAnd and follow only whether the edition is installed.
-            If Not (controls(iI).tb Is Nothing) Then controls(iI).tb.Enabled = CBool(If(controls(iI).fsver <> -1 AndAlso sPathFS(controls(iI).fsver) = "", 0, 1))
-            If Not (controls(iI).btn Is Nothing) Then controls(iI).btn.Enabled = CBool(If(controls(iI).fsver <> -1 AndAlso sPathFS(controls(iI).fsver) = "", 0, 1))
+            If Not (controls(iI).tb Is Nothing) Then controls(iI).tb.Enabled = Not (controls(iI).fsver <> FSVER_NONE AndAlso sPathFS(controls(iI).fsver) = "")
+            If Not (controls(iI).btn Is Nothing) Then controls(iI).btn.Enabled = Not (controls(iI).fsver <> FSVER_NONE AndAlso sPathFS(controls(iI).fsver) = "")
         Next iI
     End Sub
     Friend Sub FSControls_Select(ByRef controls As List(Of FSControl), ByVal fFSver As Integer, ByVal bCheck As Boolean)
         Dim bSelect As Boolean, iI As Integer
-        If fFSver > -1 And fFSver <= (FSVER_ALL - 1) Then
+        If fFSver > FSVER_NONE And fFSver <= (FSVER_ALL - 1) Then
             For iI = controls.Count - 1 To 0 Step -1
                 If controls(iI).fsver = fFSver Then
                     ' Without a value array the check state is bCheck; with one, bCheck is ignored
@@ -1520,7 +1517,7 @@ NextItem:
         If iI >= 0 Then
             Return controls(iI).fsver
         Else
-            Return -1
+            Return FSVER_NONE
         End If
     End Function
     Friend Function FSControls_Select(ByRef controls As List(Of FSControl)) As Integer
@@ -1528,7 +1525,7 @@ NextItem:
 
         iI = controls.Count - 1
         While iI >= 0
-            bSelect = Not (controls(iI).value Is Nothing) AndAlso controls(iI).value(If(controls(iI).fsver <> -1, controls(iI).fsver, 0)) <> ""
+            bSelect = Not (controls(iI).value Is Nothing) AndAlso controls(iI).value(If(controls(iI).fsver <> FSVER_NONE, controls(iI).fsver, 0)) <> ""
             If Not (controls(iI).rb Is Nothing) Then controls(iI).rb.Checked = bSelect
             If Not (controls(iI).chk Is Nothing) Then
                 controls(iI).chk.Checked = bSelect
@@ -1540,7 +1537,7 @@ NextItem:
         If iI >= 0 Then
             Return controls(iI).fsver
         Else
-            Return -1
+            Return FSVER_NONE
         End If
     End Function
     Friend Function FSControls_GetFSCategory(ByRef controls As List(Of FSControl)) As Integer
@@ -1603,7 +1600,7 @@ NextItem:
         If iI >= 0 Then
             Return controls(iI).fsver
         Else
-            Return -1
+            Return FSVER_NONE
         End If
     End Function
     ''' <summary>
@@ -1624,14 +1621,14 @@ NextItem:
             If Not (controls(iI).rb Is Nothing) AndAlso controls(iI).rb.Enabled AndAlso controls(iI).rb.Checked Then Exit For
             If Not (controls(iI).chk Is Nothing) AndAlso controls(iI).chk.Enabled AndAlso controls(iI).chk.Checked Then Exit For
         Next
-        If iI >= 0 AndAlso controls(iI).fsver <> -1 Then
+        If iI >= 0 AndAlso controls(iI).fsver <> FSVER_NONE Then
             Return FSVER_STR_ABV(controls(iI).fsver)
         Else
             Return ""
         End If
     End Function
     Friend Function FSControls_MakeFSVerString_Abv(ByVal fFSVer As Integer) As String
-        If fFSVer > -1 And fFSVer <= (FSVER_ALL - 1) Then
+        If fFSVer > FSVER_NONE And fFSVer <= (FSVER_ALL - 1) Then
             Return FSVER_STR_ABV(fFSVer)
         Else
             Return ""
@@ -1644,14 +1641,14 @@ NextItem:
             If Not (controls(iI).rb Is Nothing) AndAlso controls(iI).rb.Enabled AndAlso controls(iI).rb.Checked Then Exit For
             If Not (controls(iI).chk Is Nothing) AndAlso controls(iI).chk.Enabled AndAlso controls(iI).chk.Checked Then Exit For
         Next
-        If iI >= 0 AndAlso controls(iI).fsver <> -1 Then
+        If iI >= 0 AndAlso controls(iI).fsver <> FSVER_NONE Then
             Return FSVER_STR(controls(iI).fsver)
         Else
             Return ""
         End If
     End Function
     Friend Function FSControls_MakeFSVerString(ByVal fFSVer As Integer) As String
-        If fFSVer > -1 And fFSVer <= (FSVER_ALL - 1) Then
+        If fFSVer > FSVER_NONE And fFSVer <= (FSVER_ALL - 1) Then
             Return FSVER_STR(fFSVer)
         Else
             Return ""
@@ -1661,14 +1658,14 @@ NextItem:
         Dim iI As Integer
 
         For iI = 0 To controls.Count - 1
-            If controls(iI).fsver <> -1 AndAlso Not (controls(iI).value Is Nothing) AndAlso Not (controls(iI).tb Is Nothing) Then controls(iI).tb.Text = controls(iI).value(controls(iI).fsver)
+            If controls(iI).fsver <> FSVER_NONE AndAlso Not (controls(iI).value Is Nothing) AndAlso Not (controls(iI).tb Is Nothing) Then controls(iI).tb.Text = controls(iI).value(controls(iI).fsver)
         Next
     End Sub
     Friend Function FSControls_GetTB(ByRef controls As List(Of FSControl), ByVal fFSVer As Integer) As String
         Dim iI As Integer
 
         FSControls_GetTB = ""
-        If fFSVer > -1 And fFSVer <= (FSVER_ALL - 1) Then
+        If fFSVer > FSVER_NONE And fFSVer <= (FSVER_ALL - 1) Then
             For iI = 0 To controls.Count - 1
                 If controls(iI).fsver = fFSVer AndAlso Not (controls(iI).tb Is Nothing) Then FSControls_GetTB = controls(iI).tb.Text
             Next
@@ -1686,7 +1683,7 @@ NextItem:
         For iI = 0 To controls.Count - 1
             If Not (controls(iI).value Is Nothing) Then
                 If sender Is controls(iI).btn Then
-                    If controls(iI).fsver <> -1 Then
+                    If controls(iI).fsver <> FSVER_NONE Then
                         If controls(iI).value(controls(iI).fsver) = "" Then
                             fd.SelectedPath = sPathFS(iI) & "\Addon Scenery"
                         Else
@@ -1701,7 +1698,7 @@ NextItem:
                     If fd.ShowDialog <> System.Windows.Forms.DialogResult.OK Then Exit For
                     FSControls_GetPathInFS = fd.SelectedPath
                     If FSControls_GetPathInFS <> "" Then
-                        If controls(iI).fsver <> -1 Then
+                        If controls(iI).fsver <> FSVER_NONE Then
                             controls(iI).value(controls(iI).fsver) = fd.SelectedPath
                         Else
                             controls(iI).value(0) = fd.SelectedPath
@@ -1713,7 +1710,7 @@ NextItem:
                     Exit For
                 ElseIf sender Is controls(iI).tb Then
                     FSControls_GetPathInFS = controls(iI).tb.Text.Trim
-                    If controls(iI).fsver <> -1 Then
+                    If controls(iI).fsver <> FSVER_NONE Then
                         controls(iI).value(controls(iI).fsver) = FSControls_GetPathInFS
                     Else
                         controls(iI).value(0) = FSControls_GetPathInFS
@@ -1728,11 +1725,11 @@ NextItem:
                     Exit For
                 ElseIf sender Is controls(iI).rb Then
                     controls(iI).rb.Checked = CType(sender, RadioButton).Checked
-                    FSControls_GetPathInFS = controls(iI).value(If(controls(iI).fsver <> -1, controls(iI).fsver, 0))
+                    FSControls_GetPathInFS = controls(iI).value(If(controls(iI).fsver <> FSVER_NONE, controls(iI).fsver, 0))
                     Exit For
                 ElseIf sender Is controls(iI).chk Then
                     controls(iI).chk.Checked = CType(sender, CheckBox).Checked
-                    FSControls_GetPathInFS = controls(iI).value(If(controls(iI).fsver <> -1, controls(iI).fsver, 0))
+                    FSControls_GetPathInFS = controls(iI).value(If(controls(iI).fsver <> FSVER_NONE, controls(iI).fsver, 0))
                     Exit For
                 End If
             End If
@@ -1745,7 +1742,7 @@ NextItem:
         Dim iI As Integer
 
         FSControls_IsChecked = False
-        If fFSver > -1 And fFSver <= (FSVER_ALL - 1) Then
+        If fFSver > FSVER_NONE And fFSver <= (FSVER_ALL - 1) Then
             For iI = controls.Count - 1 To 0 Step -1
                 With controls(iI)
                     If .fsver = fFSver Then
@@ -1772,7 +1769,7 @@ NextItem:
         If iI >= 0 Then
             Return controls(iI).fsver
         Else
-            Return -1
+            Return FSVER_NONE
         End If
     End Function
     ''' <summary>
@@ -1782,7 +1779,7 @@ NextItem:
         Dim iI As Integer
 
         For iI = controls.Count - 1 To 0 Step -1
-            If fFSver = -1 Or controls(iI).fsver = fFSver Then
+            If fFSver = FSVER_NONE Or controls(iI).fsver = fFSver Then
                 If Not (controls(iI).rb Is Nothing) Then
                     controls(iI).rb.Checked = False
                 ElseIf Not (controls(iI).chk Is Nothing) Then
@@ -1799,7 +1796,7 @@ NextItem:
     End Function
 
     Friend Function FSControls_GetFSPath(ByVal fFSver As Integer) As String
-        If fFSver > -1 And fFSver <= (FSVER_ALL - 1) Then
+        If fFSver > FSVER_NONE And fFSver <= (FSVER_ALL - 1) Then
             Return sPathFS(fFSver)
         Else
             Return ""
@@ -1816,7 +1813,7 @@ NextItem:
             If sender Is controls(iI).rb Or sender Is controls(iI).chk Then Exit For
         Next
 
-        If iI >= 0 And controls(iI).fsver > -1 And controls(iI).fsver <= (FSVER_ALL - 1) Then
+        If iI >= 0 And controls(iI).fsver > FSVER_NONE And controls(iI).fsver <= (FSVER_ALL - 1) Then
             Return sPathFS(controls(iI).fsver)
         Else
             Return ""
@@ -1833,7 +1830,7 @@ NextItem:
         Dim asFSVer_Suffix() As String = New String(FSVER_ALL - 1) {}
         Dim fsV As Integer
 
-        asFSVer_Suffix(0) = "9" : asFSVer_Suffix(1) = "X" : asFSVer_Suffix(2) = "" : asFSVer_Suffix(3) = "PV1" : asFSVer_Suffix(4) = "PV2" : asFSVer_Suffix(5) = "PV3" : asFSVer_Suffix(6) = "PV4" : asFSVer_Suffix(7) = "PV5" : asFSVer_Suffix(8) = "PV6" : asFSVer_Suffix(9) = "PV7" : asFSVer_Suffix(10) = "PV8" : asFSVer_Suffix(11) = "PV9"
+        asFSVer_Suffix(FSVER_FS9) = "9" : asFSVer_Suffix(FSVER_FSX) = "X" : asFSVer_Suffix(FSVER_SE) = "" : asFSVer_Suffix(FSVER_PV1) = "PV1" : asFSVer_Suffix(FSVER_PV2) = "PV2" : asFSVer_Suffix(FSVER_PV3) = "PV3" : asFSVer_Suffix(FSVER_PV4) = "PV4" : asFSVer_Suffix(FSVER_PV5) = "PV5" : asFSVer_Suffix(FSVER_PV6) = "PV6" : asFSVer_Suffix(FSVER_PV7) = "PV7" : asFSVer_Suffix(FSVER_PV8) = "PV8" : asFSVer_Suffix(FSVER_PV9) = "PV9"
         If sFileName.EndsWith(".bgl", StringComparison.OrdinalIgnoreCase) Or sFileName.EndsWith(".txt", StringComparison.OrdinalIgnoreCase) Then sFileName = sFileName.Substring(0, sFileName.Length - 4)
         For fsV = FSVER_TOP To FSVER_FS9 Step -1
             If sFileName.EndsWith("_" & FSVER_STR(fsV), System.StringComparison.OrdinalIgnoreCase) Then
