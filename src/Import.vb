@@ -285,12 +285,12 @@ Public Class Import
 
     End Sub
 
-    Private Sub tbSamePlace_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles tbSameElev.LostFocus, tbSamePlace.LostFocus
-        Dim tbSense As TextBox = CType(sender, TextBox)
+    Private Sub tbSame_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles tbSameElev.LostFocus, tbSamePlace.LostFocus
+        Dim tb As TextBox = CType(sender, TextBox)
         Dim nValue As Single
         ' Unparseable text leaves nValue at 0 and silently sets the tolerance to 0. A negative
         ' value keeps the old tolerance.
-        Single.TryParse(tbSense.Text, nValue)
+        Single.TryParse(tb.Text, nValue)
         If nValue >= 0 Then
             If sender Is tbSamePlace Then
                 nSamePlace_M = nValue * k2M_Dist
@@ -299,7 +299,7 @@ Public Class Import
             End If
         Else
             MsgBox("Must be 0 or a positive number")
-            tbSense.Focus()
+            tb.Focus()
         End If
 
     End Sub
@@ -330,9 +330,9 @@ Public Class Import
 
         'assign the list's terrain to its nodes
         For iList As Integer = 0 To listImport.Count - 1
-            ' Only types 1 and 2 copy the list terrain onto every node.
-            If listImport(iList).Type = 1 _
-                    Or listImport(iList).Type = 2 Then
+            ' Only sculpt and blend lists copy the list terrain onto every node.
+            If listImport(iList).Type = TYPE_SCULPT _
+                    Or listImport(iList).Type = TYPE_BLEND Then
                 For inode As Integer = 0 To listImport(iList).Nodes.Count - 1
                     listImport(iList).Nodes(inode).Terrain = listImport(iList).Terrain
                 Next
@@ -423,20 +423,20 @@ Public Class Import
     ''' </summary>
     Private Function ImportLWM(ByVal sPath As String) As String
         Dim bData() As Byte = {}
-        Dim i03 As Integer
+        Dim iEntry As Integer
         Dim DataHeaderOffset As Integer
         Dim DataOffset As Integer
         Dim iVersion As Integer
         Dim iType As Integer
-        Dim NodeElev As Integer
+        Dim iCell As Integer
         Dim nLat_Base As Double
         Dim nLon_Base As Double
-        Dim iPolyCount As Integer
+        Dim iAreaOffset As Integer
         Dim iPolyOffset As Integer
         Dim iIndexOffset As Integer
         Dim iPointOffset As Integer
         Dim iTotalPoly As Integer
-        Dim iBase As Integer
+        Dim iAreaEnd As Integer
         Dim polyFlatten As New List(Of importItem)
         Dim sErr As String = ""
 
@@ -469,19 +469,19 @@ Public Class Import
                         ' The index holds iTotalPoly entries of 12 bytes each: a packed cell word,
                         ' an offset into the point block and a length. A count of 0 runs no
                         ' iterations.
-                        For i03 = iIndexOffset To iIndexOffset + (iTotalPoly - 1) * 12 Step 12
-                            NodeElev = BitConverter.ToInt32(bData, i03) >> 10
-                            If (NodeElev And &H3) >= 2 Then
+                        For iEntry = iIndexOffset To iIndexOffset + (iTotalPoly - 1) * 12 Step 12
+                            iCell = BitConverter.ToInt32(bData, iEntry) >> 10
+                            If (iCell And &H3) >= 2 Then
                                 ' A field of 384 gives longitude 0, and 0 gives -180. For
                                 ' latitude, 256 gives 0.
-                                nLon_Base = ((NodeElev >> 2) And &H3FF) * 360 / 768 - 180
-                                nLat_Base = 90 - ((NodeElev >> 12) And &H3FF) * 180 / 512
-                                iPolyCount = BitConverter.ToInt32(bData, i03 + 4) + iPointOffset
-                                iBase = iPolyCount + BitConverter.ToInt32(bData, i03 + 8) - 1
-                                ' iBase is start + length - 1. Areas are decoded until the offset
+                                nLon_Base = ((iCell >> 2) And &H3FF) * 360 / 768 - 180
+                                nLat_Base = 90 - ((iCell >> 12) And &H3FF) * 180 / 512
+                                iAreaOffset = BitConverter.ToInt32(bData, iEntry + 4) + iPointOffset
+                                iAreaEnd = iAreaOffset + BitConverter.ToInt32(bData, iEntry + 8) - 1
+                                ' iAreaEnd is start + length - 1. Areas are decoded until the offset
                                 ' reaches it.
-                                Do Until iPolyCount >= iBase
-                                    iPolyCount = DecodeArea(bData, iPolyCount, iType, nLat_Base, nLon_Base, polyFlatten)
+                                Do Until iAreaOffset >= iAreaEnd
+                                    iAreaOffset = DecodeArea(bData, iAreaOffset, iType, nLat_Base, nLon_Base, polyFlatten)
                                 Loop
 
                             End If
@@ -517,27 +517,27 @@ Public Class Import
                                 ByVal nLat_Base As Double, _
                                 ByVal nLon_Base As Double, _
                                 ByVal listLWM As List(Of importItem)) As Integer
-        Dim iType As Short
-        Dim iHdr As Integer
+        Dim iHdr As Short
+        Dim iPolys As Integer
 
-        iType = BitConverter.ToInt16(data, iOffset)
+        iHdr = BitConverter.ToInt16(data, iOffset)
         ' The low 3 bits give the poly count. A value of 7 means more polys follow, counted in the
         ' next byte.
-        iHdr = iType And &H7
-        If iHdr > 0 Then
-            If ((iType And &H38) >= &H30) Then
+        iPolys = iHdr And &H7
+        If iPolys > 0 Then
+            If ((iHdr And &H38) >= &H30) Then
                 ' 5-bit cell offsets. A field of 4 adds 4 * 0.0146484375 = 0.05859375 to the
                 ' longitude.
-                nLon_Base += ((iType >> 6 And &H1F) * INC_LON)
-                nLat_Base -= ((iType >> 11 And &H1F) * INC_LAT)
-                If iHdr = 7 Then
+                nLon_Base += ((iHdr >> 6 And &H1F) * INC_LON)
+                nLat_Base -= ((iHdr >> 11 And &H1F) * INC_LAT)
+                If iPolys = 7 Then
                     ' A count byte of 3 gives 10 polys. The extra byte makes the header 3 bytes
                     ' long.
-                    iHdr += data(iOffset + 2)
+                    iPolys += data(iOffset + 2)
                     iOffset += 1
                 End If
                 iOffset += 2
-                For ipoly As Integer = 0 To iHdr - 1
+                For ipoly As Integer = 0 To iPolys - 1
                     iOffset = DecodePoly(data, iOffset, fLWM, nLat_Base, nLon_Base, listLWM)
                 Next
             Else
@@ -546,7 +546,7 @@ Public Class Import
         Else
             ' A zero count skips 2 bytes, or 5 when bit 3 is clear.
             iOffset += 2
-            If (iType And 8) = 0 Then iOffset += 3
+            If (iHdr And 8) = 0 Then iOffset += 3
         End If
 
         Return iOffset
@@ -623,9 +623,7 @@ Public Class Import
     Private Function ImportCVX(ByVal sPath As String) As String
         Dim xmlDoc As XmlDocument
         Dim xNList As XmlNodeList
-        Dim tableNames As NameTable
         Dim pr As Process
-        Dim bData(2) As Byte
         Dim sError As String = ""
         Dim sFile As String
         Dim ptImport As importPoint
@@ -635,9 +633,7 @@ Public Class Import
         xmlDoc = New XmlDocument
         ' With no resolver, loading fetches no external DTDs or entities.
         xmlDoc.XmlResolver = Nothing
-        tableNames = New NameTable()
         pr = New Process
-        bData = New Byte(2) {}
 
         sFile = Application.StartupPath & "\CVX Extractor\output.XML\" _
                         & Path.GetFileNameWithoutExtension(sPath) & ".xml"
@@ -786,28 +782,28 @@ Public Class Import
     ''' to guidTerrain_Default.
     ''' </summary>
     Friend Sub ImportSBX_FS9()
-        Dim i00 As Integer
-        Dim i01 As Integer
-        Dim iSpace As Integer
+        Dim iLine As Integer
+        Dim iSectionEnd As Integer
+        Dim iSep As Integer
 
         Dim sLine As String
         Dim importThis As importItem
         Dim ID As UInt64
-        Dim i06 As Integer
+        Dim iField As Integer
 
         If guidTerrain_Default <> Nothing Then
-            i00 = 0
-            ' i00 sits on a section header. The section runs to the next "[" line, at i01, or to
-            ' the end of the file.
-            Do While i00 < fileSBX.Count
-                i00 += 1
-                For i01 = i00 To fileSBX.Count - 1
-                    If fileSBX(i01).StartsWith("[") Then Exit For
+            iLine = 0
+            ' iLine sits on a section header. The section runs to the next "[" line, at
+            ' iSectionEnd, or to the end of the file.
+            Do While iLine < fileSBX.Count
+                iLine += 1
+                For iSectionEnd = iLine To fileSBX.Count - 1
+                    If fileSBX(iSectionEnd).StartsWith("[") Then Exit For
                 Next
                 importThis = New importItem
 
-                Do Until i00 >= i01
-                    sLine = fileSBX(i00)
+                Do Until iLine >= iSectionEnd
+                    sLine = fileSBX(iLine)
                     If sLine.StartsWith("Name=") Then
                         importThis.Name = MakeNameUnique(sLine.Substring(5), listSBX)
 
@@ -816,18 +812,18 @@ Public Class Import
                         If sLine.StartsWith("VTP") Then
                             importThis.Type = "VTP"
                             sLine = sLine.Substring(5)
-                            iSpace = sLine.IndexOf("/")
-                            importThis.Layer = sLine.Substring(0, iSpace)
+                            iSep = sLine.IndexOf("/")
+                            importThis.Layer = sLine.Substring(0, iSep)
                             ' The layer is the text before the first "/". The subtype part drops
                             ' two characters at each end. A non-numeric subtype is a quoted name
                             ' followed by a modifier.
-                            sLine = sLine.Substring(iSpace + 2, sLine.Length - iSpace - 4)
+                            sLine = sLine.Substring(iSep + 2, sLine.Length - iSep - 4)
                             If IsNumeric(sLine) Then
                                 importThis.Subtype = sLine
                             Else
-                                iSpace = sLine.LastIndexOf("""")
-                                importThis.Subtype = sLine.Substring(1, iSpace - 1)
-                                importThis.Modifier = sLine.Substring(iSpace + 1).Trim
+                                iSep = sLine.LastIndexOf("""")
+                                importThis.Subtype = sLine.Substring(1, iSep - 1)
+                                importThis.Modifier = sLine.Substring(iSep + 1).Trim
                             End If
 
                         ElseIf sLine.StartsWith("LWM") Then
@@ -836,13 +832,13 @@ Public Class Import
                             ' The subtype is the text before the first "//". Each following "//"
                             ' field is appended to Modifier with a trailing space until two or
                             ' fewer characters remain.
-                            iSpace = sLine.IndexOf("//")
-                            importThis.Subtype = sLine.Substring(0, iSpace)
-                            sLine = sLine.Substring(iSpace + 2) 'strip
+                            iSep = sLine.IndexOf("//")
+                            importThis.Subtype = sLine.Substring(0, iSep)
+                            sLine = sLine.Substring(iSep + 2) 'strip
                             Do Until sLine.Length <= 2
-                                iSpace = sLine.IndexOf("//")
-                                importThis.Modifier &= sLine.Substring(0, iSpace) & " "
-                                sLine = sLine.Substring(iSpace + 2)
+                                iSep = sLine.IndexOf("//")
+                                importThis.Modifier &= sLine.Substring(0, iSep) & " "
+                                sLine = sLine.Substring(iSep + 2)
                             Loop
 
                         ElseIf sLine.StartsWith("Other") Then
@@ -857,38 +853,38 @@ Public Class Import
                             sLine = sLine.Substring(0, sLine.Length - 1) 'remove last "/"
                             ID = 0
                             Do Until sLine = ""
-                                iSpace = sLine.LastIndexOf("//")
-                                Int32.TryParse(sLine.Substring(iSpace + 2), i06)
-                                ID = (ID << 25) + CUInt(i06 And 33554431)
-                                sLine = sLine.Substring(0, iSpace)
+                                iSep = sLine.LastIndexOf("//")
+                                Int32.TryParse(sLine.Substring(iSep + 2), iField)
+                                ID = (ID << 25) + CUInt(iField And 33554431)
+                                sLine = sLine.Substring(0, iSep)
                             Loop
                             importThis.Subtype = ID.ToString
 
                         Else
                             ' An unknown type skips the rest of the section, up to the next header.
                             ' Type stays "", so the item is not added.
-                            i00 = i01 - 1
+                            iLine = iSectionEnd - 1
 
                         End If
 
                     Else
-                        iSpace = sLine.IndexOf("=") + 1
+                        iSep = sLine.IndexOf("=") + 1
                         ' A Lat line starts a new point, and Lon, Alt and Wid fill the latest one.
                         ' They must come after a Lat line.
                         If sLine.StartsWith("Lat") Then
                             importThis.Points.Add(New importPoint)
-                            importThis.Points(importThis.Points.Count - 1).Lat = sLine.Substring(iSpace).Trim
+                            importThis.Points(importThis.Points.Count - 1).Lat = sLine.Substring(iSep).Trim
                         ElseIf sLine.StartsWith("Lon") Then
-                            importThis.Points(importThis.Points.Count - 1).Lon = sLine.Substring(iSpace).Trim
+                            importThis.Points(importThis.Points.Count - 1).Lon = sLine.Substring(iSep).Trim
                         ElseIf sLine.StartsWith("Alt") Then
-                            importThis.Points(importThis.Points.Count - 1).Alt_M = sLine.Substring(iSpace).Trim
+                            importThis.Points(importThis.Points.Count - 1).Alt_M = sLine.Substring(iSep).Trim
                         ElseIf sLine.StartsWith("Wid") Then
-                            importThis.Points(importThis.Points.Count - 1).width = sLine.Substring(iSpace).Trim
+                            importThis.Points(importThis.Points.Count - 1).width = sLine.Substring(iSep).Trim
                         End If
 
                     End If
 
-                    i00 += 1
+                    iLine += 1
                 Loop
 
                 If importThis.Type <> "" Then listSBX.Add(importThis)
@@ -902,22 +898,22 @@ Public Class Import
     End Sub
 
     Friend Sub ImportSBX_FSX()
-        Dim i00 As Integer
-        Dim i01 As Integer
-        Dim iSpace As Integer
+        Dim iLine As Integer
+        Dim iSectionEnd As Integer
+        Dim iSep As Integer
         Dim sLine As String
         Dim importThis As importItem
 
-        i00 = 0
-        Do While i00 < fileSBX.Count
-            i00 += 1
-            For i01 = i00 To fileSBX.Count - 1
-                If fileSBX(i01).StartsWith("[") Then Exit For
+        iLine = 0
+        Do While iLine < fileSBX.Count
+            iLine += 1
+            For iSectionEnd = iLine To fileSBX.Count - 1
+                If fileSBX(iSectionEnd).StartsWith("[") Then Exit For
             Next
             importThis = New importItem
 
-            Do Until i00 >= i01
-                sLine = fileSBX(i00)
+            Do Until iLine >= iSectionEnd
+                sLine = fileSBX(iLine)
                 If sLine.StartsWith("Name=") Then
                     importThis.Name = MakeNameUnique(sLine.Substring(5), listSBX)
 
@@ -931,16 +927,16 @@ Public Class Import
                     importThis.Children = sLine.Substring(9)
 
                 Else
-                    iSpace = sLine.IndexOf("=") + 1
+                    iSep = sLine.IndexOf("=") + 1
                     If sLine.StartsWith("Lat") Then
                         importThis.Points.Add(New importPoint)
-                        importThis.Points(importThis.Points.Count - 1).Lat = sLine.Substring(iSpace).Trim
+                        importThis.Points(importThis.Points.Count - 1).Lat = sLine.Substring(iSep).Trim
                     ElseIf sLine.StartsWith("Lon") Then
-                        importThis.Points(importThis.Points.Count - 1).Lon = sLine.Substring(iSpace).Trim
+                        importThis.Points(importThis.Points.Count - 1).Lon = sLine.Substring(iSep).Trim
                     ElseIf sLine.StartsWith("Alt") Then
-                        importThis.Points(importThis.Points.Count - 1).Alt_M = sLine.Substring(iSpace).Trim
+                        importThis.Points(importThis.Points.Count - 1).Alt_M = sLine.Substring(iSep).Trim
                     ElseIf sLine.StartsWith("Wid") Then
-                        importThis.Points(importThis.Points.Count - 1).width = sLine.Substring(iSpace).Trim
+                        importThis.Points(importThis.Points.Count - 1).width = sLine.Substring(iSep).Trim
                     End If
 
                 End If
@@ -954,7 +950,7 @@ Public Class Import
                             importThis.Type = "FLX"
                 End If
 
-                i00 += 1
+                iLine += 1
             Loop
 
             If importThis.Type <> "" Then listSBX.Add(importThis)
@@ -987,7 +983,7 @@ Public Class Import
     ''' consolidation is skipped.
     ''' </summary>
     Private Sub CollectPoints(ByVal listImported As List(Of importItem))
-        Dim dblLat As Double
+        Dim nElevDiff As Double
         Dim bClosed As Boolean
         Dim bSwallow As Boolean
         Dim bEncapsulate As Boolean
@@ -1033,12 +1029,11 @@ Public Class Import
                     If importSegment.Points.Count >= 3 Then
                         'test to see if the item is open
                         For nListNode = importSegment.Points.Count - 1 To 1 Step -1
-                            ' dblLat holds an altitude difference here. The item counts as closed
-                            ' only if every consecutive pair is within 0.25, so a For that runs to
-                            ' completion leaves nListNode at 0.
-                            dblLat = Math.Abs(Double.Parse(importSegment.Points(nListNode).Alt_M, CultureInfo.InvariantCulture) _
+                            ' The item counts as closed only if every consecutive pair is within
+                            ' 0.25, so a For that runs to completion leaves nListNode at 0.
+                            nElevDiff = Math.Abs(Double.Parse(importSegment.Points(nListNode).Alt_M, CultureInfo.InvariantCulture) _
                                     - Double.Parse(importSegment.Points(nListNode - 1).Alt_M, CultureInfo.InvariantCulture))
-                            If dblLat > 0.25 Then Exit For
+                            If nElevDiff > 0.25 Then Exit For
                         Next
                         bClosed = (nListNode <= 0)
 
@@ -1075,43 +1070,43 @@ Public Class Import
 
                     'Sort stuff out
                     If bClosed And Not bSwallow Then
-                        nodeList = Nodes_AddNewList(listImport, 5, nAllElev, True, importSegment.Name, guidNode, False)
+                        nodeList = Nodes_AddNewList(listImport, TYPE_CONTOUR, nAllElev, True, importSegment.Name, guidNode, False)
                     ElseIf bEncapsulate Then
-                        ' -2500 marks a list without one common elevation. ConsolidateNodes never
-                        ' merges a list carrying it.
-                        nodeList = Nodes_AddNewList(listImport, 1, -2500, True, importSegment.Name, guidNode, False)
+                        ' INVALID_ELEV marks a list without one common elevation. ConsolidateNodes
+                        ' never merges a list carrying it.
+                        nodeList = Nodes_AddNewList(listImport, TYPE_SCULPT, INVALID_ELEV, True, importSegment.Name, guidNode, False)
                     ElseIf bSwallow Then
                         'the previous item is either CLOSED or it was a flatten child of a closed list
-                        If nodeLists(-nPreviousList).Type = 5 And nodeLists(-nPreviousList).Flat And nodeLists(-nPreviousList).Closed Then
+                        If nodeLists(-nPreviousList).Type = TYPE_CONTOUR And nodeLists(-nPreviousList).Flat And nodeLists(-nPreviousList).Closed Then
                             'add to parents children
-                            nodeList = Nodes_AddNewList(nodeLists(-nPreviousList).Children, 3, nAllElev, True, importSegment.Name, guidNode, False)
+                            nodeList = Nodes_AddNewList(nodeLists(-nPreviousList).Children, TYPE_HOLE, nAllElev, True, importSegment.Name, guidNode, False)
                         Else
                             'else it was a simple point or line
                             If bClosed Then
-                                nodeList = Nodes_AddNewList(listImport, 5, nAllElev, True, importSegment.Name, guidNode, False)
+                                nodeList = Nodes_AddNewList(listImport, TYPE_CONTOUR, nAllElev, True, importSegment.Name, guidNode, False)
                             Else
-                                nodeList = Nodes_AddNewList(listImport, 5, -2500, True, importSegment.Name, guidNode, False)
+                                nodeList = Nodes_AddNewList(listImport, TYPE_CONTOUR, INVALID_ELEV, True, importSegment.Name, guidNode, False)
                             End If
                         End If
                     Else
-                        ' A Blend item gets its own type 2 list only if none exists yet. Otherwise
-                        ' it joins the shared type 1 list.
+                        ' A Blend item gets its own blend list only if none exists yet. Otherwise
+                        ' it joins the shared sculpt list.
                         If bBlend Then
                             For nListNode = listImport.Count - 1 To 0 Step -1
-                                If listImport(nListNode).Type = 2 Then Exit For
+                                If listImport(nListNode).Type = TYPE_BLEND Then Exit For
                             Next
                             bBlend = (nListNode < 0)
                         End If
                         If bBlend Then
-                            nodeList = Nodes_AddNewList(listImport, 2, -2500, True, "", guidNode, False)
+                            nodeList = Nodes_AddNewList(listImport, TYPE_BLEND, INVALID_ELEV, True, "", guidNode, False)
                         Else
-                            ' All other open items share the first type 1 list, which is created
+                            ' All other open items share the first sculpt list, which is created
                             ' if missing.
                             For nList = 0 To listImport.Count - 1
-                                If listImport(nList).Type = 1 Then Exit For
+                                If listImport(nList).Type = TYPE_SCULPT Then Exit For
                             Next
                             If nList >= listImport.Count Then
-                                nodeList = Nodes_AddNewList(listImport, 1, -2500, False, sName, guidNode, False)
+                                nodeList = Nodes_AddNewList(listImport, TYPE_SCULPT, INVALID_ELEV, False, sName, guidNode, False)
                             Else
                                 nodeList = listImport(nList)
                             End If
@@ -1119,7 +1114,7 @@ Public Class Import
                     End If
                     ' Type -1 ends the import of the remaining items, and consolidation does not
                     ' run.
-                    If nodeList.Type = -1 Then
+                    If nodeList.Type = TYPE_NONE Then
                         'there is an error of some sort
                         Return
                     Else
@@ -1152,11 +1147,11 @@ Public Class Import
         Dim i03 As Integer
         Dim bSame As Boolean
         Dim i04 As Integer
-        Dim i05 As Integer
+        Dim iAbsorbed As Integer
         Dim listBase As List(Of Integer)
         Dim listSurround As List(Of Integer)
-        Dim iCount05 As Integer
-        Dim iLastListNode As Integer
+        Dim iInsertAt As Integer
+        Dim iNodesLeft As Integer
 
         Common.listNodes_ElevDiff.Clear()
 
@@ -1164,10 +1159,10 @@ Public Class Import
         'can share nodes and we want them to have the same
         'elevation at those nodes.
         For i01 = 0 To listNodeLists.Count - 1
-            If listNodeLists(i01).Type = 5 And listNodeLists(i01).Flat Then
+            If listNodeLists(i01).Type = TYPE_CONTOUR And listNodeLists(i01).Flat Then
                 For i02 = 0 To listNodeLists(i01).Nodes.Count - 1
                     For i03 = 0 To listNodeLists.Count - 1
-                        If listNodeLists(i03).Type = 1 Then
+                        If listNodeLists(i03).Type = TYPE_SCULPT Then
                             ' Walks backwards so that RemoveAt does not skip the node that
                             ' follows.
                             For i04 = listNodeLists(i03).Nodes.Count - 1 To 0 Step -1
@@ -1192,7 +1187,7 @@ Public Class Import
         'For each flatten node, look for a matching point in the same list,
         'tweak the parent and remove the child
         For i04 = 0 To listNodeLists.Count - 1
-            If listNodeLists(i04).Type = 1 Then
+            If listNodeLists(i04).Type = TYPE_SCULPT Then
                 i02 = 0
                 Do While i02 < listNodeLists(i04).Nodes.Count
                     ' Compares each node only with later ones, from the end backwards. Removals
@@ -1228,18 +1223,18 @@ Public Class Import
         'a given range these can be consolidated into a single
         'elevation node.
         For i03 = listNodeLists.Count - 1 To 1 Step -1
-            If listNodeLists(i03).Type = 5 And listNodeLists(i03).Closed And listNodeLists(i03).Flat Then
+            If listNodeLists(i03).Type = TYPE_CONTOUR And listNodeLists(i03).Closed And listNodeLists(i03).Flat Then
                 For i01 = 0 To i03 - 1
-                    If listNodeLists(i01).Type = 5 And listNodeLists(i01).Closed And listNodeLists(i01).Flat Then
+                    If listNodeLists(i01).Type = TYPE_CONTOUR And listNodeLists(i01).Closed And listNodeLists(i01).Flat Then
                         listBase = New List(Of Integer)
                         listSurround = New List(Of Integer)
                         For i02 = 0 To listNodeLists(i01).Nodes.Count - 1
                             ' This test does not depend on i02, so a pair whose AllElev_M values
                             ' differ by more than nSameElev_M is dropped on the first pass. A list
-                            ' with the -2500 marker is also never merged.
+                            ' with the INVALID_ELEV marker is also never merged.
                             If nSameElev_M < Math.Abs(listNodeLists(i03).AllElev_M - listNodeLists(i01).AllElev_M) Then
                                 Exit For
-                            ElseIf listNodeLists(i03).AllElev_M = -2500 Then
+                            ElseIf listNodeLists(i03).AllElev_M = INVALID_ELEV Then
                                 Exit For
                             Else
                                 For i04 = 0 To listNodeLists(i03).Nodes.Count - 1
@@ -1294,19 +1289,19 @@ Public Class Import
 
                             ' New nodes go right after the first shared base vertex. For a 6-node
                             ' base with listBase(0) = 5, insertion starts at index 0.
-                            iCount05 = (listBase(0) + 1) Mod listNodeLists(i01).Nodes.Count
-                            iLastListNode = listNodeLists(i03).Nodes.Count
-                            i05 = listSurround(0)
+                            iInsertAt = (listBase(0) + 1) Mod listNodeLists(i01).Nodes.Count
+                            iNodesLeft = listNodeLists(i03).Nodes.Count
+                            iAbsorbed = listSurround(0)
                             ' Visits every node of the absorbed list once, starting at
                             ' listSurround(0) and wrapping. Only nodes that are not shared are
                             ' copied in, as clones.
-                            Do While iLastListNode > 0
-                                If listSurround.IndexOf(i05) < 0 Then
-                                    listNodeLists(i01).Nodes.Insert(iCount05, listNodeLists(i03).Nodes(i05).Clone)
-                                    iCount05 += 1
+                            Do While iNodesLeft > 0
+                                If listSurround.IndexOf(iAbsorbed) < 0 Then
+                                    listNodeLists(i01).Nodes.Insert(iInsertAt, listNodeLists(i03).Nodes(iAbsorbed).Clone)
+                                    iInsertAt += 1
                                 End If
-                                iLastListNode -= 1
-                                i05 = (i05 + 1) Mod listNodeLists(i03).Nodes.Count
+                                iNodesLeft -= 1
+                                iAbsorbed = (iAbsorbed + 1) Mod listNodeLists(i03).Nodes.Count
                             Loop
 
                             ' The absorbed list is emptied rather than removed, so the i01 and i03
@@ -1326,7 +1321,7 @@ Public Class Import
 
     ''' <summary>
     ''' Checks that consecutive indices step by +1 (or -1 when bReverse) modulo nNodes. At the first
-    ''' break it rotates the list right by Count - 2 - i00 places, and only that first break is
+    ''' break it rotates the list right by Count - 2 - iI places, and only that first break is
     ''' handled.
     ''' </summary>
     Private Sub ReSequenceList(ByRef list As List(Of Integer), _
@@ -1335,7 +1330,7 @@ Public Class Import
         'the child vertices need to run in the same direction
 
         Dim iDirection As Integer
-        Dim i01 As Integer
+        Dim iRotate As Integer
 
         If bReverse Then
             iDirection = -1
@@ -1343,11 +1338,11 @@ Public Class Import
             iDirection = 1
         End If
 
-        For i00 As Integer = 0 To list.Count - 2
+        For iI As Integer = 0 To list.Count - 2
             ' nNodes is added before Mod so that a backward step from index 0 wraps to nNodes - 1
             ' rather than -1. With nNodes 8: (0 - 1 + 8) Mod 8 = 7.
-            If (list(i00) + iDirection + nNodes) Mod nNodes <> list(i00 + 1) Then
-                For i01 = 0 To list.Count - 2 - i00
+            If (list(iI) + iDirection + nNodes) Mod nNodes <> list(iI + 1) Then
+                For iRotate = 0 To list.Count - 2 - iI
                     ' Inserting the last element at the front and then removing the last slot
                     ' rotates the list right by one.
                     list.Insert(0, list(list.Count - 1))
