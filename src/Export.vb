@@ -68,7 +68,6 @@ Friend Module Export
     ''' </summary>
     Friend Function ExportSBX(ByVal sPath_SBX As String, ByVal bFSX As Boolean) As Boolean
         Dim listFile As New List(Of String)
-        Dim nData As Integer
         Dim guidTerrain As Guid
         Dim nLineCnt As Integer
         ' FSX writes this as six hex digits plus "00", giving "80808000". The other layout writes
@@ -76,7 +75,7 @@ Friend Module Export
         Dim nColorLineStart As Integer = 8421504
         Dim nShapeCnt As Integer = 1
         Dim nodeSel As Node
-        Dim nAlt As Single
+        Dim nAltMax As Single
         Dim nAltMin As Single
         Dim nIndxPolyMin As Integer
         Dim nIndxPolyMax As Integer
@@ -106,7 +105,7 @@ Friend Module Export
                 ' Indices are 1-based. A line with no nodes keeps index 0 and these extreme
                 ' values.
                 nAltMin = Single.MaxValue
-                nAlt = Single.MinValue
+                nAltMax = Single.MinValue
                 nIndxPolyMin = 0
                 nIndxPolyMax = 0
             End If
@@ -126,8 +125,8 @@ Friend Module Export
                 If Not bFSX Then
                     ' Strict comparisons keep the earliest point on ties. For elevations 10, 30,
                     ' 30, 5, the max is 30 at point 2 and the min is 5 at point 4.
-                    If nodeSel.Elev_M > nAlt Then
-                        nAlt = nodeSel.Elev_M
+                    If nodeSel.Elev_M > nAltMax Then
+                        nAltMax = nodeSel.Elev_M
                         nIndxPolyMax = indxNode + 1
                     End If
                     If nodeSel.Elev_M < nAltMin Then
@@ -146,7 +145,7 @@ Friend Module Export
             Else
                 ' The field order is max elevation, min elevation, point of max, then point of
                 ' min.
-                sLine &= "Type=LWM//Flatten//" & nAlt.ToString(CultureInfo.InvariantCulture) & "//" & nAltMin.ToString(CultureInfo.InvariantCulture) & "//" & nIndxPolyMax.ToString & "//" & nIndxPolyMin.ToString & vbCrLf & "Color=" & nColorLineStart.ToString
+                sLine &= "Type=LWM//Flatten//" & nAltMax.ToString(CultureInfo.InvariantCulture) & "//" & nAltMin.ToString(CultureInfo.InvariantCulture) & "//" & nIndxPolyMax.ToString & "//" & nIndxPolyMin.ToString & vbCrLf & "Color=" & nColorLineStart.ToString
             End If
 
             'Insert the shape header ahead of its points
@@ -166,7 +165,7 @@ Friend Module Export
             'Iterate through all nodes in this line or shape to create a polygon
             If Not bFSX Then
                 nAltMin = Single.MaxValue
-                nAlt = Single.MinValue
+                nAltMax = Single.MinValue
                 nIndxPolyMin = 0
                 nIndxPolyMax = 0
             End If
@@ -186,8 +185,8 @@ Friend Module Export
                 listFile.Add("Lat" & sPtIndx & "=" & nodeSel.Lat.ToString(CultureInfo.InvariantCulture) & vbCrLf & "Lon" & sPtIndx & "=" & nodeSel.Lon.ToString(CultureInfo.InvariantCulture) & vbCrLf & "Alt" & sPtIndx & "=" & nodeSel.Elev_M.ToString(CultureInfo.InvariantCulture))
 
                 If Not bFSX Then
-                    If nodeSel.Elev_M > nAlt Then
-                        nAlt = nodeSel.Elev_M
+                    If nodeSel.Elev_M > nAltMax Then
+                        nAltMax = nodeSel.Elev_M
                         nIndxPolyMax = indxNode + 1
                     End If
                     If nodeSel.Elev_M < nAltMin Then
@@ -205,7 +204,7 @@ Friend Module Export
             If bFSX Then
                 sLine &= "Type=FLX" & vbCrLf & "Guid=" & guidTerrain.ToString("B").ToUpper & vbCrLf & "Color=" & nColorLineStart.ToString("x6") & "00" & vbCrLf & "NoOfChilds=0"
             Else
-                sLine &= "Type=LWM//Flatten//" & nAlt.ToString(CultureInfo.InvariantCulture) & "//" & nAltMin.ToString(CultureInfo.InvariantCulture) & "//" & nIndxPolyMax.ToString & "//" & nIndxPolyMin.ToString & vbCrLf & "Color=" & nColorLineStart.ToString
+                sLine &= "Type=LWM//Flatten//" & nAltMax.ToString(CultureInfo.InvariantCulture) & "//" & nAltMin.ToString(CultureInfo.InvariantCulture) & "//" & nIndxPolyMax.ToString & "//" & nIndxPolyMin.ToString & vbCrLf & "Color=" & nColorLineStart.ToString
 
             End If
 

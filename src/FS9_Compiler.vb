@@ -59,17 +59,14 @@ Module FS9_Compiler
 
     Friend Function CompileLWM(ByVal sPath As String) As Boolean
         Dim cnt As Integer
-        Dim row_cell, col_cell, row_area, col_area As Integer
+        Dim row_cell, col_cell As Integer
         Dim index As Integer
         Dim iStart, iStart_Cell_List As Integer
         Dim iStart_Cell_Params, iStart_Poly_List As Integer
-        Dim iEnd_Poly_List, iOffset, iFirstPoly_Cell As Integer
-        Dim iFlat As Integer
+        Dim iEnd_Poly_List, iFirstPoly_Cell As Integer
+        Dim iCellSizeAt As Integer
         Dim Poly_List As New List(Of Poly_LWM)
         Dim ok As Boolean = False
-        Dim listPointsGroundPoly As New List(Of Triangulate.Line)
-        Dim listTriangles_Clipped As New List(Of Triangulate.Triangle)
-        Dim pointsPerGroundPoly As Integer
         Dim iLWM As Integer
 
         '--------------------------------------------------------------------------------
@@ -82,12 +79,12 @@ Module FS9_Compiler
             ' would also get the LWM2 polygons.
             listCells.Clear()
 
-            ' LWM2 takes only flattened shapes of type 5 with no children. LWM3 takes every ground
+            ' LWM2 takes only flattened contours with no children. LWM3 takes every ground
             ' triangle.
             If iLWM = 2 Then
                 Dim cnt_nodes As Integer = 0
                 For Each item In Common.listNodes
-                    If item.Type = 5 AndAlso item.Flat AndAlso
+                    If item.Type = TYPE_CONTOUR AndAlso item.Flat AndAlso
                     item.Children.Count = 0 Then
                         cnt_nodes += item.Nodes.Count
                         Call ClipPoly_QMV15(item.Nodes, item.AllElev_M)
@@ -130,9 +127,9 @@ Module FS9_Compiler
                 ' This offset is relative to the end of the cell parameter list, not to the file
                 ' start.
                 Files_Binary.CopyBytes(BitConverter.GetBytes(iFirstPoly_Cell - iEnd_Poly_List), Common.data, 0, cnt, 4)
-                ' The writes above move cnt on, so iFlat marks this entry's third field, the
+                ' The writes above move cnt on, so iCellSizeAt marks this entry's third field, the
                 ' cell's byte size. It is filled in once the cell's polygons are written.
-                iFlat = cnt
+                iCellSizeAt = cnt
                 cnt = 0
                 ' Each pass writes every unused polygon of one area. cnt records the first unused
                 ' polygon of a different area, and the next pass starts there. Index 0 is always
@@ -179,7 +176,7 @@ Module FS9_Compiler
                         End If
                     Next
                 Loop While cnt > 0
-                Files_Binary.CopyBytes(BitConverter.GetBytes(iStart_Cell_List - iFirstPoly_Cell), Common.data, 0, iFlat, 4)
+                Files_Binary.CopyBytes(BitConverter.GetBytes(iStart_Cell_List - iFirstPoly_Cell), Common.data, 0, iCellSizeAt, 4)
             Next
             Files_Binary.CopyBytes(BitConverter.GetBytes(iStart_Cell_List - iEnd_Poly_List), Common.data, 0, iStart + 16, 4) ' LWM2/3 size
             Files_Binary.CopyBytes(BitConverter.GetBytes(0), Common.data, 0, iStart_Cell_List, 2)   ' terminator
@@ -289,7 +286,7 @@ Module FS9_Compiler
         Files_Binary.CopyBytes(BitConverter.GetBytes(20), Common.data, 0, index, 4)
         ' 513 marks LWM2 and 768 marks LWM3.
         If nLWM = 2 Then nListType = 513 Else nListType = 768
-        Files_Binary.CopyBytes(BitConverter.GetBytes(CInt(nListType)), Common.data, 0, index, 4)
+        Files_Binary.CopyBytes(BitConverter.GetBytes(nListType), Common.data, 0, index, 4)
         'NEXT IS  THE SIZE OF THIS BLOCK 20
         Files_Binary.CopyBytes(BitConverter.GetBytes(20), Common.data, 0, index, 4)
         ' Only the first 12 bytes of this 20-byte block are written here. CompileLWM fills +12 and
@@ -420,8 +417,9 @@ Module FS9_Compiler
             node_LWM = New Node_LWM
             node_LWM.Lat = poly(index).Lat
             node_LWM.Lon = poly(index).Lon
-            ' -2500 keeps each node's own elevation. Any other value sets the whole shape to it.
-            If nElev_All_M <> -2500 Then node_LWM.Elev_M = nElev_All_M Else node_LWM.Elev_M = poly(index).Elev_M
+            ' INVALID_ELEV keeps each node's own elevation. Any other value sets the whole shape
+            ' to it.
+            If nElev_All_M <> INVALID_ELEV Then node_LWM.Elev_M = nElev_All_M Else node_LWM.Elev_M = poly(index).Elev_M
             'Fetch the grid equivalent for the node's position
             Call LWMPosnFromLat(node_LWM)
             Call LWMPosnFromLon(node_LWM)
@@ -532,7 +530,6 @@ Module FS9_Compiler
         Dim pointLWM As Point_LWM
         Dim polyLWM As New Poly_LWM
 
-        polyLWM = New Poly_LWM
         polyLWM.elevMin = Single.MaxValue
         polyLWM.elevMax = Single.MinValue
         For index = 0 To listNodes_LWM.Count - 1
@@ -686,7 +683,6 @@ Module FS9_Compiler
         Dim mirror_index As Integer
         Dim node_LWM As New Node_LWM
 
-        node_LWM = New Node_LWM
         node_LWM.colCell = listIn(iIn).colCell
         ' Next area east. Area 31 rolls to area 0 of the next cell, and cell 767 wraps to 0.
         node_LWM.colArea = (listIn(iIn).colArea + 1) Mod 32
