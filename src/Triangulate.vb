@@ -79,9 +79,9 @@ Module Triangulate
 
             'test if all Sculpt nodes within bounds of profile
             For iList = 0 To listNodes.Count - 1
-                ' Only type 1 nodes are checked, and the search stops at the first one outside, so
+                ' Only sculpt nodes are checked, and the search stops at the first one outside, so
                 ' only that node is selected.
-                If listNodes(iList).Type = 1 Then
+                If listNodes(iList).Type = TYPE_SCULPT Then
                     For iNode = 0 To listNodes(iList).Nodes.Count - 1
                         If Not PtInPoly(listNodes(iList).Nodes(iNode), listProfile.Nodes) Then
                             bNodesOutsideProfile = True
@@ -109,8 +109,8 @@ Module Triangulate
 
             'triangulate 
             For iList = 0 To listNodes.Count - 1
-                ' Type 2 lists are left out, but their children are still added.
-                If listNodes(iList).Type <> 2 Then listNodeList.Add(listNodes(iList))
+                ' Blend lists are left out, but their children are still added.
+                If listNodes(iList).Type <> TYPE_BLEND Then listNodeList.Add(listNodes(iList))
                 If listNodes(iList).Children.Count > 0 Then
                     listNodeList.AddRange(listNodes(iList).Children)
                 End If
@@ -141,7 +141,6 @@ Module Triangulate
     Friend Function Triangulate_AutoBlend() As Boolean
 
         Dim bProcessSuccess As Boolean = False
-        Dim bNodesOutsideProfile As Boolean = False
         Dim listNodeList As New List(Of Nodelist2)
         Dim Nodelist As New Nodelist2
         Dim maxlat As Double, minlat As Double    'Profile extremeties
@@ -157,10 +156,10 @@ Module Triangulate
             ProgressBar.NewProgressBar_1(0, "", "")
             bTriangulating = True
 
-            ' Walked backwards so RemoveAt does not shift lists not yet visited. Type 2 lists are
+            ' Walked backwards so RemoveAt does not shift lists not yet visited. Blend lists are
             ' removed from listNodes itself, and listNodeList ends in reverse order.
             For iList As Integer = listNodes.Count - 1 To 0 Step -1
-                If listNodes(iList).Type <> 2 Then
+                If listNodes(iList).Type <> TYPE_BLEND Then
                     listNodeList.Add(listNodes(iList))
                 Else
                     listNodes.RemoveAt(iList)
@@ -181,22 +180,22 @@ Module Triangulate
             Next thisList
 
             'Make a rectangular polygon equal to the bounds of the profile
-            Nodelist.Type = 4
+            Nodelist.Type = TYPE_PROFILE
             Nodelist.Closed = True
 
             Nodelist.Nodes.Add(New Node(maxlat, minLong, 0))
 
-            Nodelist.Nodes.Add(New Node(CDbl((maxlat + minlat) / 2), minLong, 0))
+            Nodelist.Nodes.Add(New Node((maxlat + minlat) / 2, minLong, 0))
 
             Nodelist.Nodes.Add(New Node(minlat, minLong, 0))
-            Nodelist.Nodes.Add(New Node(minlat, CDbl((maxlong + minLong) / 2), 0))
+            Nodelist.Nodes.Add(New Node(minlat, (maxlong + minLong) / 2, 0))
 
             Nodelist.Nodes.Add(New Node(minlat, maxlong, 0))
 
-            Nodelist.Nodes.Add(New Node(CDbl((maxlat + minlat) / 2), maxlong, 0))
+            Nodelist.Nodes.Add(New Node((maxlat + minlat) / 2, maxlong, 0))
 
             Nodelist.Nodes.Add(New Node(maxlat, maxlong, 0))
-            Nodelist.Nodes.Add(New Node(maxlat, CDbl((maxlong + minLong) / 2), 0))
+            Nodelist.Nodes.Add(New Node(maxlat, (maxlong + minLong) / 2, 0))
 
             listNodeList.Insert(0, Nodelist)
 
@@ -226,7 +225,7 @@ Module Triangulate
     ''' </summary>
     Private Function ProcessNodes(nodelists As List(Of Nodelist2)) As Boolean
 
-        Dim iList As Integer, listNodes As Nodelist2, iList2 As Integer
+        Dim iList As Integer, listThis As Nodelist2
         Dim iNode As Integer, iNode2 As Integer
         Dim NewLine As Line = Nothing
         Dim listLinePoly As New List(Of Line)
@@ -235,11 +234,11 @@ Module Triangulate
         'fixed poly - flat or 1 elev
         listPolys.Clear()
         For iList = 0 To nodelists.Count - 1
-            If nodelists(iList).Type = 3 Or (nodelists(iList).Type = 5 And nodelists(iList).Closed And nodelists(iList).Flat) Then
+            If nodelists(iList).Type = TYPE_HOLE Or (nodelists(iList).Type = TYPE_CONTOUR And nodelists(iList).Closed And nodelists(iList).Flat) Then
                 listPolys.Add(nodelists(iList).Clone)
-                For iList2 = 0 To listPolys(listPolys.Count - 1).Nodes.Count - 1
-                    listPolys(listPolys.Count - 1).Nodes(iList2).Elev_M = nodelists(iList).AllElev_M
-                Next iList2
+                For iNode = 0 To listPolys(listPolys.Count - 1).Nodes.Count - 1
+                    listPolys(listPolys.Count - 1).Nodes(iNode).Elev_M = nodelists(iList).AllElev_M
+                Next iNode
             End If
         Next iList
 
@@ -256,54 +255,54 @@ Module Triangulate
         'Main loop
         For iList = 0 To nodelists.Count - 1
 
-            listNodes = nodelists(iList)
+            listThis = nodelists(iList)
 
-            If ((listNodes.Type = 5) And listNodes.Flat And listNodes.Closed) OrElse _
-            (listNodes.Type = 4) OrElse _
-            (listNodes.Type = 3) Then
+            If ((listThis.Type = TYPE_CONTOUR) And listThis.Flat And listThis.Closed) OrElse _
+            (listThis.Type = TYPE_PROFILE) OrElse _
+            (listThis.Type = TYPE_HOLE) Then
                 'makes line between every point to the next - ignore any dangling points
-                For iNode = 0 To listNodes.Nodes.Count - 1
+                For iNode = 0 To listThis.Nodes.Count - 1
                     ' Mod joins the last node back to the first, closing the outline. These
                     ' enclosure lines skip cross checks.
-                    listLines_Flatten.Add(MakeLine(listNodes, iNode, listNodes, (iNode + 1) Mod listNodes.Nodes.Count, Nothing, -1, True))
+                    listLines_Flatten.Add(MakeLine(listThis, iNode, listThis, (iNode + 1) Mod listThis.Nodes.Count, Nothing, -1, True))
                 Next iNode
-            ElseIf (listNodes.Type = 5) And listNodes.Closed And Not listNodes.Flat Then
+            ElseIf (listThis.Type = TYPE_CONTOUR) And listThis.Closed And Not listThis.Flat Then
 
                 'Make lines between every nn to 1
                 listLinePoly.Clear()
-                For iNode = 0 To listNodes.Nodes.Count - 1
-                    listLinePoly.Add(MakeLine(listNodes, iNode, listNodes, (iNode + 1) Mod listNodes.Nodes.Count, Nothing, -1, True))  'enclosure
+                For iNode = 0 To listThis.Nodes.Count - 1
+                    listLinePoly.Add(MakeLine(listThis, iNode, listThis, (iNode + 1) Mod listThis.Nodes.Count, Nothing, -1, True))  'enclosure
                 Next iNode
                 listLines_Flatten.AddRange(listLinePoly)
 
-                For iNode = 0 To listNodes.Nodes.Count - 1
-                    For iNode2 = iNode + 1 To listNodes.Nodes.Count - 1
+                For iNode = 0 To listThis.Nodes.Count - 1
+                    For iNode2 = iNode + 1 To listThis.Nodes.Count - 1
                         If iNode2 > iNode + 1 Then
                             ' Pair 0 to Count-1 is the closing edge already added above, so it is
                             ' skipped here. Adjacent pairs are skipped by the test before.
-                            If iNode > 0 OrElse iNode2 < listNodes.Nodes.Count - 1 Then  'eliminates bowtie link nodes
-                                NewLine = MakeLine(listNodes, iNode, listNodes, iNode2, listLines_Flatten, listLines_Flatten.Count - 1, False)
+                            If iNode > 0 OrElse iNode2 < listThis.Nodes.Count - 1 Then  'eliminates bowtie link nodes
+                                NewLine = MakeLine(listThis, iNode, listThis, iNode2, listLines_Flatten, listLines_Flatten.Count - 1, False)
                                 If Not NewLine Is Nothing Then
                                     ' Only diagonals that LineContained accepts are kept. The
                                     ' outline edges are in listLinePoly too, so MakeTriangles can
                                     ' close triangles against them.
-                                    If LineContained(NewLine, listLines_Flatten, listNodes) Then listLinePoly.Add(NewLine)
+                                    If LineContained(NewLine, listLines_Flatten, listThis) Then listLinePoly.Add(NewLine)
                                 End If
                             End If
                         End If
                     Next iNode2
                 Next iNode
                 EliminateCrosses(listLinePoly, False)
-                ' Triangles of a closed, non-flat type 5 list go into listTriangles here, before
+                ' Triangles of a closed, non-flat contour list go into listTriangles here, before
                 ' the main pass. MakeTriangles empties listLinePoly.
                 MakeTriangles(listTriangles, listLinePoly, False)
 
-            ElseIf listNodes.Type = 5 Then
+            ElseIf listThis.Type = TYPE_CONTOUR Then
 
-                ' Open type 5 lists get no closing edge. Their edges are not enclosure lines, so
+                ' Open contour lists get no closing edge. Their edges are not enclosure lines, so
                 ' they are cross-checked and can border two triangles.
-                For iNode = 0 To listNodes.Nodes.Count - 2 'don't do last nn to first
-                    listLines_Flatten.Add(MakeLine(listNodes, iNode, listNodes, (iNode + 1) Mod listNodes.Nodes.Count, Nothing, -1, False))
+                For iNode = 0 To listThis.Nodes.Count - 2 'don't do last nn to first
+                    listLines_Flatten.Add(MakeLine(listThis, iNode, listThis, (iNode + 1) Mod listThis.Nodes.Count, Nothing, -1, False))
                 Next iNode
                 listLines_Flatten.AddRange(listLinePoly)
 
@@ -334,13 +333,13 @@ Module Triangulate
             listfrom = listNodeLists(iList_From)
 
             ' Starting at iList_From visits each pair of lists once. A list is joined to itself
-            ' only when it is not of type 3, 4 or 5, whose outline edges are already made.
+            ' only when it is not a hole, profile or contour, whose outline edges are already made.
             For iList_To = iList_From To listNodeLists.Count - 1    'to every other nodelist
                 listto = listNodeLists(iList_To)
 
-                If iList_From <> iList_To OrElse (listfrom.Type <> 5 AndAlso _
-                                                  listfrom.Type <> 4 AndAlso _
-                                                  listfrom.Type <> 3) Then
+                If iList_From <> iList_To OrElse (listfrom.Type <> TYPE_CONTOUR AndAlso _
+                                                  listfrom.Type <> TYPE_PROFILE AndAlso _
+                                                  listfrom.Type <> TYPE_HOLE) Then
 
                     For iNode_From = 0 To listfrom.Nodes.Count - 1  'try from every nn to every other nn - where to = from + 1
                         ' Remember where this node's candidates start, so they can be dropped
@@ -362,7 +361,7 @@ Module Triangulate
                                 ' A zero-length line means this node coincides with a node of
                                 ' listto. Every candidate collected from this node so far is
                                 ' dropped, and the rest of listto is skipped.
-                                If thisLine.Dist = 0 AndAlso (listfrom.Type = 4 OrElse listfrom.Type = 5) Then
+                                If thisLine.Dist = 0 AndAlso (listfrom.Type = TYPE_PROFILE OrElse listfrom.Type = TYPE_CONTOUR) Then
                                     'check for coincident poly lines and remove
                                     Do While ilines < linelist.Count
                                         linelist.RemoveAt(ilines)
@@ -371,7 +370,7 @@ Module Triangulate
                                     ' pass.
                                     iNode_To = listto.Nodes.Count
                                 Else
-                                    If listfrom.Type <> 1 OrElse listto.Type = 1 OrElse LineContained(thisLine, listLines, listProfile) Then
+                                    If listfrom.Type <> TYPE_SCULPT OrElse listto.Type = TYPE_SCULPT OrElse LineContained(thisLine, listLines, listProfile) Then
                                         linelist.Add(thisLine)
                                     End If
                                 End If
@@ -543,7 +542,7 @@ Module Triangulate
                 ' not on the node held by the node list.
                 Dim nodeRight As Node = nodeAxis.Clone
 
-                If listlines(0).listFrom.Type = 5 Then
+                If listlines(0).listFrom.Type = TYPE_CONTOUR Then
                     If listlines(0).listFrom.Flat Then
                         nodeRight.Elev_M = listlines(0).listFrom.AllElev_M
                     End If
@@ -551,7 +550,7 @@ Module Triangulate
 
                 Dim nodePrevious As Node = listlines(0).listTo.Nodes(listlines(0).iNode_To).Clone
                 Dim nodePrevious2 As Node = nodePrevious.Clone
-                If listlines(0).listTo.Type = 5 Then
+                If listlines(0).listTo.Type = TYPE_CONTOUR Then
                     If listlines(0).listTo.Flat Then
                         nodePrevious2.Elev_M = listlines(0).listTo.AllElev_M
                     End If
@@ -613,7 +612,7 @@ Module Triangulate
                                         'eliminate bowtie link
                                         If Not (listlines(0).listFrom Is listlines(0).listTo AndAlso _
                                                 listlines(0).listFrom Is listLeft AndAlso _
-                                                listLeft.Type = -1 AndAlso _
+                                                listLeft.Type = TYPE_NONE AndAlso _
                                                 listLeft.Closed AndAlso _
                                                 listLeft.Flat) Then
 
@@ -622,9 +621,9 @@ Module Triangulate
                                             ' Is tests which end of this line is the same node
                                             ' object as nodeLeft, so that end's flat elevation is
                                             ' used.
-                                            If nodeLeft Is nodePrevious_R AndAlso listTo.Type = 5 AndAlso listTo.Flat Then
+                                            If nodeLeft Is nodePrevious_R AndAlso listTo.Type = TYPE_CONTOUR AndAlso listTo.Flat Then
                                                 OppElev = listTo.AllElev_M
-                                            ElseIf nodeLeft Is nodePrevious_L AndAlso listFrom.Type = 5 AndAlso listFrom.Flat Then
+                                            ElseIf nodeLeft Is nodePrevious_L AndAlso listFrom.Type = TYPE_CONTOUR AndAlso listFrom.Flat Then
                                                 OppElev = listFrom.AllElev_M
                                             End If
 
@@ -709,14 +708,14 @@ Module Triangulate
     Private Function GetLineTerrain(line As Line, bTo As Boolean) As Guid
 
         If bTo Then
-            ' Types 5 and 3 carry one terrain for the whole list. Other types carry it per node.
-            If line.listTo.Type = 5 Or line.listTo.Type = 3 Then
+            ' Contours and holes carry one terrain for the whole list. Other types carry it per node.
+            If line.listTo.Type = TYPE_CONTOUR Or line.listTo.Type = TYPE_HOLE Then
                 Return (line.listTo.Terrain)
             Else
                 Return (line.listTo.Nodes(line.iNode_To).Terrain)
             End If
         Else
-            If line.listFrom.Type = 5 Or line.listFrom.Type = 3 Then
+            If line.listFrom.Type = TYPE_CONTOUR Or line.listFrom.Type = TYPE_HOLE Then
                 Return (line.listFrom.Terrain)
             Else
                 Return (line.listFrom.Nodes(line.iNode_From).Terrain)
@@ -739,27 +738,26 @@ Module Triangulate
 
     Private Function PtInTriangle(tri As Triangle) As Boolean
 
-        Dim x1 As Double = Double.MinValue, y1 As Double = Double.MaxValue, x2 As Double = Double.MinValue, y2 As Double = Double.MaxValue
+        Dim nLat_Max As Double = Double.MinValue, nLat_Min As Double = Double.MaxValue, nLon_Max As Double = Double.MinValue, nLon_Min As Double = Double.MaxValue
         Dim vtx As Node
         Dim i As Integer
 
         'Find bounds of triangle
         For i = 0 To 2
             vtx = tri.nodes(i)
-            If vtx.Lat < y1 Then y1 = vtx.Lat
-            If vtx.Lat > x1 Then x1 = vtx.Lat
-            If vtx.Lon < y2 Then y2 = vtx.Lon
-            If vtx.Lon > x2 Then x2 = vtx.Lon
+            If vtx.Lat < nLat_Min Then nLat_Min = vtx.Lat
+            If vtx.Lat > nLat_Max Then nLat_Max = vtx.Lat
+            If vtx.Lon < nLon_Min Then nLon_Min = vtx.Lon
+            If vtx.Lon > nLon_Max Then nLon_Max = vtx.Lon
         Next i
 
         For Each thisList As Nodelist2 In listNodes
-            ' Only nodes of type 1 lists are tested. Nodes of other lists may lie inside an
+            ' Only nodes of sculpt lists are tested. Nodes of other lists may lie inside an
             ' accepted triangle.
-            If thisList.Type = 1 Then
+            If thisList.Type = TYPE_SCULPT Then
                 For Each thisNode As Node In thisList.Nodes
-                    ' Strict tests skip a node exactly on the box edge. x1/y1 hold the largest and
-                    ' smallest Lat, x2/y2 the largest and smallest Lon.
-                    If thisNode.Lat < x1 AndAlso thisNode.Lat > y1 AndAlso thisNode.Lon < x2 AndAlso thisNode.Lon > y2 Then
+                    ' Strict tests skip a node exactly on the box edge.
+                    If thisNode.Lat < nLat_Max AndAlso thisNode.Lat > nLat_Min AndAlso thisNode.Lon < nLon_Max AndAlso thisNode.Lon > nLon_Min Then
                         ' A vertex can lie strictly inside the box, so the triangle's own nodes
                         ' are excluded.
                         If Not thisNode.Equals(tri.nodes(0)) AndAlso Not thisNode.Equals(tri.nodes(1)) AndAlso Not thisNode.Equals(tri.nodes(2)) Then
