@@ -317,7 +317,6 @@ Module Geography
     If Not sPos Is Nothing Then
       sPos = sPos.Trim
       If sPos.Length >= 3 Then
-        Dim s As String = sPos.Substring(1)
         ' The first character is always dropped as the hemisphere letter. Val stops at the first
         ' non-numeric character, so "N41*24'30" yields 41 here.
         nPos = Val(sPos.Substring(1))
@@ -348,7 +347,7 @@ Module Geography
     '    bLat = Convert latitude
     'Out: Position in DD* mm.mmmmm' format
     '-------------------------------------------------------------------------------
-    Dim a As Double
+    Dim nDeg As Double
     Dim sPos As String
 
     If bLat Then
@@ -359,9 +358,9 @@ Module Geography
       sPos = "E"
     End If
     nPos = Math.Abs(nPos * RAD2DEG)
-    a = Int(nPos)
+    nDeg = Int(nPos)
     ' Example: 41.5° latitude gives "N41* 30.00000'".
-    Return sPos & Format(a, "#00") & "* " & Format((nPos - a) * 60, "00.00000") & "'"
+    Return sPos & Format(nDeg, "#00") & "* " & Format((nPos - nDeg) * 60, "00.00000") & "'"
 
   End Function
 
@@ -464,12 +463,12 @@ Module Geography
     'Out: N38* 30.00000'
     '-------------------------------------------------------------------------------
     Dim sPos As String
-    Dim nMin As Double
+    Dim nDeg As Double
 
     sPos = GetPosPrefix(nPos, bLat)
     nPos = Math.Abs(nPos)
-    nMin = Int(nPos)
-    Return sPos & Format(nMin, "#00") & "* " & Format((nPos - nMin) * 60, "00.00000") & "'"
+    nDeg = Int(nPos)
+    Return sPos & Format(nDeg, "#00") & "* " & Format((nPos - nDeg) * 60, "00.00000") & "'"
 
   End Function
 
@@ -687,7 +686,7 @@ Module Geography
     Dim n16 As Short
 
     ' k64 is 2^63, so exactly +180° falls outside Long; it is the same meridian as -180°.
-    If nRadians * RAD2DEG >= 180 Then nRadians -= 2 * Math.PI
+    If nRadians * RAD2DEG >= 180 Then nRadians -= TWO_PI
     n = CLng(nRadians * RAD2DEG / 180 * k64)
     ' The upper 32 bits, as a shift keeps them.
     n32 = CInt(n >> 32)

@@ -312,12 +312,12 @@ Public Class ProfileBlend
     ''' above the last ground reading.
     ''' </summary>
     Private Sub MoveAC()
-        Dim nGrade As Double
+        Dim nFraction As Double
 
         ' A baseline of no length has its start and end at one place.
-        If nBaseline_Len_M > 0 Then nGrade = nProfile_Len_M / nBaseline_Len_M
+        If nBaseline_Len_M > 0 Then nFraction = nProfile_Len_M / nBaseline_Len_M
 
-        SetUserACPosn(nBaseline_Start_Lat + (nBaseline_End_Lat - nBaseline_Start_Lat) * nGrade, nBaseline_Start_Lon + (nBaseline_End_Lon - nBaseline_Start_Lon) * nGrade, nBaseline_Hdg, Math.Min(nSim_Alt_M, nSim_GroundElev_M + 10), True, False)
+        SetUserACPosn(nBaseline_Start_Lat + (nBaseline_End_Lat - nBaseline_Start_Lat) * nFraction, nBaseline_Start_Lon + (nBaseline_End_Lon - nBaseline_Start_Lon) * nFraction, nBaseline_Hdg, Math.Min(nSim_Alt_M, nSim_GroundElev_M + 10), True, False)
 
     End Sub
 
