@@ -36,7 +36,6 @@ Public Module Download
     End Function
 
     Friend Sub CheckForUpdate(ByVal bNoUpdateOnStartup_Chk_ As Boolean, ByRef bNoupdateOnStartup_Var_ As Boolean, ByVal bConfirm As Boolean, ByVal bGeneral_ As Boolean, ByVal bDevelopment_ As Boolean)
-        Dim pFinish As AfterDownload
         bGeneral = bGeneral_
         bDevelopment = bDevelopment_
         bNoUpdateOnStartup_Chk = bNoUpdateOnStartup_Chk_
@@ -55,7 +54,7 @@ Public Module Download
         Dim sRelease As String = ""
         Dim lsUpdateControl As New List(Of String)
         Dim n, nFound As Integer
-        Dim nBar As Integer
+        Dim nEquals As Integer
 
         sConfirm_ = ""
         If sPath <> "" Then
@@ -64,9 +63,9 @@ Public Module Download
                 If bGeneral Then
                     For nFound = lsUpdateControl.Count - 1 To 0 Step -1
                         If lsUpdateControl(nFound).StartsWith("Archive", StringComparison.OrdinalIgnoreCase) Then
-                            nBar = lsUpdateControl(nFound).IndexOf("=")
-                            If nBar > 0 Then
-                                sRelease = (lsUpdateControl(nFound) & " ").Substring(nBar + 1).Trim
+                            nEquals = lsUpdateControl(nFound).IndexOf("=")
+                            If nEquals > 0 Then
+                                sRelease = (lsUpdateControl(nFound) & " ").Substring(nEquals + 1).Trim
                             End If
                             Exit For
                         End If
@@ -80,9 +79,9 @@ Public Module Download
                 If n = 0 And bDevelopment Then
                     For nFound = lsUpdateControl.Count - 1 To 0 Step -1
                         If lsUpdateControl(nFound).StartsWith("Development Release", StringComparison.OrdinalIgnoreCase) Then
-                            nBar = lsUpdateControl(nFound).IndexOf("=")
-                            If nBar > 0 Then
-                                sRelease = (lsUpdateControl(nFound) & " ").Substring(nBar + 1).Trim
+                            nEquals = lsUpdateControl(nFound).IndexOf("=")
+                            If nEquals > 0 Then
+                                sRelease = (lsUpdateControl(nFound) & " ").Substring(nEquals + 1).Trim
                             End If
                             Exit For
                         End If
@@ -135,7 +134,6 @@ Public Module Download
     Private Function Download_Update(ByVal sRelease As String, ByVal sType As String) As Integer
         Dim nFound As Integer
         Dim sMsg, sVersion As String
-        Dim pFinish As AfterDownload
 
         sVersion = ""
         If sRelease.StartsWith("Downloads/", StringComparison.OrdinalIgnoreCase) Or sRelease.StartsWith("Downloads\", StringComparison.OrdinalIgnoreCase) Then
@@ -154,7 +152,7 @@ Public Module Download
             ElseIf sVersion.Length > 3 Then
                 sVersion = sVersion.Substring(0, 1) & "." & sVersion.Substring(1, 1) & "." & sVersion.Substring(2)
             End If
-            If String.Compare(sVersion, "1.2.09", StringComparison.OrdinalIgnoreCase) > 0 Then
+            If String.Compare(sVersion, APP_VERSION, StringComparison.OrdinalIgnoreCase) > 0 Then
                 If Not IsInsideFolder(Application.StartupPath & "\" & sZipName & ".zip", Application.StartupPath) Then
                     MsgBox(sCorrupt)
                     Download_Update = -2
@@ -214,7 +212,6 @@ Public Module Download
         sServer = sServer_
         sMsg_NoConnection = "Unable to establish communication with " & sServer
         sMsg_Problem = sMsg_Problem_
-        sMsg_Link = sMsg_Link
         sPB = sPB_
         bIsZip = sPath_Save.EndsWith(".zip", StringComparison.OrdinalIgnoreCase)
 
