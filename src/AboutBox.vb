@@ -5,10 +5,10 @@ Public Class AboutBox
     Inherits Form
 
     Friend Sub Open()
-        Dim a As New AboutBox
-        a.ShowDialog()
+        Dim frmAbout As New AboutBox
+        frmAbout.ShowDialog()
         ' A form shown with ShowDialog is not disposed when it closes, so it is released here.
-        a.Dispose()
+        frmAbout.Dispose()
     End Sub
 
     Private Sub Form_Load(sender As Object, e As EventArgs) Handles MyBase.Load

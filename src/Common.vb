@@ -92,10 +92,10 @@ Module Common
     Friend sFileName_Current As String = ""
 
     ''' <summary>
-    ''' The defaults here match SELECTSIZE_MIN and MOUSE_BREAKOUT. The ini may override them.
+    ''' The ini may override these defaults.
     ''' </summary>
-    Friend nSelectBdr As Integer = 5            'only on right clic mouse down, changed in ini
-    Friend nMouseBreakout As Integer = 3        'should cause a "select" to occur,, changed in ini                                      'both set to default values
+    Friend nSelectBdr As Integer = SELECTSIZE_MIN            'only on right clic mouse down, changed in ini
+    Friend nMouseBreakout As Integer = MOUSE_BREAKOUT        'should cause a "select" to occur,, changed in ini                                      'both set to default values
     Friend bNoUpdateOnStartup As Boolean = False
     Friend bDevelopmentUpdates As Boolean = False
     Friend bSuppressQueries As Boolean = False
@@ -183,10 +183,10 @@ Module Common
     Friend bHotCursor_On As Boolean = False
 
     ''' <summary>
-    ''' The defaults match SAME_PLACE and SAME_ELEV below. The ini may override them.
+    ''' The ini may override these defaults.
     ''' </summary>
-    Friend nSamePlace_M As Single = 15.0
-    Friend nSameElev_M As Single = 0.25
+    Friend nSamePlace_M As Single = SAME_PLACE
+    Friend nSameElev_M As Single = SAME_ELEV
 
     'defaults for brush settings (if none in ini, already set at startup
     Friend guidTerrain_Default As Guid = Guid.Empty
@@ -248,26 +248,26 @@ Module Common
     ''' </summary>
     Friend Function PtInPoly(ByVal node As Nodes.Node, ByVal nodes As List(Of Nodes.Node)) As Boolean
         Dim i2 As Integer
-        Dim bInsideTemp As Integer = 0
+        Dim nWinding As Integer = 0
         For i1 = 0 To nodes.Count - 1
             i2 = (i1 + 1) Mod nodes.Count
             If nodes(i1).Lat <= node.Lat Then        'point's Lat upwards
                 If nodes(i2).Lat > node.Lat Then         'point's Lat going down
                     If CrossProduct_LL(nodes(i1), nodes(i2), node) > 0 Then
-                        bInsideTemp += 1
+                        nWinding += 1
                     End If
                 End If
             Else
                 If nodes(i2).Lat <= node.Lat Then       'point's Lat upwards
                     If CrossProduct_LL(nodes(i1), nodes(i2), node) < 0 Then
-                        bInsideTemp -= 1
+                        nWinding -= 1
                     End If
                 End If
             End If
         Next
         ' Any non-zero winding means inside, so self-overlapping shapes count as inside wherever
         ' they wind.
-        Return bInsideTemp <> 0
+        Return nWinding <> 0
     End Function
     ''' <summary>
     ''' Positive when n3 lies left of the directed line n1-&gt;n2 (Lon as x, Lat as y), negative
@@ -470,8 +470,8 @@ Module Common
     Friend Function ChangeNodeType(ByRef list As Nodes.Nodelist2, ByVal iNode As Integer, ByRef cb As ComboBox, ByVal iSelectedIndex As Integer) As Boolean
         'change the index and update all other selected or captured nodes, depending on list type (sculpt etc)
         ChangeNodeType = False  'default
-        Dim nType As Guid = GetFlattenTypeGuid(cb.Items(iSelectedIndex).ToString)
-        If nType.Equals(list.Nodes(iNode).Terrain) Then Exit Function           'no change, so nothing to change
+        Dim guidType As Guid = GetFlattenTypeGuid(cb.Items(iSelectedIndex).ToString)
+        If guidType.Equals(list.Nodes(iNode).Terrain) Then Exit Function           'no change, so nothing to change
         Dim sWhat As String = ""
         ' The order matters: a flat closed contour is a flatten and a closed non-flat one is a
         ' strip, and both must be tested before the general contour case.
@@ -495,9 +495,9 @@ Module Common
         Dim sListLevel As String = "", bListLevel As Boolean = list.Type = TYPE_CONTOUR Or list.Type = TYPE_HOLE
         If bListLevel Then sListLevel = "All nodes in " & sWhat & " will be changed if you proceed. "
         If MsgBox(sListLevel & "Are you sure you want to change the type of " & sWhat & "?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
-            If bListLevel Then list.Terrain = nType        'all nodes changed if it's a hole or flatten polygon. . . otherwise consecutive sculpt nodes, harder to define extent of line when backing and filling
+            If bListLevel Then list.Terrain = guidType        'all nodes changed if it's a hole or flatten polygon. . . otherwise consecutive sculpt nodes, harder to define extent of line when backing and filling
             For a = 0 To list.Nodes.Count - 1
-                If bListLevel Or list.Nodes(a).Selected Then list.Nodes(a).Terrain = nType
+                If bListLevel Or list.Nodes(a).Selected Then list.Nodes(a).Terrain = guidType
             Next
         Else
             ' On No, the combobox is set back to the name of the node's current Terrain.

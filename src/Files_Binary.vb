@@ -436,7 +436,7 @@ Module Files_Binary
 
         Dim iOffset As Integer
         Dim sSectionInstance As String
-        Dim sfs As String
+        Dim sFormatTag As String
         ' Holds the path of chunk names from the top-level chunk at index 0 downward. The walk
         ' descends only while the next slot is non-empty.
         Dim SectionParent() As String = New String(7) {"", "", "", "", "", "", "", ""}
@@ -447,14 +447,14 @@ Module Files_Binary
             Return -1
         End If
         ' The format tag sits 8 bytes into the RIFF header and selects which name tables apply.
-        sfs = GetStringFromBytes(data, iOffset_RIFF + 8, 4)
+        sFormatTag = GetStringFromBytes(data, iOffset_RIFF + 8, 4)
 
         'Find parent of DataCode
-        If sfs.Equals("MDL8", StringComparison.OrdinalIgnoreCase) Then 'FS2000/FS2002
+        If sFormatTag.Equals("MDL8", StringComparison.OrdinalIgnoreCase) Then 'FS2000/FS2002
             ' MDL8 models resolve only the top-level names MDLH, DICT and "BGL ". Any other name
             ' leaves SectionParent(0) empty and yields -1.
             sSectionInstance = GetSection(SectionsA, SectionParent(0), "", sLookFor, sInSection)
-        ElseIf sfs.Equals("MDL9", StringComparison.OrdinalIgnoreCase) Then 'stoch. geometry
+        ElseIf sFormatTag.Equals("MDL9", StringComparison.OrdinalIgnoreCase) Then 'stoch. geometry
             ' MDL9 models have two levels: an EXTE or SHAD container, then the child chunk.
             sSectionInstance = GetSection(SectionsC, SectionParent(1), "", sLookFor, sInSection)
             sSectionInstance = GetSection(StochModels, SectionParent(0), sSectionInstance, sLookFor, sInSection)
@@ -663,16 +663,16 @@ Module Files_Binary
     ''' 12 bytes gives -1.
     ''' </summary>
     Function GetMdlFSVer(ByRef data() As Byte) As Integer
-        Dim fFSVer As Integer = -1
+        Dim fFSVer As Integer = FSVER_NONE
         Dim sFSText As String = GetStringFromBytes(data, 8, 4)
         If sFSText.Equals("MDL8", StringComparison.OrdinalIgnoreCase) Or sFSText.Equals("MDL9", StringComparison.OrdinalIgnoreCase) Then
-            fFSVer = 0
+            fFSVer = FSVER_FS9
         ElseIf sFSText.Equals("MDLX", StringComparison.OrdinalIgnoreCase) Then 'FSX
-            fFSVer = 1
+            fFSVer = FSVER_FSX
         ElseIf sFSText.Equals("PV20", StringComparison.OrdinalIgnoreCase) Then 'P3D
-            fFSVer = 4
+            fFSVer = FSVER_P3D
         Else
-            fFSVer = -1
+            fFSVer = FSVER_NONE
         End If
         Return fFSVer
     End Function
@@ -693,18 +693,18 @@ Module Files_Binary
     ''' models. Each name stops at its first zero byte, and empty slots add "".
     ''' </summary>
     Sub GetMdlTextures(ByVal data_mdl() As Byte, ByVal fFSVer As Integer, ByRef listtextures As List(Of String))
-        Dim i0 As Integer
+        Dim iTextSection As Integer
         Dim iChr As Integer
         Dim sName As String
         Dim iChr_End As Integer
 
-        i0 = FindSectionInRIFF(data_mdl, 0, "TEXT")
-        If i0 > 0 Then
-            If fFSVer = 0 Then
+        iTextSection = FindSectionInRIFF(data_mdl, 0, "TEXT")
+        If iTextSection > 0 Then
+            If fFSVer = FSVER_FS9 Then
                 ' FS9 records are TEXT_REC_SIZE_9 (80) bytes, begin 16 bytes into the chunk, and
                 ' carry the name 16 bytes into each record.
-                iChr = i0 + TEXT_OFFSET_TEXTURES
-                iChr_End = CInt(Math.Min(CLng(i0) + System.BitConverter.ToInt32(data_mdl, i0 + 4) - 1, data_mdl.Length - 1)) 'BitConverter.ToInt32 accesses little endian values (LSB to MSB)
+                iChr = iTextSection + TEXT_OFFSET_TEXTURES
+                iChr_End = CInt(Math.Min(CLng(iTextSection) + System.BitConverter.ToInt32(data_mdl, iTextSection + 4) - 1, data_mdl.Length - 1)) 'BitConverter.ToInt32 accesses little endian values (LSB to MSB)
                 Do While iChr <= iChr_End
                     sName = GetStringFromBytes(data_mdl, iChr + TEXT_NAME_9, TEXT_NAME_SIZE).Trim
                     listtextures.Add(sName)
@@ -713,9 +713,9 @@ Module Files_Binary
             Else
                 ' FSX and P3D records are TEXT_REC_SIZE_X (64) bytes, start right after the chunk
                 ' header, and begin with the name. Example: a size field of 128 gives records at
-                ' i0+8 and i0+72.
-                iChr = i0 + 8
-                iChr_End = CInt(Math.Min(CLng(i0) + System.BitConverter.ToInt32(data_mdl, i0 + 4) - 1, data_mdl.Length - 1)) 'BitConverter.ToInt32 accesses little endian values (LSB to MSB)
+                ' iTextSection+8 and iTextSection+72.
+                iChr = iTextSection + 8
+                iChr_End = CInt(Math.Min(CLng(iTextSection) + System.BitConverter.ToInt32(data_mdl, iTextSection + 4) - 1, data_mdl.Length - 1)) 'BitConverter.ToInt32 accesses little endian values (LSB to MSB)
                 Do While iChr <= iChr_End
                     sName = GetStringFromBytes(data_mdl, iChr, TEXT_NAME_SIZE).Trim
                     listtextures.Add(sName)
@@ -1160,21 +1160,21 @@ Module Files_Binary
     Function GetHexStringFromBytes(ByRef aByte() As Byte, ByVal iChr As Integer, ByVal nChr As Integer, ByVal bUpper As Boolean, ByVal bPairs As Boolean) As String
         Dim iChr_End As Integer
         Dim sChars As String = ""
-        Dim sfs As String
+        Dim sFormat As String
 
         iChr_End = UBound(aByte)
         If bUpper Then
-            sfs = "X2"
+            sFormat = "X2"
         Else
-            sfs = "x2"
+            sFormat = "x2"
         End If
         Do While iChr <= iChr_End And nChr > 0
             If bPairs Then
-                sChars = sChars & aByte(iChr).ToString(sfs) & " "
+                sChars = sChars & aByte(iChr).ToString(sFormat) & " "
             Else
                 ' Without pairs, bytes are prepended, so little-endian data reads as one number.
                 ' Example: bytes 01 02 give "0201". With pairs they give "01 02 ".
-                sChars = aByte(iChr).ToString(sfs) & sChars
+                sChars = aByte(iChr).ToString(sFormat) & sChars
             End If
             nChr -= 1
             iChr += 1
@@ -1210,11 +1210,11 @@ Module Files_Binary
         Dim iChr_End As Integer
         Dim snum As String
         Dim snums As String = ""
-        Dim num1 As Single
+        Dim nValue As Single
         iChr_End = UBound(aByte)
         Do While iStart <= iChr_End And nSingles > 0
-            num1 = BitConverter.ToSingle(aByte, iStart)
-            snum = num1.ToString(sFormat)
+            nValue = BitConverter.ToSingle(aByte, iStart)
+            snum = nValue.ToString(sFormat)
             If bMinus And Not snum.StartsWith("-") Then
                 snum = " " & snum
             End If

@@ -172,7 +172,7 @@ Public Class ProgressBar
         ' A negative maximum becomes 50. A maximum above Int32.MaxValue is clamped, because
         ' ProgressBar.Maximum is an Integer.
         If nMax < 0 Then nMax = 50
-        If nMax > 2147483647 Then nMax = 2147483647
+        If nMax > Integer.MaxValue Then nMax = Integer.MaxValue
         pb.pbPB.Style = pbStyle
         pb.pbPB.Maximum = CInt(nMax)
 
@@ -194,7 +194,7 @@ Public Class ProgressBar
         'any of the variables can be not changed by val = -1 or ""
         'change pb parmaters as indicated by entries other than -1 or ""
         If nMax >= 0 Then
-            If nMax > 2147483647 Then nMax = 2147483647
+            If nMax > Integer.MaxValue Then nMax = Integer.MaxValue
             pb.pbPB.Maximum = CInt(nMax)
         End If
         If nValue > pb.pbPB.Maximum Then
