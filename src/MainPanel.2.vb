@@ -1,5 +1,0 @@
-Partial Public Class MainPanel
-    Inherits System.Windows.Forms.Form
-
-
-End Class
