@@ -299,7 +299,7 @@ Module FS9_Compiler
         Dim nPosn_M As Double
 
         ' 111130.5556 m per degree, e.g. 45° gives 5000875. nCorr widens the box by a metre.
-        nPosn_M = nPosn_Deg * 111130.55555555556
+        nPosn_M = nPosn_Deg * DEG2M
         Return CInt(nPosn_M) + nCorr
     End Function
 

@@ -398,11 +398,11 @@ Module Triangulate
         MakeLine = Nothing
 
         'Make line
-        lat = (listFrom.Nodes(iNode_From).Lat - listTo.Nodes(iNode_To).Lat) * 111130.55555555556
+        lat = (listFrom.Nodes(iNode_From).Lat - listTo.Nodes(iNode_To).Lat) * DEG2M
         ' Dist is the squared length after scaling both offsets and is only compared. For a
         ' latitude difference of 0.001 and none in longitude, lat is about 111.13 and Dist about
         ' 12350.
-        lon = (listFrom.Nodes(iNode_From).Lon - listTo.Nodes(iNode_To).Lon) * 111130.55555555556 * nLat_Cos
+        lon = (listFrom.Nodes(iNode_From).Lon - listTo.Nodes(iNode_To).Lon) * DEG2M * nLat_Cos
         MakeLine = New Line(listFrom, iNode_From, listTo, iNode_To, CSng((lat * lat) + (lon * lon)), bEnclosure)
 
         'Check for and reject if lines cross
