@@ -297,19 +297,19 @@ Module DisplayData
             For Each list As Nodes.Nodelist2 In listAll
                 If list.Nodes.Count > 1 Then
                     Using pen As New Pen(ListColor(list))
-                        If list.Type = 1 Then
+                        If list.Type = TYPE_SCULPT Then
                             pen.Color = COLOR_LINE
                             pen.DashStyle = LINE_SCULPT
-                        ElseIf list.Type = 2 Then
+                        ElseIf list.Type = TYPE_BLEND Then
                             pen.DashStyle = LINE_BLEND
-                        ElseIf list.Type = 3 Then
+                        ElseIf list.Type = TYPE_HOLE Then
                             pen.DashStyle = LINE_HOLE
-                        ElseIf list.Type = 5 Then
+                        ElseIf list.Type = TYPE_CONTOUR Then
                             pen.DashStyle = LINE_CONTOUR
                         End If
                         Dim pts() As Point = list.Nodes.Select(Function(n) NodePoint(n.Lat, n.Lon)).ToArray
                         ' The profile bounds the triangulation, so it is drawn closed as Triangulate reads it.
-                        If list.Closed Or list.Type = 4 Then g.DrawPolygon(pen, pts) Else g.DrawLines(pen, pts)
+                        If list.Closed Or list.Type = TYPE_PROFILE Then g.DrawPolygon(pen, pts) Else g.DrawLines(pen, pts)
                     End Using
                 End If
             Next
@@ -375,23 +375,22 @@ Module DisplayData
             ' Latitude is inverted because screen y grows downward from the top-left origin.
             y = CInt((nLat_Orig - nodelist.Nodes(iNode).Lat) * nInc_Lat)
 
-            ' Type 1 = sculpt, Type 5 = contour
-            If (nodelist.Type = 1 Or
-                (nodelist.Type = 5 AndAlso Not nodelist.Closed)) Then
+            If (nodelist.Type = TYPE_SCULPT Or
+                (nodelist.Type = TYPE_CONTOUR AndAlso Not nodelist.Closed)) Then
 
                 ' Selection takes priority over hover, and hover over the list kind.
                 If nodelist.Nodes(iNode).Selected Then
                     pen = New Pen(COLOR_SELECTED)
                 ElseIf iNode = iNode_MouseOver AndAlso nodelist Is list_MouseOver Then
                     pen = New Pen(COLOR_HOVER)
-                ElseIf nodelist.Type = 1 Then
+                ElseIf nodelist.Type = TYPE_SCULPT Then
                     pen = New Pen(COLOR_SCULPT)
                 ElseIf nodelist.Flat Then
                     pen = New Pen(COLOR_FLAT)
                 Else
                     pen = New Pen(COLOR_CONTOUR)
                 End If
-                If nodelist.Type = 1 Then
+                If nodelist.Type = TYPE_SCULPT Then
                     g.DrawLine(pen, x, y - SIZE_CROSSHAIR, x, y + SIZE_CROSSHAIR)
                     g.DrawLine(pen, x - SIZE_CROSSHAIR, y, x + SIZE_CROSSHAIR, y)
                 Else
@@ -402,16 +401,15 @@ Module DisplayData
 
             Else
 
-                ' Type 4 = profile, Type 2 = blend, Type 3 = hole
                 If nodelist.Nodes(iNode).Selected Then
                     brush = New SolidBrush(COLOR_SELECTED)
                 ElseIf iNode = iNode_MouseOver AndAlso nodelist Is list_MouseOver Then
                     brush = New SolidBrush(COLOR_HOVER)
-                ElseIf nodelist.Type = 4 Then
+                ElseIf nodelist.Type = TYPE_PROFILE Then
                     brush = New SolidBrush(COLOR_PROFILE)
-                ElseIf nodelist.Type = 2 Then
+                ElseIf nodelist.Type = TYPE_BLEND Then
                     brush = New SolidBrush(COLOR_BLEND)
-                ElseIf nodelist.Type = 3 Then
+                ElseIf nodelist.Type = TYPE_HOLE Then
                     brush = New SolidBrush(COLOR_HOLE)
                 ElseIf nodelist.Flat Then
                     brush = New SolidBrush(COLOR_FLAT)
@@ -420,7 +418,7 @@ Module DisplayData
                 End If
 
                 If brush IsNot Nothing Then
-                    If nodelist.Type = 2 Then
+                    If nodelist.Type = TYPE_BLEND Then
                         g.FillEllipse(brush, x + OFFSET_BLEND, y + OFFSET_BLEND, SIZE_BLEND, SIZE_BLEND)
                     Else
                         g.FillEllipse(brush, x + OFFSET_NODE, y + OFFSET_NODE, SIZE_NODE, SIZE_NODE)
@@ -537,7 +535,7 @@ Module DisplayData
         nInc_Lon *= nChange
         nLat_Cos = Cos(nLat_Ctr * DTR)
         nInc_X = nInc_Lon / (nLat_Cos * 60 * 1852.175925925926) ' m
-        nInc_Y = nInc_Lat / 111130.55555555556 ' m
+        nInc_Y = nInc_Lat / DEG2M ' m
 
         ' Half the panel in degrees each way from the centre. Orig is the top-left corner.
         nLat_Span = MainPanel.pbData.Height / nInc_Lat / 2

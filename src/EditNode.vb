@@ -36,9 +36,9 @@ Public Class EditNode
         tbListName.Text = list.Name
         tbLat.Text = FormatPos(list.Nodes(iNode).Lat, sUnits_Posn, True)
         tbLon.Text = FormatPos(list.Nodes(iNode).Lon, sUnits_Posn, False)
-        ' A contour node at -2500 m shows the elevation text from the last saved edit instead of
-        ' its own value.
-        If list.Type = NodeType.Contour And list.Nodes(iNode).Elev_M = -2500 Then
+        ' A contour node at INVALID_ELEV shows the elevation text from the last saved edit
+        ' instead of its own value.
+        If list.Type = NodeType.Contour And list.Nodes(iNode).Elev_M = INVALID_ELEV Then
             tbElev.Text = sElev_LastEdit
         Else
             tbElev.Text = (list.Nodes(iNode).Elev_M / k2M_Elev).ToString(sFormat_Elev)
@@ -203,8 +203,8 @@ Public Class EditNode
             list.Name = tbListName.Text
             ' check whether list will remain flat
             list.Flat = list.Flat And Math.Abs(editedNode.Elev_M - list.Nodes(iNode).Elev_M) <= 0.25
-            ' Once the list is no longer flat, AllElev_M is set to -2500.
-            If Not list.Flat Then list.AllElev_M = -2500
+            ' Once the list is no longer flat, AllElev_M is set to INVALID_ELEV.
+            If Not list.Flat Then list.AllElev_M = INVALID_ELEV
             Node_AddInsertUpdate(list, iNode, editedNode, False, False)
             RefreshDisplay()
 

@@ -191,9 +191,9 @@ Partial Public Class MainPanel
         'clear simulated aircraft position
         nSim_Lat = 0
         nSim_Lon = 0
-        ' -2500 marks "no ground elevation". DisplayAC tests for this exact value and blanks the
-        ' text box instead of showing a number.
-        nSim_GroundElev_M = -2500
+        ' INVALID_ELEV marks "no ground elevation". DisplayAC tests for this exact value and
+        ' blanks the text box instead of showing a number.
+        nSim_GroundElev_M = INVALID_ELEV
         nSim_Hdg = 0
         nSim_Alt_M = 0
         DisplayAC()
@@ -203,7 +203,7 @@ Partial Public Class MainPanel
         'called from SimPositionUpdate()
         'display the aircraft data
         '   current data fields are updated on TimerTick
-        If nSim_GroundElev_M <> -2500 Then
+        If nSim_GroundElev_M <> INVALID_ELEV Then
             ' Only reached when a real elevation is held. The metre value is divided by k2M_Elev
             ' and formatted with sFormat_Elev.
             tbGroundElev.Text = (nSim_GroundElev_M / k2M_Elev).ToString(sFormat_Elev)
@@ -402,7 +402,7 @@ Partial Public Class MainPanel
             listNodes.Clear()
             '
             'initialise the default node list
-            Nodes_AddNewList(listNodes, 1, -2500, False, "Sculpt Nodes", Guid.Empty, False)
+            Nodes_AddNewList(listNodes, TYPE_SCULPT, INVALID_ELEV, False, "Sculpt Nodes", Guid.Empty, False)
             '
             NewFile()   'reset
             ' Cleared after the reset so the fresh default list counts as unchanged.
@@ -768,10 +768,10 @@ Partial Public Class MainPanel
         If bConnected Then
             '   sim connected, can pick up AC
             iPos = listNodes.Count - 1
-            ' Scans from the end for a Type 2 list. MakeProfile is enabled only when connected and
+            ' Scans from the end for a blend list. MakeProfile is enabled only when connected and
             ' such a list exists.
             While iPos >= 0
-                If listNodes(iPos).Type = 2 Then
+                If listNodes(iPos).Type = TYPE_BLEND Then
                     'sim node
                     Exit While
                 End If

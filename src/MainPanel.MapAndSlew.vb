@@ -236,12 +236,12 @@ Exit_Sub:
 
         s = "Please enter/edit the elevation of this " & sType & " (" & sUnits_Elev & ")"
         sValue = ""
-        ' -2500 means "no elevation": the prompt then starts empty, and -2500 is also returned on
-        ' Cancel.
-        If nInitElev <> -2500 Then sValue = (nInitElev / k2M_Elev).ToString("0.00")
+        ' INVALID_ELEV means "no elevation": the prompt then starts empty, and INVALID_ELEV is
+        ' also returned on Cancel.
+        If nInitElev <> INVALID_ELEV Then sValue = (nInitElev / k2M_Elev).ToString("0.00")
         Do
             Try
-                ' InputBox returns "" on Cancel or an empty OK, which ends the loop with -2500. s
+                ' InputBox returns "" on Cancel or an empty OK, which ends the loop with INVALID_ELEV. s
                 ' serves as both prompt and reply.
                 s = InputBox(s, , sValue)
                 If s <> "" Then nElev = CSng(Single.Parse(s) * k2M_Elev)
@@ -252,7 +252,7 @@ Exit_Sub:
                     sType & " (" & sUnits_Elev & ")"
             End Try
         Loop
-        If s <> "" Then Return nElev Else Return -2500
+        If s <> "" Then Return nElev Else Return INVALID_ELEV
     End Function
 
 #End Region ' InputElev()

@@ -53,7 +53,7 @@ Partial Public Class MainPanel
         For Each list1 In listNodes
             ' This menu offers contours and holes, while the context-menu version offers contours
             ' only.
-            If list1.Type = 5 Or list1.Type = 3 Then
+            If list1.Type = TYPE_CONTOUR Or list1.Type = TYPE_HOLE Then
                 mnuNodes_SelectList_cb.Items.Add(list1.Name)
             End If
         Next
@@ -99,9 +99,9 @@ Partial Public Class MainPanel
 
         Dim sNewElev As Single
 
-        ' Only flat contours (type 5) have one shared elevation to adjust. An empty box is
+        ' Only flat contours have one shared elevation to adjust. An empty box is
         ' ignored.
-        If list_Captured Is Nothing OrElse list_Captured.Type <> 5 OrElse Not list_Captured.Flat OrElse tbAdjustFlattenElev.Text = "" Then Return
+        If list_Captured Is Nothing OrElse list_Captured.Type <> TYPE_CONTOUR OrElse Not list_Captured.Flat OrElse tbAdjustFlattenElev.Text = "" Then Return
 
         If Single.TryParse(tbAdjustFlattenElev.Text, sNewElev) Then
             list_Captured.AllElev_M = (sNewElev * k2M_Elev)
@@ -447,7 +447,7 @@ Partial Public Class MainPanel
             ' Nodes go in one click at a time, so winding is checked once when the session ends.
             ' pHotCursor being set limits this to sessions that were actually armed.
             If list_Captured IsNot Nothing AndAlso pHotCursor IsNot Nothing AndAlso _
-                            ((list_Captured.Type = 3 Or list_Captured.Type = 5 Or list_Captured.Type = 2) AndAlso _
+                            ((list_Captured.Type = TYPE_HOLE Or list_Captured.Type = TYPE_CONTOUR Or list_Captured.Type = TYPE_BLEND) AndAlso _
                                    Not PolyWindingIsCCW_LL(list_Captured.Nodes)) Then
 
                 RewindPoly(list_Captured.Nodes)
@@ -496,25 +496,25 @@ Partial Public Class MainPanel
         Dim sTitle As String = ""
 
         If list_Selected IsNot Nothing Then
-            If list_Selected.Type = 1 Or list_Selected.Type = 0 Then
+            If list_Selected.Type = TYPE_SCULPT Or list_Selected.Type = TYPE_AC_CAPTURED Then
                 sTitle = "Sculpt"
-            ElseIf list_Selected.Type = 5 And list_Selected.Closed And list_Selected.Flat Then
+            ElseIf list_Selected.Type = TYPE_CONTOUR And list_Selected.Closed And list_Selected.Flat Then
                 sTitle = "Flatten"
-            ElseIf list_Selected.Type = 5 And list_Selected.Closed And Not (list_Selected.Flat) Then
+            ElseIf list_Selected.Type = TYPE_CONTOUR And list_Selected.Closed And Not (list_Selected.Flat) Then
                 sTitle = "Strip"
-            ElseIf list_Selected.Type = 5 Then
+            ElseIf list_Selected.Type = TYPE_CONTOUR Then
                 sTitle = "Contour"
-            ElseIf list_Selected.Type = 2 Then
+            ElseIf list_Selected.Type = TYPE_BLEND Then
                 sTitle = "Blend"
-            ElseIf list_Selected.Type = 3 Then
+            ElseIf list_Selected.Type = TYPE_HOLE Then
                 sTitle = "Hole"
-            ElseIf list_Selected.Type = 4 Then
+            ElseIf list_Selected.Type = TYPE_PROFILE Then
                 sTitle = "Profile"
             End If
         Else
             ' With nothing selected, sculpt nodes are offered only outside every polygon or inside
             ' a hole.
-            If iEnclosedBy < 0 OrElse listNodes(iEnclosedBy).Type = 3 Then
+            If iEnclosedBy < 0 OrElse listNodes(iEnclosedBy).Type = TYPE_HOLE Then
                 sTitle = "Sculpt"
             End If
         End If
@@ -523,7 +523,7 @@ Partial Public Class MainPanel
         If bHotCursor_On Then
             If list_Captured Is Nothing Then
                 sTemp = "Add New "
-            ElseIf list_Captured.Type = 1 Then
+            ElseIf list_Captured.Type = TYPE_SCULPT Then
                 sTemp = "Replace This Node with a "
             Else
                 sTemp = "Co-locate "
@@ -532,14 +532,14 @@ Partial Public Class MainPanel
         Else
             If list_Captured Is Nothing And list_Selected Is Nothing Then
                 sTemp = "Add New Sculpt"
-            ElseIf list_Captured IsNot Nothing AndAlso list_Captured.Type = 1 AndAlso bHotCursor_Enabled Then
+            ElseIf list_Captured IsNot Nothing AndAlso list_Captured.Type = TYPE_SCULPT AndAlso bHotCursor_Enabled Then
                 sTemp = "Replace with a " + sTitle
             Else
                 sTemp = "Add New " + sTitle
             End If
             cmnuAddNodeAtCursor.Text = sTemp + " Node at Cursor"
             cmnuAddNodeAtAC.Text = sTemp + " Node at AC"
-            If (bHotCursor_Enabled And (list_Selected IsNot Nothing AndAlso (list_Selected.Type = 5 Or list_Selected.Type = 2 Or list_Selected.Type = 3))) Then _
+            If (bHotCursor_Enabled And (list_Selected IsNot Nothing AndAlso (list_Selected.Type = TYPE_CONTOUR Or list_Selected.Type = TYPE_BLEND Or list_Selected.Type = TYPE_HOLE))) Then _
                 cmnuAddNodeAtCursor.Text += " (Hot Cursor)"
         End If
 
@@ -556,11 +556,11 @@ Partial Public Class MainPanel
         cmnuSelectPeerNodes.Enabled = (nSelectedNodes = 1)
 
         '  6) Edit Profile Node
-        cmnuEditNode.Enabled = (list_Captured IsNot Nothing) AndAlso (list_Captured.Type <> 0) AndAlso (nSelectedNodes = 1)
+        cmnuEditNode.Enabled = (list_Captured IsNot Nothing) AndAlso (list_Captured.Type <> TYPE_AC_CAPTURED) AndAlso (nSelectedNodes = 1)
         If cmnuEditNode.Enabled AndAlso list_Selected IsNot Nothing Then tbContourElev.Text = (list_Selected.AllElev_M / k2M_Elev).ToString("#.00")
 
         '  7) Contour Flatten
-        cmnuContourElev.Enabled = (list_Selected IsNot Nothing) AndAlso list_Selected.Type = 5 AndAlso list_Selected.Flat
+        cmnuContourElev.Enabled = (list_Selected IsNot Nothing) AndAlso list_Selected.Type = TYPE_CONTOUR AndAlso list_Selected.Flat
 
         '  8) Convert Node
         cmnuConvertToSculpts.Enabled = Node_CountSelected() >= 1
@@ -588,7 +588,7 @@ Partial Public Class MainPanel
             ' second blend is blocked. With no blend list at all, the loop ends with i = -1.
             For i = listNodes.Count - 1 To 0 Step -1
                 With listNodes(i)
-                    If .Type = 2 Then
+                    If .Type = TYPE_BLEND Then
                         If .Nodes.Count = 0 Then
                             DeleteEmptyLists()
                             i = -1
@@ -604,7 +604,7 @@ Partial Public Class MainPanel
 
         'New hole
         cmnuStart_Hole.Enabled = (iEnclosedBy >= 0) AndAlso list_Selected Is listNodes(iEnclosedBy) _
-            AndAlso listNodes(iEnclosedBy).Type = 5 AndAlso listNodes(iEnclosedBy).Closed
+            AndAlso listNodes(iEnclosedBy).Type = TYPE_CONTOUR AndAlso listNodes(iEnclosedBy).Closed
 
     End Sub
 
@@ -617,7 +617,7 @@ Partial Public Class MainPanel
         cmnuSelectList_cb.Text = ""
 
         For Each list1 In listNodes
-            If list1.Type = 5 Then cmnuSelectList_cb.Items.Add(list1.Name)
+            If list1.Type = TYPE_CONTOUR Then cmnuSelectList_cb.Items.Add(list1.Name)
         Next
 
         cmnuSelectList_cb.DroppedDown = True
@@ -670,17 +670,17 @@ Partial Public Class MainPanel
             list1 = list_Captured
         Else
             For iIndex = listNodes.Count - 1 To 0 Step -1
-                If listNodes(iIndex).Type = 1 Then
+                If listNodes(iIndex).Type = TYPE_SCULPT Then
                     list1 = listNodes(iIndex)
                     Exit For
                 End If
             Next
             ' iIndex is -1 only when no sculpt list was found.
-            If iIndex < 0 Then list1 = Nodes_AddNewList(listNodes, 1, -2500, False, "", guidTerrain_Current, True)
+            If iIndex < 0 Then list1 = Nodes_AddNewList(listNodes, TYPE_SCULPT, INVALID_ELEV, False, "", guidTerrain_Current, True)
         End If
 
         ' Lists of type -1 take no nodes.
-        If list1 Is Nothing OrElse list1.Type = -1 Then Exit Sub
+        If list1 Is Nothing OrElse list1.Type = TYPE_NONE Then Exit Sub
 
         AddNode(list1, nodeNew)
 
@@ -714,9 +714,9 @@ Partial Public Class MainPanel
 
         If list Is Nothing Then Exit Sub
 
-        If list.Type = 2 Then
+        If list.Type = TYPE_BLEND Then
             node.Terrain = guidTerrain_Default
-            node.Elev_M = -2500
+            node.Elev_M = INVALID_ELEV
         Else 'no elevation for blend nodes
             ' Flat lists share one elevation, taken from the selected list first, then the
             ' captured one.
@@ -728,28 +728,28 @@ Partial Public Class MainPanel
                 End If
             Else
                 node.Terrain = guidTerrain_Current
-                ' And binds tighter than Or here, so bNodeElevLater only affects type 5 lists.
-                ' Types 4, 1 and 0 always prompt for an elevation, while holes (type 3) and
-                ' deferred-elevation contours get -2500.
-                If list.Type = 4 Or list.Type = 1 Or list.Type = 0 Or list.Type = 5 And Not bNodeElevLater Then
+                ' And binds tighter than Or here, so bNodeElevLater only affects contours.
+                ' Profile, sculpt and A/C lists always prompt for an elevation, while holes and
+                ' deferred-elevation contours get INVALID_ELEV.
+                If list.Type = TYPE_PROFILE Or list.Type = TYPE_SCULPT Or list.Type = TYPE_AC_CAPTURED Or list.Type = TYPE_CONTOUR And Not bNodeElevLater Then
                     ' A node at the A/C offers its ground elevation, others the last one entered.
-                    node.Elev_M = InputElev("node", If(node.Elev_M <> -2500, node.Elev_M, nLastSculptElev_M))
+                    node.Elev_M = InputElev("node", If(node.Elev_M <> INVALID_ELEV, node.Elev_M, nLastSculptElev_M))
                     ' The entered value becomes the default for the next prompt.
                     nLastSculptElev_M = node.Elev_M
                 Else
-                    node.Elev_M = -2500
+                    node.Elev_M = INVALID_ELEV
                 End If
             End If
         End If
 
         '  add/insert, if elev was selected (blend, object have dummy entries without populating prompts)
-        If list.Type = 2 Or list.Type = 0 Or node.Elev_M <> -2500 Then
+        If list.Type = TYPE_BLEND Or list.Type = TYPE_AC_CAPTURED Or node.Elev_M <> INVALID_ELEV Then
             ' A captured sculpt node is removed only when the new node goes into a blend or
             ' contour, so it is replaced there rather than duplicated.
-            If list_Captured IsNot Nothing AndAlso list_Captured.Type <> 0 AndAlso list_Captured.Type = 1 Then
+            If list_Captured IsNot Nothing AndAlso list_Captured.Type <> TYPE_AC_CAPTURED AndAlso list_Captured.Type = TYPE_SCULPT Then
                 '  replacing a sculpt node - check where it is
 
-                If list.Type = 2 OrElse list.Type = 5 Then Node_Delete(list_Captured, iNode_Captured, False, False)
+                If list.Type = TYPE_BLEND OrElse list.Type = TYPE_CONTOUR Then Node_Delete(list_Captured, iNode_Captured, False, False)
 
             End If
 
@@ -757,21 +757,21 @@ Partial Public Class MainPanel
 
                 'default to add new sculpt type
                 For iIndex = listNodes.Count - 1 To 0 Step -1
-                    If listNodes(iIndex).Type = 1 Then
+                    If listNodes(iIndex).Type = TYPE_SCULPT Then
                         Exit For
                     End If
                 Next
 
-                ' no current sculpt item for a type 0 list - create a new one
-                If iIndex < 0 AndAlso list.Type = 0 Then
+                ' no current sculpt item for the A/C list - create a new one
+                If iIndex < 0 AndAlso list.Type = TYPE_AC_CAPTURED Then
                     ' The new list is appended, so its index is the last one.
-                    list = Nodes_AddNewList(listNodes, 1, -2500, False, "", guidTerrain_Current, True)
+                    list = Nodes_AddNewList(listNodes, TYPE_SCULPT, INVALID_ELEV, False, "", guidTerrain_Current, True)
                     iIndex = listNodes.Count - 1
                 End If
 
-                ' Type 0 lists never receive the node directly. It is redirected to the last
+                ' The A/C list never receives the node directly. It is redirected to the last
                 ' sculpt list.
-                If list.Type = 0 Then list = listNodes(iIndex)
+                If list.Type = TYPE_AC_CAPTURED Then list = listNodes(iIndex)
 
 
                 ' With no selection, the node is appended at the end.
@@ -828,7 +828,7 @@ Partial Public Class MainPanel
 
         If sender Is cmnuACtoCursor Then
             ' Where the menu was opened
-            nodeTo = New Node(nMouse_Lat, nMouse_Lon, -2500)
+            nodeTo = New Node(nMouse_Lat, nMouse_Lon, INVALID_ELEV)
         ElseIf list_Selected IsNot Nothing Then
             nodeTo = list_Selected.Nodes(iNode_Selected)
         Else
@@ -854,8 +854,8 @@ Partial Public Class MainPanel
         nTerrainGUID = guidTerrain_Current
 
         If sender Is cmnuStart_Blend Then
-            nodeTemp.Elev_M = -2500
-            list = Nodes_AddNewList(listNodes, 2, -2500, True, "", Guid.Empty, True)
+            nodeTemp.Elev_M = INVALID_ELEV
+            list = Nodes_AddNewList(listNodes, TYPE_BLEND, INVALID_ELEV, True, "", Guid.Empty, True)
             bClosed = True
         Else
             Dim lParent As List(Of Nodelist2)
@@ -882,8 +882,8 @@ Partial Public Class MainPanel
 
             '  Set all nodes to the same elevation?
             If MsgBox("Are all nodes to have the same elevation?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
-                nodeTemp.Elev_M = InputElev("contour", -2500)
-                If nodeTemp.Elev_M <> -2500 Then
+                nodeTemp.Elev_M = InputElev("contour", INVALID_ELEV)
+                If nodeTemp.Elev_M <> INVALID_ELEV Then
                     list = Nodes_AddNewList(lParent, iType, nodeTemp.Elev_M, bClosed, "", nTerrainGUID, True)
                 End If
             Else
@@ -891,14 +891,14 @@ Partial Public Class MainPanel
                 ' AddNode. It changes only when this question is answered again.
                 bNodeElevLater = (MsgBox("Enter elevation with each node?", MsgBoxStyle.YesNo) = MsgBoxResult.No)
                 If bNodeElevLater Then
-                    list = Nodes_AddNewList(lParent, iType, -2500, bClosed, "", nTerrainGUID, True)
+                    list = Nodes_AddNewList(lParent, iType, INVALID_ELEV, bClosed, "", nTerrainGUID, True)
                 Else
-                    ' Entering the first node's elevation is required. If it comes back as -2500,
-                    ' no list is created.
-                    nodeTemp.Elev_M = InputElev("this first node", -2500)
-                    If nodeTemp.Elev_M <> -2500 Then
-                        ' The list gets -2500 because elevations are per node, not shared.
-                        list = Nodes_AddNewList(lParent, iType, -2500, bClosed, "", nTerrainGUID, True)
+                    ' Entering the first node's elevation is required. If it comes back as
+                    ' INVALID_ELEV, no list is created.
+                    nodeTemp.Elev_M = InputElev("this first node", INVALID_ELEV)
+                    If nodeTemp.Elev_M <> INVALID_ELEV Then
+                        ' The list gets INVALID_ELEV because elevations are per node, not shared.
+                        list = Nodes_AddNewList(lParent, iType, INVALID_ELEV, bClosed, "", nTerrainGUID, True)
                     End If
                 End If
             End If

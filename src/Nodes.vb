@@ -88,9 +88,9 @@ Public Module Nodes
     Public UserInt As Integer
     Public Terrain As Guid = Guid.Empty
     Sub New() ' Initialize to "out of bounds" numbers
-      Lat = 500.0
-      Lon = 500.0
-      Elev_M = -2500.0
+      Lat = INVALID_POSN
+      Lon = INVALID_POSN
+      Elev_M = INVALID_ELEV
       Selected = False
     End Sub ' New()
     Sub New(lat_ As Double, lon_ As Double, elev_ As Single) ' To create new node
@@ -121,11 +121,11 @@ Public Module Nodes
   <Serializable>
   Public Class Nodelist2
     Public Name As String = ""
-    Public Type As Int32 = -1
+    Public Type As Int32 = TYPE_NONE
     Public Terrain As Guid = Guid.Empty
     Public Closed As Boolean = False ' Line or Polygon
     Public Flat As Boolean = False
-    Public AllElev_M As Single = -2500
+    Public AllElev_M As Single = INVALID_ELEV
     Public Nodes As New List(Of Node)
     Public Children As New List(Of Nodelist2)
     Friend Enum Type_Enum
@@ -143,7 +143,7 @@ Public Module Nodes
   <Serializable>
   Public Class NodeList
     Public Name As String = ""
-    Public Type As Int32 = -1
+    Public Type As Int32 = TYPE_NONE
     Public Terrain As Guid = Guid.Empty
     Public Children As List(Of Int32) = New List(Of Int32)
     Public ChildOf As Int32 = -1
@@ -494,7 +494,7 @@ Public Module Nodes
 
   Friend Function SamePoint(ByRef nodeTest As Node, ByRef nodeRef As Node, ByRef bElev_Match As Boolean) As Boolean
     Dim nLat_Thresh As Double, nLon_Thresh As Double, nElev_Thresh As Double, bLat_Match As Boolean, bLon_Match As Boolean
-    nLat_Thresh = nSamePlace_M / 111130.55555555556
+    nLat_Thresh = nSamePlace_M / DEG2M
     nLon_Thresh = nLat_Thresh / nLat_Cos
     nElev_Thresh = nSameElev_M
     bElev_Match = Math.Abs(nodeTest.Elev_M - nodeRef.Elev_M) <= nElev_Thresh
@@ -526,7 +526,7 @@ Public Module Nodes
     list.Terrain = guid
     list.AllElev_M = nElev_M
     list.Name = sName
-    list.Flat = nElev_M <> -2500
+    list.Flat = nElev_M <> INVALID_ELEV
     list.Closed = bClosed
     Return list
   End Function
@@ -676,8 +676,8 @@ Public Module Nodes
     DeleteEmptyLists()
     For iList = listNodes.Count - 1 To 0 Step -1
       For iPoint = listNodes(iList).Nodes.Count - 1 To 1 Step -1 ' Remove nodes within 1 m of the previous node
-        If Math.Abs(listNodes(iList).Nodes(iPoint).Lat - listNodes(iList).Nodes(iPoint - 1).Lat) * 111130.55555555556 < 1.0 _
-        AndAlso Math.Abs(listNodes(iList).Nodes(iPoint).Lon - listNodes(iList).Nodes(iPoint - 1).Lon) * 111130.55555555556 * nLat_Cos < 1.0 Then
+        If Math.Abs(listNodes(iList).Nodes(iPoint).Lat - listNodes(iList).Nodes(iPoint - 1).Lat) * DEG2M < 1.0 _
+        AndAlso Math.Abs(listNodes(iList).Nodes(iPoint).Lon - listNodes(iList).Nodes(iPoint - 1).Lon) * DEG2M * nLat_Cos < 1.0 Then
           listNodes(iList).Nodes.RemoveAt(iPoint)
         End If
       Next iPoint
@@ -790,7 +790,7 @@ Public Module Nodes
                 listNew.Type = LineType.Contour
                 listNew.Flat = listBACKWARDS(iList).Type <> LineType.Contour
                 listNew.Closed = listBACKWARDS(iList).Type <> LineType.OpenContour
-                If listNew.Flat Then listNew.AllElev_M = listBACKWARDS(iList).FlattenElev_M Else listNew.AllElev_M = -2500.0
+                If listNew.Flat Then listNew.AllElev_M = listBACKWARDS(iList).FlattenElev_M Else listNew.AllElev_M = INVALID_ELEV
               ElseIf listBACKWARDS(iList).Type = LineType.Blend Then
                 listNew.Closed = True
               End If
