@@ -172,8 +172,8 @@ Module DisplayData
         ' Set the View
         nZoom = 1
         ' Pixels per degree, leaving a 40 pixel margin on every side.
-        nInc_Lat = (MainPanel.pbData.Height - 40 - 40) / (nLat_Max - nLat_Min)
-        nInc_Lon = (MainPanel.pbData.Width - 40 - 40) / (nLon_Max - nLon_Min)
+        nInc_Lat = (MainPanel.pbData.Height - BDR_Y - BDR_Y) / (nLat_Max - nLat_Min)
+        nInc_Lon = (MainPanel.pbData.Width - BDR_X - BDR_X) / (nLon_Max - nLon_Min)
         ' A factor of 1 leaves the scale unchanged and only derives the limits and scroll bars.
         Call CalcScalingFactors(1, True)
 
@@ -347,11 +347,11 @@ Module DisplayData
 
     Private Function ListColor(ByVal list As Nodes.Nodelist2) As Color
         Select Case list.Type
-            Case 1 : Return COLOR_SCULPT
-            Case 2 : Return COLOR_BLEND
-            Case 3 : Return COLOR_HOLE
-            Case 4 : Return COLOR_PROFILE
-            Case 5 : Return If(list.Flat, COLOR_FLAT, COLOR_CONTOUR)
+            Case TYPE_SCULPT : Return COLOR_SCULPT
+            Case TYPE_BLEND : Return COLOR_BLEND
+            Case TYPE_HOLE : Return COLOR_HOLE
+            Case TYPE_PROFILE : Return COLOR_PROFILE
+            Case TYPE_CONTOUR : Return If(list.Flat, COLOR_FLAT, COLOR_CONTOUR)
         End Select
         Return COLOR_DEFAULT
     End Function
@@ -525,7 +525,7 @@ Module DisplayData
         Dim nLat_Span As Double
         Dim nLon_Span As Double
         Dim nBar As Integer
-        Dim nDummy As Double
+        Dim nStart_Lon As Double
         Dim nStart As Double
 
         ' Calculates the min and max latitudes and longitude to be displayed
@@ -534,7 +534,7 @@ Module DisplayData
         nInc_Lat *= nChange
         nInc_Lon *= nChange
         nLat_Cos = Cos(nLat_Ctr * DTR)
-        nInc_X = nInc_Lon / (nLat_Cos * 60 * 1852.175925925926) ' m
+        nInc_X = nInc_Lon / (nLat_Cos * 60 * NM2M) ' m
         nInc_Y = nInc_Lat / DEG2M ' m
 
         ' Half the panel in degrees each way from the centre. Orig is the top-left corner.
@@ -549,7 +549,7 @@ Module DisplayData
         If bCalcScroll Then
 
             ' Vertical Scroll Setup
-            nChange = 40 / nInc_Lat ' Padding on the screen top/bottom
+            nChange = BDR_Y / nInc_Lat ' Padding on the screen top/bottom
 
             nStart = Math.Max(nLat_Max + nChange, nLat_Ctr + nLat_Span)
             ' The scroll range covers the data limits padded by 40 pixels and the current view, in
@@ -567,13 +567,13 @@ Module DisplayData
             MainPanel.sb_V.Tag = MainPanel.sb_V.Value
 
             ' Horizontal Scroll Setup
-            nChange = 40 / nInc_Lon ' Padding on the screen left/right
-            nDummy = Math.Min(nLon_Min - nChange, nLon_Ctr - nLon_Span)
-            nBar = CInt((Math.Max(nLon_Max + nChange, nLon_Ctr + nLon_Span) - nDummy) * nInc_Lon)
+            nChange = BDR_X / nInc_Lon ' Padding on the screen left/right
+            nStart_Lon = Math.Min(nLon_Min - nChange, nLon_Ctr - nLon_Span)
+            nBar = CInt((Math.Max(nLon_Max + nChange, nLon_Ctr + nLon_Span) - nStart_Lon) * nInc_Lon)
             MainPanel.sb_H.Visible = (nBar > MainPanel.pbData.Width) And listNodes.Count > 0
             MainPanel.sb_H.LargeChange = MainPanel.pbData.Width
             MainPanel.sb_H.Maximum = nBar
-            MainPanel.sb_H.Value = CInt((nLon_Orig - nDummy) * nInc_Lon)
+            MainPanel.sb_H.Value = CInt((nLon_Orig - nStart_Lon) * nInc_Lon)
             MainPanel.sb_H.Tag = MainPanel.sb_H.Value
 
         End If

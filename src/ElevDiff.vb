@@ -81,18 +81,18 @@ Public Class ElevDiff
 
     Private Sub lbElevDiff_SelectedIndexChanged(sender As Object, e As EventArgs) Handles lbElevDiff.SelectedIndexChanged
         Dim nodeSel As Node
-        Dim indx1 As Integer
-        Dim indx2 As Integer
+        Dim iList As Integer
+        Dim iNode As Integer
 
         ' SelectedIndex is -1 when the selection is cleared.
         If lbElevDiff.SelectedIndex >= 0 Then
             nodeSel = listNodes_ElevDiff(lbElevDiff.SelectedIndex)
 
             'Iterate through all nodes searching for the first occurence and select that node
-            For indx1 = 0 To listNodes.Count - 1
-                For indx2 = 0 To listNodes(indx1).Nodes.Count - 1
-                    If listNodes(indx1).Nodes(indx2).Lat = nodeSel.Lat AndAlso listNodes(indx1).Nodes(indx2).Lon = nodeSel.Lon AndAlso listNodes(indx1).Nodes(indx2).Elev_M = nodeSel.Elev_M Then
-                        Node_SelectSingle(listNodes(indx1), indx2, True, True)
+            For iList = 0 To listNodes.Count - 1
+                For iNode = 0 To listNodes(iList).Nodes.Count - 1
+                    If listNodes(iList).Nodes(iNode).Lat = nodeSel.Lat AndAlso listNodes(iList).Nodes(iNode).Lon = nodeSel.Lon AndAlso listNodes(iList).Nodes(iNode).Elev_M = nodeSel.Elev_M Then
+                        Node_SelectSingle(listNodes(iList), iNode, True, True)
                         RefreshDisplay()
                         Exit Sub
                     End If

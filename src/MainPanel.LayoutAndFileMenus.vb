@@ -135,7 +135,7 @@ Partial Public Class MainPanel
     '
     Friend Sub MakeTitle()
         'set the title bar
-        sTitle = "Terrain Sculptor - Version 1.2.09"
+        sTitle = APP_NAME & " - Version " & APP_VERSION
         '
         'add filedetails if any
         If sTitle_File <> "" Then
@@ -279,7 +279,7 @@ Partial Public Class MainPanel
         '
     End Sub   'NewFile()
     '
-    Private Sub cbFlettenType_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cbPolyType.SelectedIndexChanged
+    Private Sub cbFlattenType_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cbPolyType.SelectedIndexChanged
         '
         guidTerrain_Current = GetFlattenTypeGuid(cbPolyType.Text)
         ' Guid.Empty means the text matched no flatten type; the width and layout are then left
@@ -290,7 +290,7 @@ Partial Public Class MainPanel
             ConfigureDialog(False)
         End If
         '
-    End Sub             'cbFlettenType_SelectedIndexChanged()
+    End Sub             'cbFlattenType_SelectedIndexChanged()
     '
     Private Sub cbFlattenType_DropDown(ByVal sender As Object, ByVal e As System.EventArgs) Handles cbPolyType.DropDown
         '   prevents 1st click from selecting the first item
@@ -529,7 +529,7 @@ Partial Public Class MainPanel
                 sFileName_Current = Path.GetFileNameWithoutExtension(sPath)
                 sTitle_File = sFileName_Current
                 MakeTitle()
-                MessageBox_NonModal.MsgBox_NonModal("Data Saved", 0, -1)
+                MessageBox_NonModal.MsgBox_NonModal("Data Saved", MessageBox_NonModal.PauseLengths.Short, -1)
                 'set the default path if want to save the file under another name
                 sPath_LastFileLoaded = sPath
             End If
@@ -600,7 +600,7 @@ Partial Public Class MainPanel
                     sPath_BGL_LWM = sFolder & "\" & sFilename
                     If CompileLWM(sPath_BGL_LWM) Then
                         '   file created successfully
-                        MessageBox_NonModal.MsgBox_NonModal("File(s) created", 0, -1)
+                        MessageBox_NonModal.MsgBox_NonModal("File(s) created", MessageBox_NonModal.PauseLengths.Short, -1)
                     End If
                 End If
             End If
@@ -651,7 +651,7 @@ Partial Public Class MainPanel
                     sPath_BGL_CVX = sFile & "_CVX.bgl"
                     ' Success is reported only when CopyFile returns a positive value.
                     If CopyFile(sFolder_Shapes & "\CVXshapes.bgl", sPath_BGL_CVX, True) > 0 Then
-                        MessageBox_NonModal.MsgBox_NonModal("File created", 0, -1)
+                        MessageBox_NonModal.MsgBox_NonModal("File created", MessageBox_NonModal.PauseLengths.Short, -1)
                     End If
                 End If
             End If
@@ -755,7 +755,7 @@ Partial Public Class MainPanel
                 End If
                 '
                 If Export.ExportSBX(sFile, bFSX) Then
-                    MessageBox_NonModal.MsgBox_NonModal("Data Exported", 0, -1)
+                    MessageBox_NonModal.MsgBox_NonModal("Data Exported", MessageBox_NonModal.PauseLengths.Short, -1)
                 End If
             End If
         End If

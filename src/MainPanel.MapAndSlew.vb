@@ -15,12 +15,12 @@ Partial Public Class MainPanel
 
     Private Sub cmnuConsolidateSelectedNodes_Click(sender As Object, e As EventArgs) Handles _
      cmnuConsolidateSelectedNodes.Click
-        Dim nTypeFilter As Nodelist2 = Nothing
-        Dim nProfileFilter As Nodelist2 = Nothing
+        Dim listFlatten As Nodelist2 = Nothing
+        Dim listNonFlatten As Nodelist2 = Nothing
         Dim i1, i2, index1 As Integer
         Dim consNode_List As Nodelist2 = Nothing
         Dim consNode As Node = Nothing
-        Dim i, nElev_Min, nElev_Max As Single
+        Dim nElev, nElev_Min, nElev_Max As Single
 
         Dim bOK As Boolean = True
         nElev_Min = Single.MaxValue
@@ -33,11 +33,11 @@ Partial Public Class MainPanel
                     If list.Type = Nodelist2.Type_Enum.eFlatten Then
                         ' Selected nodes pass only if they all sit in one flatten list, or all in
                         ' one non-flatten list. A second list of either kind fails the check.
-                        If (nTypeFilter Is Nothing OrElse list Is nTypeFilter) AndAlso nProfileFilter Is Nothing _
-                            Then nTypeFilter = list : GoTo Loop1
+                        If (listFlatten Is Nothing OrElse list Is listFlatten) AndAlso listNonFlatten Is Nothing _
+                            Then listFlatten = list : GoTo Loop1
                     Else
-                        If (nProfileFilter Is Nothing OrElse list Is nProfileFilter) AndAlso nTypeFilter Is Nothing _
-                            Then nProfileFilter = list : GoTo Loop1
+                        If (listNonFlatten Is Nothing OrElse list Is listNonFlatten) AndAlso listFlatten Is Nothing _
+                            Then listNonFlatten = list : GoTo Loop1
                     End If
                     bOK = False
                     ' Leaves both loops at once with bOK False.
@@ -49,17 +49,17 @@ Loop1:
         Next list
 Exit_Sub:
         If bOK Then
-            If nProfileFilter Is Nothing Then
+            If listNonFlatten Is Nothing Then
                 ' elevations
-                i = CSng((nElev_Min + nElev_Max) / 2 / k2M_Elev)
+                nElev = CSng((nElev_Min + nElev_Max) / 2 / k2M_Elev)
                 ' The average is in display units (÷ k2M_Elev); it is converted back to meters
                 ' only when the spread is within nSameElev_M or the typed value parses. Example
                 ' with k2M_Elev = 1: a min of 100 and a max of 110 give 105.
                 If nElev_Max - nElev_Min <= nSameElev_M OrElse Single.TryParse(InputBox("These nodes differ significantly in elevation.  You may specify a new elevation (in " & _
                         sUnits_Elev & _
-                        "), leave it at the system-calculated average or cancel", "Terrain Sculptor", i.ToString("0.##")), _
-                        i) Then
-                    i *= k2M_Elev
+                        "), leave it at the system-calculated average or cancel", "Terrain Sculptor", nElev.ToString("0.##")), _
+                        nElev) Then
+                    nElev *= k2M_Elev
                 Else
                     ' Cancelled, or not a number: nothing is consolidated.
                     Exit Sub
@@ -82,7 +82,7 @@ Exit_Sub:
                             TweakNode(consNode, listNodes(i1).Nodes(i2))
                             ' Only flattens take the common elevation; other list types keep the
                             ' elevation from TweakNode.
-                            If consNode_List.Type = Nodelist2.Type_Enum.eFlatten Then consNode.Elev_M = i
+                            If consNode_List.Type = Nodelist2.Type_Enum.eFlatten Then consNode.Elev_M = nElev
                             ' Moves the consolidated node to the current slot, then removes it
                             ' from its previous slot. index1 always records where it now sits.
                             Node_AddInsertUpdate(listNodes(i1), i2, consNode, False, False)
@@ -132,7 +132,7 @@ Exit_Sub:
     ''' Runs on LostFocus. The value is entered in display units and stored in meters for the whole
     ''' list.
     ''' </summary>
-    Private Sub tbContourElev_Click(sender As Object, e As EventArgs) Handles tbContourElev.LostFocus
+    Private Sub tbContourElev_LostFocus(sender As Object, e As EventArgs) Handles tbContourElev.LostFocus
         Dim nElev As Single
         If list_Selected IsNot Nothing AndAlso Single.TryParse(tbContourElev.Text, nElev) Then
             list_Selected.AllElev_M = CSng(nElev * k2M_Elev)
@@ -232,7 +232,6 @@ Exit_Sub:
     Private Function InputElev(ByVal sType As String, ByVal nInitElev As Single) As Single
         Dim nElev As Single
         Dim s, sValue As String
-        Dim e As Exception
 
         s = "Please enter/edit the elevation of this " & sType & " (" & sUnits_Elev & ")"
         sValue = ""
@@ -241,13 +240,12 @@ Exit_Sub:
         If nInitElev <> INVALID_ELEV Then sValue = (nInitElev / k2M_Elev).ToString("0.00")
         Do
             Try
-                ' InputBox returns "" on Cancel or an empty OK, which ends the loop with INVALID_ELEV. s
-                ' serves as both prompt and reply.
+                ' InputBox returns "" on Cancel or an empty OK, which ends the loop with
+                ' INVALID_ELEV. s serves as both prompt and reply.
                 s = InputBox(s, , sValue)
                 If s <> "" Then nElev = CSng(Single.Parse(s) * k2M_Elev)
                 Exit Do
             Catch ex As Exception
-                e = ex
                 s = "Must enter a valid number or Cancel. Please enter the elevation of this " & _
                     sType & " (" & sUnits_Elev & ")"
             End Try
@@ -273,17 +271,17 @@ Exit_Sub:
      , rbSlew_Nudge.CheckedChanged, rbSlew_Slow.CheckedChanged, rbSlew_Fast.CheckedChanged
          ' Distance per slew tick in meters, from 30 down to 0.03.
          If rbSlew_Fast.Checked Then
-            nSlewDistInc_M = 30
+            nSlewDistInc_M = SLEW_FAST_M
          ElseIf rbSlew_Medium.Checked Then
-             nSlewDistInc_M = 3
+             nSlewDistInc_M = SLEW_MEDIUM_M
          ElseIf rbSlew_Slow.Checked Then
-             nSlewDistInc_M = 0.3
-         Else : nSlewDistInc_M = 0.03
+             nSlewDistInc_M = SLEW_SLOW_M
+         Else : nSlewDistInc_M = SLEW_NUDGE_M
         End If
     End Sub
 
 
-    Private Sub btnRel_MouseDown(sender As Object, e As EventArgs) Handles btnSlewN.MouseDown _
+    Private Sub btnSlew_MouseDown(sender As Object, e As EventArgs) Handles btnSlewN.MouseDown _
      , btnSlewS.MouseDown, btnSlewW.MouseDown, btnSlewE.MouseDown
         btnMouseOver = CType(sender, Button)
         tmrSlew.Enabled = True
@@ -300,7 +298,7 @@ Exit_Sub:
         Else
             nInterval = 100
             ' Converts meters to degrees. 30 m gives about 0.00027.
-            nDist_Deg = nSlewDistInc_M * 8.998425275576772E-06
+            nDist_Deg = nSlewDistInc_M * M2DEG
 
             ' Set heading relative to cardinal or aircraft
             If bSlewMode_Hdg Then nHdg = nSim_Hdg Else nHdg = 0
@@ -311,11 +309,11 @@ Exit_Sub:
             If btnMouseOver Is btnSlewW Then nHdg = (nHdg + 270) Mod 360
 
             ' calc changed coords
-            dLat = nDist_Deg * Math.Cos(nHdg * (Math.PI / 180))
+            dLat = nDist_Deg * Math.Cos(nHdg * DTR)
             ' Dividing by cos(lat) widens the longitude step so the ground distance matches
             ' north-south. The step grows without bound toward the poles.
-            dLon = nDist_Deg * Math.Sin(nHdg * (Math.PI / 180)) _
-             / Math.Cos(nSim_Lat * (Math.PI / 180))
+            dLon = nDist_Deg * Math.Sin(nHdg * DTR) _
+             / Math.Cos(nSim_Lat * DTR)
 
             ' A step that would reach a pole is cancelled, not wrapped.
             If nSim_Lat + dLat >= 90 Or nSim_Lat + dLat <= -90 Then dLat = 0
@@ -336,7 +334,7 @@ Exit_Sub:
     ''' Losing mouse capture also ends the slew, so the timer cannot keep moving the aircraft after
     ''' focus is lost.
     ''' </summary>
-    Private Sub btnSlew(sender As Object, e As EventArgs) Handles btnSlewN.MouseCaptureChanged _
+    Private Sub btnSlew_MouseUp(sender As Object, e As EventArgs) Handles btnSlewN.MouseCaptureChanged _
      , btnSlewS.MouseCaptureChanged, btnSlewW.MouseCaptureChanged, btnSlewE.MouseCaptureChanged _
      , btnSlewN.MouseUp, btnSlewS.MouseUp, btnSlewW.MouseUp, btnSlewE.MouseUp
         tmrSlew.Stop()
@@ -432,14 +430,14 @@ Exit_Sub:
     ' In the wildest of circumstances, e.g. AC over nodes on separate lists, node could be selected from an 
     '     underlying node, e.g. profile under profile.
 
-        Dim iAC_Hdg, iAC_Dist, nSelectMargin_Deg As Double
+        Dim nAC_Hdg, nAC_Dist, nSelectMargin_Deg As Double
         ' Is AC within margin, return AC in list
         nSelectMargin_Deg = nSelectBdr / nInc_Y
         list = Nothing
         iNode = -1
-        CalcDistAndHeading(nSim_Lat, nSim_Lon, nMouse_Lat, nMouse_Lon, iAC_Dist, iAC_Hdg, False)
+        CalcDistAndHeading(nSim_Lat, nSim_Lon, nMouse_Lat, nMouse_Lon, nAC_Dist, nAC_Hdg, False)
         ' The aircraft takes priority over any node within the same margin.
-        If iAC_Dist <= nSelectMargin_Deg Then list = listAC_Captured
+        If nAC_Dist <= nSelectMargin_Deg Then list = listAC_Captured
 
         ' Otherwise is a node within margin?
         If list Is Nothing Then
@@ -482,28 +480,28 @@ Exit_Sub:
 
     Private Function FindSelectedNodeInList(ByRef list As Nodelist2, ByRef iNode As Integer, _
      ByVal nSelectDist As Double) As Boolean
-        Dim iNode_Hdg, iNode_Dist As Double
+        Dim nNode_Hdg, nNode_Dist As Double
         If list IsNot Nothing Then
             ' Scans from the highest index down, so the highest-index node within range wins.
             iNode = list.Nodes.Count - 1
             Do While iNode >= 0
                 CalcDistAndHeading(list.Nodes(iNode).Lat, list.Nodes(iNode).Lon, _
-                           nMouse_Lat, nMouse_Lon, iNode_Dist, iNode_Hdg, False)
-                If iNode_Dist <= nSelectDist Then Exit Do
+                           nMouse_Lat, nMouse_Lon, nNode_Dist, nNode_Hdg, False)
+                If nNode_Dist <= nSelectDist Then Exit Do
                 iNode -= 1
             Loop
             ' Else check children
-            If iNode_Dist > nSelectDist Then
+            If nNode_Dist > nSelectDist Then
                 Dim c As Integer
                 For c = list.Children.Count - 1 To 0 Step -1
                     iNode = list.Children(c).Nodes.Count - 1
                     Do While iNode >= 0
                         CalcDistAndHeading(list.Children(c).Nodes(iNode).Lat, list.Children(c).Nodes(iNode).Lon, _
-                                   nMouse_Lat, nMouse_Lon, iNode_Dist, iNode_Hdg, False)
-                        If iNode_Dist <= nSelectDist Then Exit Do
+                                   nMouse_Lat, nMouse_Lon, nNode_Dist, nNode_Hdg, False)
+                        If nNode_Dist <= nSelectDist Then Exit Do
                         iNode -= 1
                     Loop
-                    If iNode_Dist <= nSelectDist Then
+                    If nNode_Dist <= nSelectDist Then
                         ' list is ByRef; the caller receives the child list that held the hit.
                         list = list.Children(c)
                         Exit For
@@ -616,9 +614,9 @@ Exit_Sub:
     Private Sub pbData_MouseMove(sender As Object, e As System.Windows.Forms.MouseEventArgs) _
      Handles pbData.MouseMove
         Dim iNode As Integer
-        Dim loopnode As Nodelist2 = Nothing
-        Dim dum2 As Integer
-        Dim dum3 As Nodelist2 = Nothing
+        Dim listHit As Nodelist2 = Nothing
+        Dim iNode_Previous As Integer
+        Dim list_Previous As Nodelist2 = Nothing
         Dim nLat, nLon As Double
 
         CursorPos()
@@ -630,15 +628,15 @@ Exit_Sub:
             nMouse_Lon = nLon_Orig + e.X / nInc_Lon
 
             ' Remove MouseOver from screen
-            CapturedNode(loopnode, iNode)
-            If loopnode IsNot listAC_Captured Then
-                If iNode <> iNode_MouseOver OrElse loopnode IsNot list_MouseOver Then
-                    dum3 = list_MouseOver
-                    dum2 = iNode_MouseOver
-                    list_MouseOver = loopnode
+            CapturedNode(listHit, iNode)
+            If listHit IsNot listAC_Captured Then
+                If iNode <> iNode_MouseOver OrElse listHit IsNot list_MouseOver Then
+                    list_Previous = list_MouseOver
+                    iNode_Previous = iNode_MouseOver
+                    list_MouseOver = listHit
                     iNode_MouseOver = iNode
                     tt.Active = False
-                    If dum3 IsNot Nothing Then DisplayData.UpdateDisplay(dum3, dum2)
+                    If list_Previous IsNot Nothing Then DisplayData.UpdateDisplay(list_Previous, iNode_Previous)
                 End If
 
                 ' Now display
@@ -652,7 +650,7 @@ Exit_Sub:
                     End If
                     DisplayData.UpdateDisplay(list_MouseOver, iNode_MouseOver)
                 Else
-                    If tt.Active Then DisplayData.UpdateDisplay(dum3, dum2)
+                    If tt.Active Then DisplayData.UpdateDisplay(list_Previous, iNode_Previous)
                     tt.Active = False
                 End If
             End If

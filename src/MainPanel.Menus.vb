@@ -13,7 +13,7 @@ Partial Public Class MainPanel
 
 #Region "Menus"
 
-    Private Sub mnuNodes_Scan_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) _
+    Private Sub mnuNodes_MakeProfile_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) _
             Handles mnuNodes_MakeProfile.Click
 
         ' The profile is opened only if CheckForChanges returns True.
@@ -43,7 +43,7 @@ Partial Public Class MainPanel
         End If
     End Sub
 
-    Private Sub mnuNodes_SelectList_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) _
+    Private Sub mnuNodes_SelectList_DropDownOpening(ByVal sender As System.Object, ByVal e As System.EventArgs) _
         Handles mnuNodes_SelectList.DropDownOpening
 
         mnuNodes_SelectList_cb.Items.Clear()
@@ -62,7 +62,7 @@ Partial Public Class MainPanel
 
     End Sub
 
-    Private Sub mnuNodes_SelectList_cb_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) _
+    Private Sub mnuNodes_SelectList_cb_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) _
         Handles mnuNodes_SelectList_cb.SelectedIndexChanged
 
         Dim pNode As Node
@@ -84,7 +84,7 @@ Partial Public Class MainPanel
 
     End Sub
 
-    Private Sub mnuNodes_AdjustFlattenElev_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) _
+    Private Sub mnuNodes_AdjustFlattenElev_DropDownOpened(ByVal sender As System.Object, ByVal e As System.EventArgs) _
         Handles mnuNodes_AdjustFlattenElev.DropDownOpened
 
         If list_Captured Is Nothing Then Return
@@ -97,14 +97,14 @@ Partial Public Class MainPanel
     Private Sub tbAdjustFlattenElev_LostFocus(ByVal sender As System.Object, ByVal e As System.EventArgs) _
         Handles tbAdjustFlattenElev.LostFocus
 
-        Dim sNewElev As Single
+        Dim nNewElev As Single
 
         ' Only flat contours have one shared elevation to adjust. An empty box is
         ' ignored.
         If list_Captured Is Nothing OrElse list_Captured.Type <> TYPE_CONTOUR OrElse Not list_Captured.Flat OrElse tbAdjustFlattenElev.Text = "" Then Return
 
-        If Single.TryParse(tbAdjustFlattenElev.Text, sNewElev) Then
-            list_Captured.AllElev_M = (sNewElev * k2M_Elev)
+        If Single.TryParse(tbAdjustFlattenElev.Text, nNewElev) Then
+            list_Captured.AllElev_M = (nNewElev * k2M_Elev)
             Nodes_SetFlattenNodeElev(list_Captured)
         Else
             MsgBox("New elevation must be a valid numeric value")
@@ -149,28 +149,28 @@ Partial Public Class MainPanel
 
     End Sub
 
-    Private Sub tbRecenter_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) _
+    Private Sub tbRecenter_LostFocus(ByVal sender As System.Object, ByVal e As System.EventArgs) _
         Handles tbRecenter_Lon.LostFocus, tbRecenter_Lat.LostFocus
 
         Dim nPos As Double
-        Dim FB As Integer
+        Dim nBound As Integer
         ' A position shown in radians is read as a plain number and turned into degrees.
         Dim kPos As Double = If(sUnits_Posn = "R", RAD2DEG, 1)
 
-        ' FB is the bound EvaluatePos checks against: 90 for latitude, 180 for longitude.
+        ' nBound is the bound EvaluatePos checks against: 90 for latitude, 180 for longitude.
         If sender Is tbRecenter_Lat Then
-            FB = 90
+            nBound = 90
         Else
-            FB = 180
+            nBound = 180
         End If
 
         ' Each box moves only its own axis and keeps the other centre coordinate. A position in
         ' radians is held to the same bound once in degrees.
-        If sender Is tbRecenter_Lat AndAlso Geography.EvaluatePos(Me.tbRecenter_Lat.Text, nPos, FB, "NS", False) _
-         AndAlso Math.Abs(nPos * kPos) < FB Then
+        If sender Is tbRecenter_Lat AndAlso Geography.EvaluatePos(Me.tbRecenter_Lat.Text, nPos, nBound, "NS", False) _
+         AndAlso Math.Abs(nPos * kPos) < nBound Then
             NewDisplayCenter(nPos * kPos, nLon_Ctr)
-        ElseIf sender Is tbRecenter_Lon AndAlso Geography.EvaluatePos(Me.tbRecenter_Lon.Text, nPos, FB, "EW", False) _
-         AndAlso Math.Abs(nPos * kPos) < FB Then
+        ElseIf sender Is tbRecenter_Lon AndAlso Geography.EvaluatePos(Me.tbRecenter_Lon.Text, nPos, nBound, "EW", False) _
+         AndAlso Math.Abs(nPos * kPos) < nBound Then
             NewDisplayCenter(nLat_Ctr, nPos * kPos)
         Else
             MsgBox("Must be a valid latitude or longitude")
@@ -224,9 +224,7 @@ Partial Public Class MainPanel
     Handles mnuOptions.DropDownOpening
 
         Dim sPolys As New List(Of String)
-        Dim nSpacing As Integer = 0
         Dim sPoly As String
-        Dim sKey As String = ""
 
         tbSelectBdr.Text = nSelectBdr.ToString
         tbBreakout.Text = nMouseBreakout.ToString
@@ -299,7 +297,7 @@ Partial Public Class MainPanel
 
     End Sub
 
-    Private Sub tbConsolidate_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) _
+    Private Sub tbConsolidate_LostFocus(ByVal sender As System.Object, ByVal e As System.EventArgs) _
         Handles tbConsolidate_Elev.LostFocus, tbConsolidate_Lateral.LostFocus
 
         Dim nVal As Single
@@ -335,7 +333,7 @@ Partial Public Class MainPanel
 
     End Sub
 
-    Private Sub mnuOptions_CheckForUpdates_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) _
+    Private Sub mnuOptions_UpdateOnStartup_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) _
         Handles mnuOptions_UpdateOnStartup.Click
 
         ' Turning the option on also runs an update check immediately.
@@ -397,15 +395,15 @@ Partial Public Class MainPanel
     Private Sub mnuHelp_Help_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) _
         Handles mnuHelp_Manual.Click
 
-        Dim sHelpDocNames As String
+        Dim sPath_Manual As String
         Dim ex As Exception
 
-        sHelpDocNames = Application.StartupPath & IO.Path.DirectorySeparatorChar & "Terrain Sculptor.pdf"
+        sPath_Manual = Application.StartupPath & IO.Path.DirectorySeparatorChar & "Terrain Sculptor.pdf"
 
         ' The manual is opened with the system's associated viewer. A missing file or missing
         ' viewer is reported, not raised.
         Try
-            Process.Start(sHelpDocNames)
+            Process.Start(sPath_Manual)
         Catch ex
             MsgBox(ex.Message)
         End Try
@@ -493,29 +491,29 @@ Partial Public Class MainPanel
         nSelectedNodes = Node_CountSelected()
 
         '  Add node menu
-        Dim sTitle As String = ""
+        Dim sNodeKind As String = ""
 
         If list_Selected IsNot Nothing Then
             If list_Selected.Type = TYPE_SCULPT Or list_Selected.Type = TYPE_AC_CAPTURED Then
-                sTitle = "Sculpt"
+                sNodeKind = "Sculpt"
             ElseIf list_Selected.Type = TYPE_CONTOUR And list_Selected.Closed And list_Selected.Flat Then
-                sTitle = "Flatten"
+                sNodeKind = "Flatten"
             ElseIf list_Selected.Type = TYPE_CONTOUR And list_Selected.Closed And Not (list_Selected.Flat) Then
-                sTitle = "Strip"
+                sNodeKind = "Strip"
             ElseIf list_Selected.Type = TYPE_CONTOUR Then
-                sTitle = "Contour"
+                sNodeKind = "Contour"
             ElseIf list_Selected.Type = TYPE_BLEND Then
-                sTitle = "Blend"
+                sNodeKind = "Blend"
             ElseIf list_Selected.Type = TYPE_HOLE Then
-                sTitle = "Hole"
+                sNodeKind = "Hole"
             ElseIf list_Selected.Type = TYPE_PROFILE Then
-                sTitle = "Profile"
+                sNodeKind = "Profile"
             End If
         Else
             ' With nothing selected, sculpt nodes are offered only outside every polygon or inside
             ' a hole.
             If iEnclosedBy < 0 OrElse listNodes(iEnclosedBy).Type = TYPE_HOLE Then
-                sTitle = "Sculpt"
+                sNodeKind = "Sculpt"
             End If
         End If
 
@@ -528,14 +526,14 @@ Partial Public Class MainPanel
             Else
                 sTemp = "Co-locate "
             End If
-            cmnuAddNodeAtCursor.Text = sTemp + sTitle + " node"
+            cmnuAddNodeAtCursor.Text = sTemp + sNodeKind + " node"
         Else
             If list_Captured Is Nothing And list_Selected Is Nothing Then
                 sTemp = "Add New Sculpt"
             ElseIf list_Captured IsNot Nothing AndAlso list_Captured.Type = TYPE_SCULPT AndAlso bHotCursor_Enabled Then
-                sTemp = "Replace with a " + sTitle
+                sTemp = "Replace with a " + sNodeKind
             Else
-                sTemp = "Add New " + sTitle
+                sTemp = "Add New " + sNodeKind
             End If
             cmnuAddNodeAtCursor.Text = sTemp + " Node at Cursor"
             cmnuAddNodeAtAC.Text = sTemp + " Node at AC"
@@ -547,7 +545,7 @@ Partial Public Class MainPanel
         cmnuSelectList.Enabled = (listNodes.Count > 0)
 
         '  3) Add node at cursor
-        cmnuAddNodeAtCursor.Enabled = Not sTitle = ""
+        cmnuAddNodeAtCursor.Enabled = Not sNodeKind = ""
 
         '  4) Delete selected
         cmnuDelete.Enabled = nSelectedNodes > 0
@@ -608,7 +606,7 @@ Partial Public Class MainPanel
 
     End Sub
 
-    Private Sub cmnuSelectList_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) _
+    Private Sub cmnuSelectList_DropDownOpening(ByVal sender As System.Object, ByVal e As System.EventArgs) _
             Handles cmnuSelectList.DropDownOpening
 
 
@@ -624,7 +622,7 @@ Partial Public Class MainPanel
 
     End Sub
 
-    Private Sub cmnuSelectList_cb_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) _
+    Private Sub cmnuSelectList_cb_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) _
             Handles cmnuSelectList_cb.SelectedIndexChanged
 
         Dim pNode As Node
@@ -848,10 +846,10 @@ Partial Public Class MainPanel
         Dim bClosed As Boolean
         Dim nodeTemp As New Node  '  node at cusror, etc.
         Dim list As Nodelist2 = Nothing
-        Dim nTerrainGUID As Guid
+        Dim guidTerrain As Guid
 
 
-        nTerrainGUID = guidTerrain_Current
+        guidTerrain = guidTerrain_Current
 
         If sender Is cmnuStart_Blend Then
             nodeTemp.Elev_M = INVALID_ELEV
@@ -862,18 +860,18 @@ Partial Public Class MainPanel
             Dim iType As Integer
 
             If sender Is cmnuStart_Hole Then
-                iType = 3
+                iType = TYPE_HOLE
                 ' Holes belong to the enclosing list's children. The menu enables this item only
                 ' when iEnclosedBy is 0 or more.
                 lParent = listNodes(iEnclosedBy).Children
-                nTerrainGUID = Guid.Empty
+                guidTerrain = Guid.Empty
             Else
-                iType = 5
+                iType = TYPE_CONTOUR
                 lParent = listNodes
             End If
 
             ' Holes are always closed, so the question is asked only for contours.
-            If iType = 3 OrElse MsgBox("Is this contour to be closed?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
+            If iType = TYPE_HOLE OrElse MsgBox("Is this contour to be closed?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                 bClosed = True
 
             Else
@@ -884,21 +882,21 @@ Partial Public Class MainPanel
             If MsgBox("Are all nodes to have the same elevation?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                 nodeTemp.Elev_M = InputElev("contour", INVALID_ELEV)
                 If nodeTemp.Elev_M <> INVALID_ELEV Then
-                    list = Nodes_AddNewList(lParent, iType, nodeTemp.Elev_M, bClosed, "", nTerrainGUID, True)
+                    list = Nodes_AddNewList(lParent, iType, nodeTemp.Elev_M, bClosed, "", guidTerrain, True)
                 End If
             Else
                 ' This flag stays set after the method returns and steers the elevation prompt in
                 ' AddNode. It changes only when this question is answered again.
                 bNodeElevLater = (MsgBox("Enter elevation with each node?", MsgBoxStyle.YesNo) = MsgBoxResult.No)
                 If bNodeElevLater Then
-                    list = Nodes_AddNewList(lParent, iType, INVALID_ELEV, bClosed, "", nTerrainGUID, True)
+                    list = Nodes_AddNewList(lParent, iType, INVALID_ELEV, bClosed, "", guidTerrain, True)
                 Else
                     ' Entering the first node's elevation is required. If it comes back as
                     ' INVALID_ELEV, no list is created.
                     nodeTemp.Elev_M = InputElev("this first node", INVALID_ELEV)
                     If nodeTemp.Elev_M <> INVALID_ELEV Then
                         ' The list gets INVALID_ELEV because elevations are per node, not shared.
-                        list = Nodes_AddNewList(lParent, iType, INVALID_ELEV, bClosed, "", nTerrainGUID, True)
+                        list = Nodes_AddNewList(lParent, iType, INVALID_ELEV, bClosed, "", guidTerrain, True)
                     End If
                 End If
             End If
@@ -912,7 +910,7 @@ Partial Public Class MainPanel
         nodeTemp.Lat = nMouse_Lat
         nodeTemp.Lon = nMouse_Lon
         ' A single starting node is added to the new list.
-        Node_AddInsertUpdate(list, -2147483647, nodeTemp, False, False)
+        Node_AddInsertUpdate(list, ADD_NODE, nodeTemp, False, False)
         Node_ClearSelections()
         list_Selected = list
         ' The new list and its first node become the selection, so the next added node is inserted

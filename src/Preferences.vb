@@ -1,12 +1,12 @@
 Public Class Preferences
 
     Friend Sub Open()
-        Dim p As Preferences = Nothing
+        Dim frmPreferences As Preferences = Nothing
 
-        p = New Preferences
-        p.ShowDialog()
+        frmPreferences = New Preferences
+        frmPreferences.ShowDialog()
         ' A form shown with ShowDialog is not disposed when it closes, so it is released here.
-        p.Dispose() : p = Nothing
+        frmPreferences.Dispose() : frmPreferences = Nothing
     End Sub
 
 
@@ -37,15 +37,15 @@ Public Class Preferences
     'Place group boxes on the form so they look nice
     '============================================================================
     Private Sub ConfigureDialog()
-        Dim sngMaxLabel As Integer
+        Dim nMaxLabel As Integer
         ' Padding follows the font height so the layout scales with the font; with FontHeight 13
         ' this is 13 \ 4 = 3.
-        Dim sngRPad As Integer = FontHeight \ 4
-        Dim sngPad As Integer = FontHeight
-        Dim sngFormWidth As Integer ' Final width of form
-        Dim sngThisHt As Integer
-        Const sngNumSettings As Integer = 4  'Number of position format options on the form.
-        Dim rbUnits_Posn_tmp(sngNumSettings - 1) As RadioButton
+        Dim nRPad As Integer = FontHeight \ 4
+        Dim nPad As Integer = FontHeight
+        Dim nFormWidth As Integer ' Final width of form
+        Dim nThisHt As Integer
+        Const nNumSettings As Integer = 4  'Number of position format options on the form.
+        Dim rbUnits_Posn_tmp(nNumSettings - 1) As RadioButton
 
         'First, "normalize" the size of all the group boxes
         rbUnits_Posn_tmp(0) = rbFormat_Posn_D
@@ -66,35 +66,35 @@ Public Class Preferences
         Call ConfigureGroupBox(rbUnits_Posn_tmp, 1, False, gbUnits_Dist)
 
         'Now, adjust the positions of the labels and group boxes
-        sngMaxLabel = Math.Max(lblFormat_Posn.Width, lblUnits_Elev.Width) + sngPad
-        ' With both labels 91 wide and FontHeight 13, sngMaxLabel is 104 and the form is 104 + 3 +
+        nMaxLabel = Math.Max(lblFormat_Posn.Width, lblUnits_Elev.Width) + nPad
+        ' With both labels 91 wide and FontHeight 13, nMaxLabel is 104 and the form is 104 + 3 +
         ' box width + 13 wide.
-        sngFormWidth = sngMaxLabel + sngRPad + gbFormat_Posn.Width + sngPad
+        nFormWidth = nMaxLabel + nRPad + gbFormat_Posn.Width + nPad
 
-        sngThisHt = FontHeight
+        nThisHt = FontHeight
         ' The title is centred on the computed width, which becomes the client width at the end.
-        lblDisplayFormats.Location = New Point((sngFormWidth - lblDisplayFormats.Width) \ 2, sngThisHt)
-        sngThisHt += FontHeight * 3 \ 2
+        lblDisplayFormats.Location = New Point((nFormWidth - lblDisplayFormats.Width) \ 2, nThisHt)
+        nThisHt += FontHeight * 3 \ 2
 
-        ' Labels are right-aligned so they all end at sngMaxLabel, and this one is lowered one
+        ' Labels are right-aligned so they all end at nMaxLabel, and this one is lowered one
         ' font height beside the two-row box.
-        lblFormat_Posn.Location = New Point(sngMaxLabel - lblFormat_Posn.Width, sngThisHt + FontHeight)
-        gbFormat_Posn.Location = New Point(lblFormat_Posn.Location.X + lblFormat_Posn.Width + sngRPad, sngThisHt)
-        sngThisHt += gbFormat_Posn.Height + FontHeight
+        lblFormat_Posn.Location = New Point(nMaxLabel - lblFormat_Posn.Width, nThisHt + FontHeight)
+        gbFormat_Posn.Location = New Point(lblFormat_Posn.Location.X + lblFormat_Posn.Width + nRPad, nThisHt)
+        nThisHt += gbFormat_Posn.Height + FontHeight
 
-        lblUnits_Elev.Location = New Point(sngMaxLabel - lblUnits_Elev.Width, sngThisHt)
+        lblUnits_Elev.Location = New Point(nMaxLabel - lblUnits_Elev.Width, nThisHt)
         ' The box is raised one font height so its row of buttons lines up with the label.
-        gbUnits_Elev.Location = New Point(lblUnits_Elev.Location.X + lblUnits_Elev.Width + sngRPad, sngThisHt - FontHeight)
+        gbUnits_Elev.Location = New Point(lblUnits_Elev.Location.X + lblUnits_Elev.Width + nRPad, nThisHt - FontHeight)
         ' The row step uses the distance box height; both unit boxes are configured with the same
         ' arguments.
-        sngThisHt += gbUnits_Dist.Height
+        nThisHt += gbUnits_Dist.Height
 
-        lblUnits_Dist.Location = New Point(sngMaxLabel - lblUnits_Dist.Width, sngThisHt)
-        gbUnits_Dist.Location = New Point(lblUnits_Dist.Location.X + lblUnits_Dist.Width + sngRPad, sngThisHt - FontHeight)
+        lblUnits_Dist.Location = New Point(nMaxLabel - lblUnits_Dist.Width, nThisHt)
+        gbUnits_Dist.Location = New Point(lblUnits_Dist.Location.X + lblUnits_Dist.Width + nRPad, nThisHt - FontHeight)
 
-        ' The last box starts one font height above sngThisHt, so adding its height leaves a
+        ' The last box starts one font height above nThisHt, so adding its height leaves a
         ' one-font-height bottom margin.
-        Me.ClientSize = New Size(sngFormWidth, sngThisHt + gbUnits_Dist.Height)
+        Me.ClientSize = New Size(nFormWidth, nThisHt + gbUnits_Dist.Height)
     End Sub
 
 
@@ -109,7 +109,7 @@ Public Class Preferences
     '************************************************************************************
     '***   SETTING CHANGES   *******************************************************
     '************************************************************************************
-    Private Sub mnuSettings_Posn_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles rbFormat_Posn_DMS.CheckedChanged, rbFormat_Posn_DM.CheckedChanged, rbFormat_Posn_D.CheckedChanged, rbFormat_Posn_R.CheckedChanged
+    Private Sub rbFormat_Posn_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles rbFormat_Posn_DMS.CheckedChanged, rbFormat_Posn_DM.CheckedChanged, rbFormat_Posn_D.CheckedChanged, rbFormat_Posn_R.CheckedChanged
         'change setting
         'A radio button group, so when the checkmark is moved to a new option,
         'the sender object will be the new option
@@ -165,16 +165,16 @@ Public Class Preferences
         If bElev Then   'Elevation
             If bFt Then
                 'Set variables
-                k2M_Elev = 0.304801
+                k2M_Elev = FT2M
                 sUnits_Elev = "Ft."
                 ' Feet show one decimal and meters two, set together with the factor so they never
                 ' disagree.
-                sFormat_Elev = "0.0"
+                sFormat_Elev = FORMAT_FT
             Else
                 ' Meters use a factor of 1.0, so stored values pass through unchanged.
                 k2M_Elev = 1.0
                 sUnits_Elev = "M."
-                sFormat_Elev = "0.00"
+                sFormat_Elev = FORMAT_M
             End If
 
             'Always do this...
@@ -182,13 +182,13 @@ Public Class Preferences
         Else 'Distance
             If bFt Then
                 'Set variables
-                k2M_Dist = 0.304801
+                k2M_Dist = FT2M
                 sUnits_Dist = "Ft."
-                sFormat_Dist = "0.0"
+                sFormat_Dist = FORMAT_FT
             Else
                 k2M_Dist = 1.0
                 sUnits_Dist = "M."
-                sFormat_Dist = "0.00"
+                sFormat_Dist = FORMAT_M
             End If
         End If
     End Sub
