@@ -831,7 +831,7 @@ Partial Public Class MainPanel
             nodeTo = list_Selected.Nodes(iNode_Selected)
         Else
             ' The one selected node, looked for where Node_CountSelected counts it
-            nodeTo = listProfile.Nodes.Concat(listNodes.SelectMany(Function(l) l.Nodes)).FirstOrDefault(Function(n) n IsNot Nothing AndAlso n.Selected)
+            nodeTo = listProfile.Nodes.Concat(NodeLists_WithHoles().SelectMany(Function(l) l.Nodes)).FirstOrDefault(Function(n) n IsNot Nothing AndAlso n.Selected)
         End If
         If nodeTo Is Nothing Then Exit Sub
 
